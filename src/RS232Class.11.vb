@@ -77,6 +77,10 @@ Partial Public Class RS232Class
     ''' TimerCount is incremented before the compare, so it is at least 1 and an entry of 0 never
     ''' matches.
     ''' </summary>
+    Private Sub Timer1B_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
+        Timer1B_tick()
+    End Sub
+
     Private Sub Timer1B_tick()
         Dim i As UInt32
         Try
@@ -253,6 +257,44 @@ Partial Public Class RS232Class
         AsciiNone
         EIA
     End Enum
+
+    ''' <summary>
+    ''' Character format of each CodeTypeOptions value, in the same order (AsciiEven to EIA).
+    ''' </summary>
+    Public Enum CharFormat As UInteger
+        _7e1
+        _7o1
+        _8n1
+        _8n0
+    End Enum
+
+    ''' <summary>
+    ''' update_activity codes for the searches in Match_key_words and Find_it.
+    ''' </summary>
+    Public Enum User_Enum As Integer
+        Keyword_searching = 101
+        File_searching = 54
+    End Enum
+
+    ''' <summary>
+    ''' update_activity codes used by the machine thread.
+    ''' </summary>
+    Public Class previous_activity
+        Public Enum enumstatus As Integer
+            Reserved_15 = 15
+            CurrentfileName = 100
+            Redirected = 6
+            Redirection = 45
+            Sending = 18
+            FileTransmit = 21
+            AutoQueueExternal = 0
+            idle_B = 124
+            Receiving = 104
+            Ignored = 22
+            Reserved_9 = 127
+            Reserved_16 = 128
+        End Enum
+    End Class
 
     ''' <summary>
     ''' Values come from declaration order (None = 0 to Both = 3).
