@@ -138,7 +138,7 @@ Partial Public Class RS232Class
             ' Only when a path part exists does the text before the last "\" become the search
             ' directory. Without a path part, nothing is searched.
             If Len(f2) < Len(fname) Then
-                Path = UCase(Left(fname, Len(fname) - Len(f2) - 1))
+                Path = Left(fname, Len(fname) - Len(f2) - 1)
             End If
 
             If f2 = "" Or Path = "" Then
@@ -165,7 +165,7 @@ Partial Public Class RS232Class
                     ' A word starting with "/" is a qualifier. It must occur in the search
                     ' directory's path, otherwise nothing is returned.
                     If Left(Array_Of_bits(p), 1) = "/" Then 'qualifier
-                        If InStr(Path, Mid(Array_Of_bits(p), 2, (Len(Array_Of_bits(p)) - 1))) = 0 Then
+                        If InStr(UCase(Path), Mid(Array_Of_bits(p), 2, (Len(Array_Of_bits(p)) - 1))) = 0 Then
                             GoTo Skip_to_end
                         End If
                     End If
@@ -410,10 +410,10 @@ baddy:  Return s3
             End If
             For Count = LBound(dirs) To UBound(dirs)
                 Fname = dirs(Count)
-                s = InStr(Fname, "\")
+                s = InStr(Fname, IO.Path.DirectorySeparatorChar)
                 While s <> 0 'remove the path from the file name
                     Fname = Mid(Fname, s + 1, Len(Fname))
-                    s = InStr(Fname, "\")
+                    s = InStr(Fname, IO.Path.DirectorySeparatorChar)
                 End While
                 str = Fname
                 ' The copy into "Queued files" overwrites any earlier file of the same name. That

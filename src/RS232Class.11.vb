@@ -107,7 +107,7 @@ Partial Public Class RS232Class
     End Sub
     ''' <summary>
     ''' The match is exact and case-sensitive, so the name must have the same form as GetPortNames
-    ''' returns, e.g. "COM3".
+    ''' returns, e.g. "COM3", or be the device Linux names for it, e.g. "/dev/ttyS2".
     ''' </summary>
     Private Function CheckIfPortsExist(ByVal ComPortNumber As String) As Boolean
         Dim Port_List() As String
@@ -117,7 +117,7 @@ Partial Public Class RS232Class
         Port_List = IO.Ports.SerialPort.GetPortNames()
         Try
             For i = 0 To Port_List.Count - 1
-                If ComPortNumber = Port_List(i) Then CheckIfPortsExist = True
+                If ComPortNumber = Port_List(i) Or Port_List(i) = "/dev/ttyS" & (Val(Mid(ComPortNumber, 4)) - 1) Then CheckIfPortsExist = True
 
             Next i
         Catch ex As Exception
@@ -131,24 +131,26 @@ Partial Public Class RS232Class
 
     ''' <summary>
     ''' Returns "" unless Fname starts with a drive ("C:") or UNC ("\\") prefix and contains a
-    ''' backslash. Example: Fname "C:\progs\main.nc" with Fname2 "sub.nc" gives "C:\progs\sub.nc",
-    ''' and Fname2 "D:\x\sub.nc" is returned unchanged.
+    ''' backslash, or, where "/" is the folder separator, starts with "/". Example: Fname
+    ''' "C:\progs\main.nc" with Fname2 "sub.nc" gives "C:\progs\sub.nc", and Fname2
+    ''' "D:\x\sub.nc" is returned unchanged.
     ''' </summary>
     Private Function Get_CALLed_Filename(ByVal Fname As String, ByVal Fname2 As String) As String
         'This function extracts the filename from a called file and prepends the path
         Dim j As Integer
         Dim File_Path As String = ""
+        Dim Unix As Boolean = (IO.Path.DirectorySeparatorChar = "/")
 
         j = 0
         Get_CALLed_Filename = ""
-        If (Mid(Fname, 2, 1) = ":" Or Mid(Fname, 1, 2) = "\\") AndAlso InStr(Fname, "\") <> 0 Then
+        If (Mid(Fname, 2, 1) = ":" Or Mid(Fname, 1, 2) = "\\" Or (Unix And Left(Fname, 1) = "/")) AndAlso (InStr(Fname, "\") <> 0 Or Unix) Then
             ' LastIndexOf is zero-based and Mid is one-based, so j + 1 characters include the
             ' slash. For "C:\progs\main.nc", j = 8 and File_Path = "C:\progs\".
-            j = Fname.LastIndexOf("\")
+            j = Fname.LastIndexOfAny(("\" & IO.Path.DirectorySeparatorChar).ToCharArray())
             File_Path = Mid(Fname, 1, j + 1)
 
             'if called file includes absolute file path then use it
-            If Mid(Fname2, 2, 1) = ":" Or Mid(Fname2, 1, 2) = "\\" Then
+            If Mid(Fname2, 2, 1) = ":" Or Mid(Fname2, 1, 2) = "\\" Or (Unix And Left(Fname2, 1) = "/") Then
                 Get_CALLed_Filename = Fname2
             Else
                 'else assume same directory
@@ -204,7 +206,7 @@ Partial Public Class RS232Class
                 filename = DirectoryInfo(CType(FileIndex, System.Int32))
                 ' Strips the folder from each name. For "D:\send\O1234.nc", SlashPosition = 7, Mid
                 ' starts at 9, and the name written is "(O1234.nc)".
-                SlashPosition = CType(filename.LastIndexOf("\"), UInt32)   'find the last backward slash in a string of the fully qualified file specification
+                SlashPosition = CType(filename.LastIndexOf(IO.Path.DirectorySeparatorChar), UInt32)   'find the last folder separator in the fully qualified file specification
                 filename = Mid(filename, SlashPosition + 2, Len(filename))
                 ' Parentheses mark each line as a comment in G-code programs.
                 filename = "(" & filename & ")"

@@ -241,17 +241,17 @@ Public Class Service1
             Next
             Machine_selected = 0
 
-            FileSystemWatcher2.Path = Scratchpad_directory
             FileSystemWatcher2.Filter = "Server command*"
-            FileSystemWatcher3.Path = Scratchpad_directory
+            FileSystemWatcher2.Path = Replace(Scratchpad_directory, "\", IO.Path.DirectorySeparatorChar)
             FileSystemWatcher3.Filter = "Queue list for *"
-            FileSystemWatcher5.Path = Scratchpad_directory
+            FileSystemWatcher3.Path = Replace(Scratchpad_directory, "\", IO.Path.DirectorySeparatorChar)
             FileSystemWatcher5.Filter = "Client token *"
+            FileSystemWatcher5.Path = Replace(Scratchpad_directory, "\", IO.Path.DirectorySeparatorChar)
             Erase_client_files()
-            FileSystemWatcher4.Path = Scratchpad_directory
             FileSystemWatcher4.Filter = "Terminal TX data for *"
-            FileSystemWatcher1.Path = Scratchpad_directory
+            FileSystemWatcher4.Path = Replace(Scratchpad_directory, "\", IO.Path.DirectorySeparatorChar)
             FileSystemWatcher1.Filter = "Client event *"
+            FileSystemWatcher1.Path = Replace(Scratchpad_directory, "\", IO.Path.DirectorySeparatorChar)
 
         Catch ex As Exception
             Add_Exception("On_Start()", ex.Message)

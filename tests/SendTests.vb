@@ -1,0 +1,125 @@
+<Collection("Service")>
+Public Class SendTests
+    Private ReadOnly F As ServiceFixture
+    Private Const Send As String = ServiceFixture.Root & "/send/"
+
+    Public Sub New(ByVal Fixture As ServiceFixture)
+        F = Fixture
+    End Sub
+
+    Private Shared Function HeadOfQueue(ByVal Name As String, ByVal Ending As String) As Boolean
+        Return ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf(Name).StartsWith("Idle - ready to send: ") And ServiceFixture.StatusOf(Name).ToUpper().EndsWith(Ending))
+    End Function
+
+    <Fact>
+    Public Sub D1_DC1_sends_the_head_of_the_queue_by_the_send_rules_then_advances_the_queue()
+        File.WriteAllLines(Send & "D1.NC", {"o100 (first)", "G01 X1 (SKIP)", "g02 y2#"})
+        ServiceFixture.SetQueue("M1", Send & "D1.NC", Send & "NEXT.NC")
+        F.Cnc(1).Drain()
+        F.Cnc(1).Send(Chr(17))
+        Assert.Equal("%" & vbCrLf & "O100 (FIRST)" & vbCrLf & "G02 Y2" & vbCrLf & "%" & vbCrLf, F.Cnc(1).Receive("Y2" & vbCrLf & "%" & vbCrLf))
+        Assert.True(HeadOfQueue("M1", "NEXT.NC"))
+    End Sub
+
+    <Fact>
+    Public Sub D1_an_EIA_machine_gets_each_character_in_EIA_code()
+        File.WriteAllLines(Send & "EIA.NC", {"G1 X2"})
+        ServiceFixture.SetQueue("M2", Send & "EIA.NC")
+        F.Cnc(2).Drain()
+        F.Cnc(2).Send(Chr(17))
+        Assert.Equal(Chr(&H67) & Chr(1) & Chr(&H10) & Chr(&H37) & Chr(2) & Chr(&H80), F.Cnc(2).Receive(Chr(2) & Chr(&H80)))
+    End Sub
+
+    <Fact>
+    Public Sub D1_a_CALL_statement_sends_the_called_file_in_its_place()
+        File.WriteAllLines(Send & "MAIN.NC", {"O200", "CALL SUB.NC", "M30"})
+        File.WriteAllLines(Send & "SUB.NC", {"G04 P1"})
+        ServiceFixture.SetQueue("M1", Send & "MAIN.NC")
+        F.Cnc(1).Drain()
+        F.Cnc(1).Send(Chr(17))
+        Assert.Equal("%" & vbCrLf & "O200" & vbCrLf & "G04 P1" & vbCrLf & vbCrLf & "M30" & vbCrLf & "%" & vbCrLf, F.Cnc(1).Receive("M30" & vbCrLf & "%" & vbCrLf))
+    End Sub
+
+    <Fact>
+    Public Sub D1_a_drip_feed_entry_is_sent_and_stays_at_the_head_of_the_queue()
+        File.WriteAllLines(Send & "DRIP.NC", {"G01 X9"})
+        ServiceFixture.SetQueue("M1", Send & "DRIP.NC (DRIP FEED)", Send & "NEXT.NC")
+        F.Cnc(1).Drain()
+        F.Cnc(1).Send(Chr(17))
+        Assert.Contains("G01 X9", F.Cnc(1).Receive("X9" & vbCrLf & "%" & vbCrLf))
+        Thread.Sleep(1500)
+        Assert.True(HeadOfQueue("M1", "DRIP.NC (DRIP FEED)"))
+    End Sub
+
+    <Fact>
+    Public Sub D1_send_now_sends_without_Xon_then_resets_the_machine()
+        File.WriteAllLines(Send & "NOW.NC", {"G01 Z5"})
+        ServiceFixture.SetQueue("M1", Send & "NOW.NC")
+        F.Cnc(1).Drain()
+        ServiceFixture.ServerCommand("sendnow M1")
+        Assert.Contains("G01 Z5", F.Cnc(1).Receive("Z5" & vbCrLf & "%" & vbCrLf))
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M1") = "Idle", 20))
+    End Sub
+
+    <Fact>
+    Public Sub D1_an_Xoff_that_outlasts_the_safety_timeout_ends_the_send()
+        File.WriteAllLines(Send & "LONG.NC", Enumerable.Range(1, 300).Select(Function(N) "G01 X" & N).ToArray())
+        ServiceFixture.SetQueue("M2", Send & "LONG.NC")
+        F.Cnc(2).Drain()
+        F.Cnc(2).Send(Chr(17))
+        Dim Got As String = F.Cnc(2).Receive(Chr(&H67))
+        F.Cnc(2).Send(Chr(19))
+        Assert.True(ServiceFixture.WaitFor(Function() InStr(ServiceFixture.Text("Activity file for M2"), "LONG.NC transmitted") <> 0))
+        Got &= F.Cnc(2).Receive("nothing more", 1)
+        Assert.DoesNotContain(Chr(&H37) & Chr(&H13) & Chr(&H20) & Chr(&H20) & Chr(&H80), Got)
+    End Sub
+
+    <Fact>
+    Public Sub D2_a_file_request_finds_the_file_in_a_child_folder()
+        File.WriteAllLines(Send & "child/CHILD1.NC", {"G00"})
+        ServiceFixture.SetQueue("M1")
+        F.Cnc(1).Send("GET:CHILD1.NC" & vbCrLf)
+        Assert.True(HeadOfQueue("M1", "CHILD\CHILD1.NC"))
+    End Sub
+
+    <Fact>
+    Public Sub D2_the_key_word_search_finds_a_file_whose_path_holds_every_word()
+        File.WriteAllLines(Send & "BRACKET OP10 REV B.NC", {"G00"})
+        ServiceFixture.SetQueue("M1")
+        F.Cnc(1).Send("GET:BRACKET OP10" & vbCrLf)
+        Assert.True(HeadOfQueue("M1", "BRACKET OP10 REV B.NC"))
+    End Sub
+
+    <Fact>
+    Public Sub D2_a_file_that_is_not_found_queues_the_file_not_found_message()
+        ServiceFixture.SetQueue("M1")
+        F.Cnc(1).Send("GET-NOPE.NC" & vbCrLf)
+        Assert.True(HeadOfQueue("M1", "FILENOTFOUND.TXT"))
+        F.Cnc(1).Drain()
+        F.Cnc(1).Send(Chr(17))
+        Assert.Contains("(NOT FOUND)", F.Cnc(1).Receive("(NOT FOUND)"))
+    End Sub
+
+    <Fact>
+    Public Sub D3_a_directory_request_queues_a_listing_of_the_send_folder()
+        File.WriteAllLines(Send & "D3LIST.NC", {"G00"})
+        ServiceFixture.SetQueue("M1")
+        F.Cnc(1).Send("DIR:" & vbCrLf)
+        Assert.True(HeadOfQueue("M1", "FILE DIRECTORY FOR M1"))
+        F.Cnc(1).Drain()
+        F.Cnc(1).Send(Chr(17))
+        Assert.Contains(vbCrLf & "(D3LIST.NC)" & vbCrLf, F.Cnc(1).Receive("(D3LIST.NC)"))
+    End Sub
+
+    <Fact>
+    Public Sub D12_a_file_dropped_in_the_auto_queue_folder_is_moved_and_queued()
+        Dim Folder As String = ServiceFixture.Root & "/aq/"
+        ServiceFixture.SetQueue("M1")
+        File.WriteAllLines(Folder & "AQ1.NC", {"G00"})
+        Assert.True(HeadOfQueue("M1", "QUEUED FILES\AQ1.NC"))
+        Assert.True(File.Exists(Folder & "Queued files/AQ1.NC"))
+        Assert.True(ServiceFixture.WaitFor(Function() Not File.Exists(Folder & "AQ1.NC")))
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.Text("Queue list for M1").Contains("Queued files\AQ1.NC")))
+    End Sub
+
+End Class

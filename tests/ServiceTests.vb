@@ -1,0 +1,102 @@
+<Collection("Service")>
+Public Class ServiceTests
+    Private ReadOnly F As ServiceFixture
+
+    Public Sub New(ByVal Fixture As ServiceFixture)
+        F = Fixture
+    End Sub
+
+    Private Shared Function SecurityLogHas(ByVal Line As String) As Boolean
+        Return ServiceFixture.WaitFor(Function() InStr(ServiceFixture.Text("Security log"), Line) <> 0)
+    End Function
+
+    <Fact>
+    Public Sub S1_the_service_host_starts_and_stops_the_service()
+        Dim Data As String = "/tmp/pcdnc-host", Pad As String = Data & "/PC-DNC_Pro"
+        If Directory.Exists(Data) Then Directory.Delete(Data, True)
+        Directory.CreateDirectory(Pad)
+        File.WriteAllText(Pad & "/PC-DNC Plus IO device list", "HOST1" & vbCrLf)
+        File.WriteAllLines(Pad & "/PC-DNC Plus COM port settings for HOST1", {"COM99", "1", "2", "2/8", "0", "3"})
+        File.WriteAllText(Pad & "/Command list for HOST1", "")
+        File.WriteAllText(Pad & "/Directory list for HOST1", "")
+        Dim Info As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Data & "/lock -d:" & Data & " " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PCDNCPro.exe")) With {.UseShellExecute = False}
+        Info.EnvironmentVariables("ALLUSERSPROFILE") = Data
+        Dim Host As Process = Process.Start(Info)
+        Try
+            Assert.True(ServiceFixture.WaitFor(Function() File.Exists(Pad & "/Status of HOST1") And File.Exists(Pad & "/Server status"), 20))
+            Assert.Contains("PC-DNC Plus Service started", File.ReadAllText(Pad & "/Security log"))
+            Process.Start("kill", "-TERM " & Host.Id).WaitForExit()
+            Assert.True(Host.WaitForExit(15000))
+            Assert.Contains("PC-DNC Plus Service terminated", File.ReadAllText(Pad & "/Security log"))
+            Assert.False(File.Exists(Pad & "/Server status"))
+        Finally
+            If Not Host.HasExited Then Host.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub S2_without_a_key_the_service_runs_in_demo_mode_with_its_ports_open()
+        Assert.True(ServiceFixture.WaitFor(Function() InStr(ServiceFixture.Text("Exception.log"), "Customer.key") <> 0))
+        Assert.StartsWith("Idle", ServiceFixture.StatusOf("M1"))
+    End Sub
+
+    <Fact>
+    Public Sub S3_a_client_token_logs_the_client_on_and_its_deletion_logs_it_off()
+        File.WriteAllText(ServiceFixture.Pad & "/Client token 2", "Client on: PC7" & vbCrLf)
+        Assert.True(ServiceFixture.WaitFor(Function() File.Exists(ServiceFixture.Pad & "/Client 2 confirmation")))
+        Assert.True(SecurityLogHas("Client from PC7 has logged on to server as client #2"))
+        File.Delete(ServiceFixture.Pad & "/Client token 2")
+        Assert.True(SecurityLogHas("Client #2 on PC7 logged off"))
+    End Sub
+
+    <Fact>
+    Public Sub S4_server_commands_close_and_open_a_machine_port()
+        ServiceFixture.ServerCommand("close M2")
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M2") = "Serial port closed - Thread still running"))
+        Assert.True(SecurityLogHas("'Close port  1' (M2) command from user: tester on testhost"))
+        ServiceFixture.ServerCommand("open M2")
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M2") = "Idle"))
+    End Sub
+
+    <Fact>
+    Public Sub S5_a_queue_list_replaces_the_queue_and_service_changes_are_written_back()
+        ServiceFixture.SetQueue("M1", "/x/A.NC", "/x/B.NC")
+        ServiceFixture.ServerCommand("loadfromqueue M1")
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.Text("Queue list for M1") = "/x/B.NC" & Environment.NewLine))
+        Assert.Equal("Idle - ready to send: /x/B.NC", ServiceFixture.StatusOf("M1"))
+    End Sub
+
+    <Fact>
+    Public Sub S6_terminal_mode_sends_client_text_and_returns_machine_text()
+        ServiceFixture.ServerCommand("terminal M1")
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M1") = "Terminal mode"))
+        File.WriteAllText(ServiceFixture.Pad & "/Terminal TX data for M1", "HELLO")
+        Assert.EndsWith("HELLO", F.Cnc(1).Receive("HELLO"))
+        F.Cnc(1).Send("READY")
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.Text("Terminal RX data for M1") = "READY"))
+        ServiceFixture.ServerCommand("exitterminal M1")
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M1") <> "Terminal mode"))
+    End Sub
+
+    <Fact>
+    Public Sub S7_a_client_event_is_written_to_the_security_log()
+        File.WriteAllText(ServiceFixture.Pad & "/Client event 9", "O1000 edited" & vbCrLf & "PC8" & vbCrLf)
+        Assert.True(SecurityLogHas("O1000 edited from client on: PC8"))
+    End Sub
+
+    <Fact>
+    Public Sub S8_an_exception_in_a_machine_thread_reaches_the_exception_log()
+        F.Cnc(1).Send("APPEND-Q:\NO\LOG.TXT" & vbCrLf)
+        Thread.Sleep(500)
+        F.Cnc(1).Send("LINE1" & vbCrLf)
+        Assert.True(ServiceFixture.WaitFor(Function() InStr(ServiceFixture.Text("Exception.log"), "Function: Append_to_file") <> 0))
+        F.Cnc(1).Send("APPEND-CANCEL" & vbCrLf)
+    End Sub
+
+    <Fact>
+    Public Sub S9_the_installer_registers_the_service_as_ProServer()
+        Dim Names = New ProjectInstaller().Installers.OfType(Of ServiceProcess.ServiceInstaller).Select(Function(I) I.ServiceName)
+        Assert.Equal({"ProServer"}, Names)
+    End Sub
+
+End Class
