@@ -300,6 +300,7 @@ Partial Public Class RS232Class
             CMT_FileName(Currentthread) = CMT_Fname
             TempWriter(Currentthread) = New StreamWriter(CMT_Fname, False) ' open temp file
             TempWriter(Currentthread).Write(CMT_Data)
+            TempWriter(Currentthread).Close()
             update_activity(Currentthread, 84) ' CMT file saved at line
             CMT_FileData(Currentthread) = ""
             If RemoteCmds_Internal(Currentthread).CMTReply Then Add_2_Top_Of_Queue(Currentthread, CMT_Fname)

@@ -187,7 +187,7 @@ Partial Public Class RS232Class
 
                     Case "p4"
                         input_string = ""
-                        Send_CMT_file(currentthread, CMT_FileName(currentthread))
+                        Send_CMT_file(currentthread, FileName(currentthread))
                         input_string = ""
 
                     Case "p5"

@@ -364,6 +364,18 @@ Partial Public Class RS232Class
                             char_code = Asc(receivedchar) And 127
                             Select Case char_code
                                 Case 4 'EOT 
+                                    ' A Mazak CMT message ends in EOT; a GET- request it leaves
+                                    ' is handled like one from the machine.
+                                    If SerialConfigs_Internal(Number).CMTmodeEnabled Then
+                                        RX_data(Number) = Mid(RX_data(Number), count + 1, Len(RX_data(Number)))
+                                        Mazatrol(Number, received_string)
+                                        received_string = ""
+                                        If CMT_RemoteRequest(Number) <> "" Then
+                                            ReturnedData = Process_command(Number, CMT_RemoteRequest(Number))
+                                            CMT_RemoteRequest(Number) = ""
+                                        End If
+                                        Exit For
+                                    End If
                                 Case 17 'DC1
                                     ' DC1 is the machine asking for data. Only the head of the
                                     ' queue is sent.
@@ -399,8 +411,10 @@ Partial Public Class RS232Class
                                 Case 10, 13 'line feed, carriage return 
                                     ' In EIA send mode, CR and LF match this case but do nothing.
                                     ' Text is neither dispatched as a command nor added to
-                                    ' received_string.
-                                    If inherrentlyEIA = False Then
+                                    ' received_string. Inside a CMT STX..ETX block they are data.
+                                    If SerialConfigs_Internal(Number).CMTmodeEnabled And InStr(received_string, Chr(2)) <> 0 Then
+                                        received_string = received_string & receivedchar
+                                    ElseIf inherrentlyEIA = False Then
                                         'this code was input to accorodate serial converter that append extra line feeds 
                                         'to every carriage return 
                                         If Len(received_string) Then 'this should fix the oversize problem 
