@@ -399,7 +399,7 @@ Partial Public Class RS232Class
                 CommandStringS = Append_file(CurrentThread)
 
                 'Add the input directory if a backslash is not found in the name.
-                If InStr(CommandStringS, "\") = 0 And InStr(CommandStringS, RemoteCmds_Internal(CurrentThread).SubstituteBackslashCharacter) = 0 Then CommandStringS = Receive_dirs_internal(CurrentThread, 0) & "\" & CommandStringS
+                If InStr(CommandStringS, "\") = 0 And (RemoteCmds_Internal(CurrentThread).SubstituteBackslashCharacter = "" OrElse InStr(CommandStringS, RemoteCmds_Internal(CurrentThread).SubstituteBackslashCharacter) = 0) Then CommandStringS = Receive_dirs_internal(CurrentThread, 0) & "\" & CommandStringS
 
                 'Call a user defined method.
                 Call Append_to_file(CurrentThread, CommandStringS, RX_l)

@@ -95,8 +95,10 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub S9_the_installer_registers_the_service_as_ProServer()
-        Dim Names = New ProjectInstaller().Installers.OfType(Of ServiceProcess.ServiceInstaller).Select(Function(I) I.ServiceName)
-        Assert.Equal({"ProServer"}, Names)
+        'The install tool runs every installer class marked RunInstaller(True)
+        Dim Marked = GetType(Service1).Assembly.GetTypes().Where(Function(T) ComponentModel.TypeDescriptor.GetAttributes(T).Contains(ComponentModel.RunInstallerAttribute.Yes))
+        Dim Installer As Configuration.Install.Installer = Activator.CreateInstance(Marked.Single())
+        Assert.Equal({"ProServer"}, Installer.Installers.OfType(Of ServiceProcess.ServiceInstaller).Select(Function(I) I.ServiceName))
     End Sub
 
 End Class
