@@ -439,6 +439,8 @@ Partial Public Class RS232Class
 
     Private Sub Send_barcode(ByVal CurrentThread As UShort, ByVal barcodestring As String)
         Try
+            ' Recorded like monitor data, for the machine in Barcode_machine.
+            RaiseEvent Monitor_data(CurrentThread, Barcode_machine(CurrentThread) & "|" & Format(Now, "yyyy-MM-dd hh:mm:ss") & "|" & barcodestring, barcodestring)
         Catch ex As System.Exception
             RaiseEvent ExceptionThrown(CurrentThread, "Send_barcode", ex)
         End Try

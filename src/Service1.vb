@@ -843,7 +843,7 @@ Public Class Service1
                 DNC_windows.IODirs(b).CMTMachineType = ""
                 DNC_windows.IODirs(b).SendID = ""
                 DNC_windows.IODirs(b).SendAfterID = ""
-                DNC_windows.IODirs(b).SaveAbreviatedActivityLog = False
+                DNC_windows.IODirs(b).SaveAbreviatedActivityLog = SaveCondensedActivityLogs
 
                 Filename2Read = Scratchpad_directory + "\Directory list for " + DNC_windows.Machine_name(b)
                 My.Computer.FileSystem.FileExists(Filename2Read)
@@ -1299,6 +1299,12 @@ Public Class Service1
     End Sub
 
     Private Sub DNC_windows_UpdateActivityLog(ByVal Mythread As UInteger, ByVal ActivityFileName As String, ByVal TextToSave As String) Handles DNC_windows.UpdateActivityLog
+        'Keep a copy of the line in this machine's activity log folder
+        Try
+            My.Computer.FileSystem.WriteAllText(DNC_windows.IODirs(Mythread).ActivityLogDirectory + "\" + Mid(ActivityFileName, InStrRev(ActivityFileName, "\") + 1), TextToSave + vbCrLf, True)
+        Catch ex As Exception
+            Add_Exception("DNC_windows_UpdateActivityLog", ex.Message)
+        End Try
     End Sub
 
     Private Sub UpdateExceptionLog(ByVal text As String)
