@@ -64,10 +64,10 @@ Public Class CommandTests
 
     <Fact>
     Public Sub D6_a_Haas_machine_is_polled_with_Q500_and_its_reply_is_recorded()
-        Assert.Contains("Q500", F.Cnc(4).Receive("Q500", 10))
-        F.Cnc(4).Send(Chr(2) & "STATUS, BUSY" & Chr(23) & vbCrLf)
+        Assert.Contains("Q500", F.Cnc(5).Receive("Q500", 10))
+        F.Cnc(5).Send(Chr(2) & "STATUS, BUSY" & Chr(23) & vbCrLf)
         Assert.True(FileHas("FactoryWizfile", "|RUNNING"))
-        Assert.True(FileHas("FactoryWizfile", "M4|"))
+        Assert.True(FileHas("FactoryWizfile", "M5|"))
     End Sub
 
     <Fact>

@@ -50,7 +50,7 @@ Public Class ReceiveTests
     Public Sub D4_the_old_program_is_kept_as_BAK_and_IDs_separate_the_received_programs()
         Dim Folder As String = ServiceFixture.Root & "/recv4/"
         Upload(4, "PUT:BOTH.NC", "PO1A", "G1")
-        Assert.True(ServiceFixture.WaitFor(Function() File.Exists(Folder & "1A")))
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.Text(Folder & "BOTH.NC").Contains("G1") And File.Exists(Folder & "1A")))
         Upload(4, "PUT:BOTH.NC", "PO1A", "G1", "PO2B", "G2")
         Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.Text(Folder & "2B").Contains("G2")))
         Assert.Equal("PO1A" & Environment.NewLine & "G1" & Environment.NewLine, ServiceFixture.Text(Folder & "BOTH.BAK"))

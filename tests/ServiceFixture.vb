@@ -1,5 +1,5 @@
 ''' <summary>
-''' Starts the service once, in this process, on a scratch folder with four machines. Each
+''' Starts the service once, in this process, on a scratch folder with five machines. Each
 ''' machine's port is one end of a socat pty pair; a Cnc on the other end plays the machine.
 ''' </summary>
 Public Class ServiceFixture
@@ -7,7 +7,7 @@ Public Class ServiceFixture
 
     Public Const Root As String = "/tmp/pcdnc-test"
     Public Const Pad As String = Root & "/PC-DNC_Pro"
-    Public ReadOnly Cnc(4) As Cnc
+    Public ReadOnly Cnc(5) As Cnc
     Private ReadOnly Links As New List(Of Process)
 
     Public Sub New()
@@ -15,7 +15,7 @@ Public Class ServiceFixture
         For Each Folder As String In {"PC-DNC_Pro", "send/child", "recv", "recv4", "aq", "logs"}
             Directory.CreateDirectory(Root & "/" & Folder)
         Next
-        File.WriteAllText(Pad & "/PC-DNC Plus IO device list", "M1" & vbCrLf & "M2" & vbCrLf & "M3" & vbCrLf & "M4" & vbCrLf)
+        File.WriteAllText(Pad & "/PC-DNC Plus IO device list", "M1" & vbCrLf & "M2" & vbCrLf & "M3" & vbCrLf & "M4" & vbCrLf & "M5" & vbCrLf)
         File.WriteAllText(Pad & "/FileNotFound.txt", "(NOT FOUND)" & vbCrLf)
         'M1: ASCII, CALL statements, skip rule, upper case, mask, REV renames, monitoring
         Machine(1, {"3=2/8", "6=%CRLF", "7=%CRLF", "16=1", "21=1", "27=(SKIP)", "34=1"},
@@ -25,12 +25,14 @@ Public Class ServiceFixture
         Machine(2, {"3=3/8", "5=0", "15=3", "19=1", "32=1"}, {"15=100"}, {"2=" & Root & "/send", "10=0"})
         'M3: Mazak CMT
         Machine(3, {"3=2/8", "47=1"}, {"15=100"}, {"1=" & Root & "/recv", "2=" & Root & "/send", "10=0", "21=.CMT"})
-        'M4: .BAK renames, separate files by IDs, Haas monitoring
-        Machine(4, {"3=2/8", "16=1", "29=1"}, {"0=PO", "4=PUT:", "15=100", "20=4"}, {"1=" & Root & "/recv4", "10=3"})
+        'M4: .BAK renames, separate files by IDs
+        Machine(4, {"3=2/8", "16=1", "29=1"}, {"0=PO", "4=PUT:", "15=100"}, {"1=" & Root & "/recv4", "10=3"})
+        'M5: Haas monitoring
+        Machine(5, {"3=2/8"}, {"15=100", "20=4"}, {"10=0"})
         Environment.SetEnvironmentVariable("ALLUSERSPROFILE", Root)
         Service = New TestService
         Service.Start()
-        For J As Integer = 1 To 4
+        For J As Integer = 1 To 5
             Cnc(J) = New Cnc(Root & "/cnc" & J)
             Assert.True(WaitFor(Function() StatusOf("M" & J) = "Idle", 30), "M" & J & " did not open its port")
         Next
