@@ -63,6 +63,19 @@ Public Class CommandTests
     End Sub
 
     <Fact>
+    Public Sub D6_operator_and_mode_reports_are_recorded_as_monitor_data()
+        For Each Report As String In {"MODE-AUTO", "IDLE-SETUP", "IDLE-LUNCH", "PAUSED-X", "RESUME-"}
+            F.Cnc(1).Send(Report & vbCrLf)
+        Next
+        F.Cnc(1).Send("OPERATOR-" & vbCrLf)
+        Thread.Sleep(500)
+        F.Cnc(1).Send("JOB 12" & vbCrLf)
+        For Each Recorded As String In {"|MODE-AUTO", "|IDLE-Setup", "|IDLE-LUNCH", "|PAUSED-Waiting for material", "|RESUME-", "|OPERATOR-JOB 12"}
+            Assert.True(FileHas("FactoryWizfile", Recorded), Recorded)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub D6_a_Haas_machine_is_polled_with_Q500_and_its_reply_is_recorded()
         Assert.Contains("Q500", F.Cnc(5).Receive("Q500", 10))
         F.Cnc(5).Send(Chr(2) & "STATUS, BUSY" & Chr(23) & vbCrLf)

@@ -50,12 +50,38 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub S3_a_client_that_stops_renewing_is_logged_off_while_a_renewing_one_stays()
+        Dim Renewal As String = ServiceFixture.Pad & "/Client token 5 renewal"
+        File.WriteAllText(ServiceFixture.Pad & "/Client token 4", "Client on: PC4" & vbCrLf)
+        File.WriteAllText(ServiceFixture.Pad & "/Client token 5", "Client on: PC5" & vbCrLf)
+        Assert.True(SecurityLogHas("Client from PC5 has logged on to server as client #5"))
+        Assert.True(ServiceFixture.WaitFor(Function()
+                                               If Not File.Exists(Renewal) Then File.WriteAllText(Renewal, "")
+                                               Return InStr(ServiceFixture.Text("Security log"), "Client #4 on PC4 logged off by server") <> 0
+                                           End Function, 75))
+        Assert.DoesNotContain("Client #5 on PC5 logged off", ServiceFixture.Text("Security log"))
+        Assert.True(File.Exists(ServiceFixture.Pad & "/Client 5 confirmation"))
+        Assert.False(File.Exists(ServiceFixture.Pad & "/Client token 4"))
+        File.Delete(ServiceFixture.Pad & "/Client token 5")
+    End Sub
+
+    <Fact>
     Public Sub S4_server_commands_close_and_open_a_machine_port()
         ServiceFixture.ServerCommand("close M2")
         Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M2") = "Serial port closed - Thread still running"))
         Assert.True(SecurityLogHas("'Close port  1' (M2) command from user: tester on testhost"))
         ServiceFixture.ServerCommand("open M2")
         Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M2") = "Idle"))
+    End Sub
+
+    <Fact>
+    Public Sub S4_reboot_tells_the_logged_on_clients_and_restarts_through_the_host()
+        File.WriteAllText(ServiceFixture.Pad & "/Client token 3", "Client on: PC9" & vbCrLf)
+        Assert.True(SecurityLogHas("Client from PC9 has logged on to server as client #3"))
+        ServiceFixture.ServerCommand("reboot all")
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.Text("Message for client 3").StartsWith("Your PC-DNC Plus Server is rebooting")))
+        Assert.True(SecurityLogHas("'Reboot Server' command from user: tester on testhost"))
+        File.Delete(ServiceFixture.Pad & "/Client token 3")
     End Sub
 
     <Fact>
