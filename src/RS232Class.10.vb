@@ -279,6 +279,20 @@ Skip_to_end:
 
                 End If
 
+                ' With the search within files set, the first file in this folder whose text holds
+                ' the requested name is taken.
+                If IODirs_Internal(CurrentThread).SearchWithinFilesForID = True Then
+                    Searchname2(CurrentThread) = fname
+                    update_activity(CurrentThread, 44)
+                    dirs = Directory.GetFiles(Path)
+                    For i = LBound(dirs) To UBound(dirs)
+                        If InStr(File.ReadAllText(dirs(i)), fname) <> 0 Then
+                            s3 = dirs(i)
+                            GoTo baddy
+                        End If
+                    Next
+                End If
+
             Else
                 s3 = Results
                 GoTo baddy

@@ -72,15 +72,15 @@ Partial Public Class RS232Class
             Chars2Read = SerialComm(currentthread).Available
         Loop
     End Sub
+    Private Sub Timer1B_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
+        Timer1B_tick()
+    End Sub
+
     ''' <summary>
     ''' TimerKickMe(i) holds the TimerCount value at which port i's safety timeout expires.
     ''' TimerCount is incremented before the compare, so it is at least 1 and an entry of 0 never
     ''' matches.
     ''' </summary>
-    Private Sub Timer1B_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
-        Timer1B_tick()
-    End Sub
-
     Private Sub Timer1B_tick()
         Dim i As UInt32
         Try

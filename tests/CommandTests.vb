@@ -46,8 +46,7 @@ Public Class CommandTests
     Public Sub D13_a_halt_and_reset_closes_and_reopens_the_port()
         ServiceFixture.ServerCommand("crash M2")
         Assert.True(FileHas("Security log", "'Halt/Reset port  1' (M2)"))
-        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M2") <> "Idle"))
-        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M2") = "Idle", 20))
+        Assert.True(ServiceFixture.Restarted("M2"))
         Assert.Contains("PC-DNC output window closed", ServiceFixture.Text("Activity file for M2"))
     End Sub
 

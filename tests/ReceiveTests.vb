@@ -7,10 +7,13 @@ Public Class ReceiveTests
         F = Fixture
     End Sub
 
-    'A command line, then, once the service listens, the program lines.
+    'A command line, then, once the service receives, the program lines.
     Private Sub Upload(ByVal N As Integer, ByVal Command As String, ParamArray Lines() As String)
+        Dim Receiving As Func(Of Boolean) = Function() ServiceFixture.StatusOf("M" & N).StartsWith("Receiving file: ")
+        Assert.True(ServiceFixture.WaitFor(Function() Not Receiving()))
         F.Cnc(N).Send(Command & vbCrLf)
-        Thread.Sleep(800)
+        Assert.True(ServiceFixture.WaitFor(Receiving))
+        Thread.Sleep(300)
         F.Cnc(N).Send(String.Join(vbCrLf, Lines) & vbCrLf)
     End Sub
 

@@ -58,15 +58,16 @@ Public Class SendTests
         F.Cnc(1).Drain()
         ServiceFixture.ServerCommand("sendnow M1")
         Assert.Contains("G01 Z5", F.Cnc(1).Receive("Z5" & vbCrLf & "%" & vbCrLf))
-        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M1") = "Idle", 20))
+        Assert.True(ServiceFixture.Restarted("M1"))
     End Sub
 
     <Fact>
-    Public Sub D1_an_Xoff_that_outlasts_the_safety_timeout_ends_the_send()
+    Public Sub D1_progress_is_shown_and_an_Xoff_that_outlasts_the_safety_timeout_ends_the_send()
         File.WriteAllLines(Send & "LONG.NC", Enumerable.Range(1, 300).Select(Function(N) "G01 X" & N).ToArray())
         ServiceFixture.SetQueue("M2", Send & "LONG.NC")
         F.Cnc(2).Drain()
         F.Cnc(2).Send(Chr(17))
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.Text("Status of M2").Contains("% completed")), "no progress shown")
         Dim Got As String = F.Cnc(2).Receive(Chr(&H67))
         F.Cnc(2).Send(Chr(19))
         Assert.True(ServiceFixture.WaitFor(Function() InStr(ServiceFixture.Text("Activity file for M2"), "LONG.NC transmitted") <> 0))
@@ -88,6 +89,14 @@ Public Class SendTests
         ServiceFixture.SetQueue("M1")
         F.Cnc(1).Send("GET:BRACKET OP10" & vbCrLf)
         Assert.True(HeadOfQueue("M1", "BRACKET OP10 REV B.NC"))
+    End Sub
+
+    <Fact>
+    Public Sub D2_the_search_within_files_finds_the_file_that_holds_the_requested_ID()
+        File.WriteAllLines(Send & "child/PART77.NC", {"%", "O7717 (PART 77)", "G00"})
+        ServiceFixture.SetQueue("M1")
+        F.Cnc(1).Send("GET:O7717" & vbCrLf)
+        Assert.True(HeadOfQueue("M1", "PART77.NC"))
     End Sub
 
     <Fact>

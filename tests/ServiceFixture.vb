@@ -17,10 +17,10 @@ Public Class ServiceFixture
         Next
         File.WriteAllText(Pad & "/PC-DNC Plus IO device list", "M1" & vbCrLf & "M2" & vbCrLf & "M3" & vbCrLf & "M4" & vbCrLf & "M5" & vbCrLf)
         File.WriteAllText(Pad & "/FileNotFound.txt", "(NOT FOUND)" & vbCrLf)
-        'M1: ASCII, CALL statements, skip rule, upper case, mask, REV renames, monitoring
+        'M1: ASCII, CALL statements, skip rule, upper case, mask, searches, REV renames, monitoring
         Machine(1, {"3=2/8", "6=%CRLF", "7=%CRLF", "16=1", "21=1", "27=(SKIP)", "34=1"},
                 {"0=PO", "2=GET:", "3=DIR:", "4=PUT:", "5=CYCLE START", "6=CYCLE END", "7=PROGRAM=", "15=2", "20=1", "36=1"},
-                {"1=" & Root & "/recv", "2=" & Root & "/send", "4=(CONFIRM)", "7=#", "9=1", "10=1", "16=" & Root & "/aq", "29=" & Root & "/logs"})
+                {"1=" & Root & "/recv", "2=" & Root & "/send", "4=(CONFIRM)", "7=#", "9=1", "10=1", "12=1", "16=" & Root & "/aq", "29=" & Root & "/logs"})
         'M2: EIA code, one character a millisecond, a three-second safety timeout that resets the send
         Machine(2, {"3=3/8", "5=0", "15=3", "19=1", "32=1"}, {"15=100"}, {"2=" & Root & "/send", "10=0"})
         'M3: Mazak CMT
@@ -69,7 +69,10 @@ Public Class ServiceFixture
 
     Public Shared Function Text(ByVal Name As String) As String
         Try
-            Return File.ReadAllText(IIf(Left(Name, 1) = "/", Name, Pad & "/" & Name))
+            'Shared for writing, so that reading never makes one of the service's writes fail
+            Using Reader As New StreamReader(New FileStream(IIf(Left(Name, 1) = "/", Name, Pad & "/" & Name), FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete))
+                Return Reader.ReadToEnd()
+            End Using
         Catch ex As IOException
             Return ""
         End Try
@@ -78,6 +81,11 @@ Public Class ServiceFixture
     'The thread status line of a machine's status file.
     Public Shared Function StatusOf(ByVal Name As String) As String
         Return Split(Replace(Text("Status of " & Name), vbCr, ""), vbLf)(0)
+    End Function
+
+    'A halt/reset clears the queue (status "Idle"), then reopens the port (status "Idle" again).
+    Public Shared Function Restarted(ByVal Name As String) As Boolean
+        Return WaitFor(Function() StatusOf(Name) = "Waiting to open serial port", 20) AndAlso WaitFor(Function() StatusOf(Name) = "Idle", 20)
     End Function
 
     Public Shared Sub ServerCommand(ByVal Command As String)
@@ -89,7 +97,10 @@ Public Class ServiceFixture
         Dim Expected As String = If(Files.Length = 0, "Idle", "Idle - ready to send: " & Files(0))
         'The service does not watch the file while it writes it itself, so a write may be missed.
         For Attempt As Integer = 1 To 3
-            File.WriteAllLines(Pad & "/Queue list for " & Name, Files)
+            Try
+                File.WriteAllLines(Pad & "/Queue list for " & Name, Files)
+            Catch ex As IOException 'the service has the file open
+            End Try
             If WaitFor(Function() StatusOf(Name) = Expected, 4) Then Exit Sub
         Next
         Assert.Equal(Expected, StatusOf(Name))
