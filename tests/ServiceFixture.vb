@@ -43,6 +43,7 @@ Public Class ServiceFixture
     'Writes one machine's three settings files; each item is "line=value".
     Private Sub Machine(ByVal N As Integer, ByVal Com() As String, ByVal Commands() As String, ByVal Dirs() As String)
         Dim Name As String = "M" & N
+        File.Delete("/dev/ttyS" & (50 + N)) 'a link left by an earlier run
         Links.Add(Process.Start("socat", "pty,link=/dev/ttyS" & (50 + N) & ",raw,echo=0 pty,link=" & Root & "/cnc" & N & ",raw,echo=0"))
         WriteSettings("PC-DNC Plus COM port settings for " & Name, {"0=COM" & (51 + N), "1=1", "2=2", "4=0", "5=3", "8=YES", "9=YES"}.Concat(Com).ToArray())
         WriteSettings("Command list for " & Name, {"14=YES"}.Concat(Commands).ToArray())

@@ -53,6 +53,7 @@ Public Class ServiceTests
     Public Sub S3_a_client_that_stops_renewing_is_logged_off_while_a_renewing_one_stays()
         Dim Renewal As String = ServiceFixture.Pad & "/Client token 5 renewal"
         File.WriteAllText(ServiceFixture.Pad & "/Client token 4", "Client on: PC4" & vbCrLf)
+        Assert.True(SecurityLogHas("Client from PC4 has logged on to server as client #4"))
         File.WriteAllText(ServiceFixture.Pad & "/Client token 5", "Client on: PC5" & vbCrLf)
         Assert.True(SecurityLogHas("Client from PC5 has logged on to server as client #5"))
         Assert.True(ServiceFixture.WaitFor(Function()
