@@ -4,7 +4,6 @@
 '"COMn" opens the device Linux names for it, /dev/ttyS(n-1). Line settings (baud, parity, data
 'and stop bits, flow control) are handed to the device with stty. Modem lines cannot be read from
 'such a device: Cts and Dsr always read as on, and EnableRts/EnableDtr are not applied.
-Imports System.Runtime.InteropServices
 
 Namespace Connections
 
