@@ -238,7 +238,7 @@ Partial Public Class RS232Class
                 End If
                 posit = tempfilename.LastIndexOf(vbLf)
                 If SerialConfigs_Internal(currentthread).IgnoreDataAfterLastEOB Then
-                    tempfilename = Mid(tempfilename, 1, posit)
+                    tempfilename = Mid(tempfilename, 1, posit + 1)
                 End If
                 '####   Masking characters code
                 For i As Int32 = 1 To Len(SerialConfigs_Internal(currentthread).Characters2MaskwhenReceiving)

@@ -156,7 +156,8 @@ Partial Public Class RS232Class
 
                     ' More than one receive mode may be set. They run in the order percent,
                     ' timeout, reset, and all flags are cleared afterwards, so each request is
-                    ' handled once.
+                    ' handled once. A reset left over from an earlier request does not end them.
+                    Thread_command(Number).ResetFile = False
                     If Thread_command(Number).ReceiveUntilPercent Then
                         Receive_file_until_percent(Number, Thread_command(Number).FileToManuallyReceive)
                     End If

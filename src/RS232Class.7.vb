@@ -167,7 +167,7 @@ Partial Public Class RS232Class
 
                     Call update_activity(CurrentThread, 77) '77 = "Waiting for redirect."
 
-                    For LineLength = 1 To 128
+                    For LineLength = 0 To 128
                         If UCase(Machine_name_Internal(LineLength)) = UCase(Redirect_command(CurrentThread)) Then Redirect_thread(CurrentThread) = LineLength
                     Next LineLength
                 Else
@@ -245,7 +245,7 @@ Partial Public Class RS232Class
                 If Barcode_tool(CurrentThread) = "DONE" Then
                     Call update_activity(CurrentThread, 67)
                 Else
-                    Call update_activity(CurrentThread, 6) 'Handle requests for barcode data.
+                    Call update_activity(CurrentThread, 66) 'Handle requests for barcode data.
                 End If
 
                 MonitorReturnLine_S = ""
@@ -549,7 +549,7 @@ Partial Public Class RS232Class
             If Len(RemoteCmds_Internal(CurrentThread).ProgramID1) = 0 And Len(RemoteCmds_Internal(CurrentThread).ProgramID2) = 0 And Len(RemoteCmds_Internal(CurrentThread).FileReceiveRequest) = 0 Then
                 LineLength = 1
                 CommandStringS = "00001"
-                Do While File.Exists(Receive_dirs_internal(CurrentThread, 0) & "\" & CommandStringS)
+                Do While File.Exists(Receive_dirs_internal(CurrentThread, 0) & "\" & Add_Prefix_Suffix_extensionRX(CurrentThread, CommandStringS))
                     LineLength = LineLength + 1
                     CommandStringS = Str(LineLength)
                     'Strip out the spaces.

@@ -1710,6 +1710,7 @@ Public Class Service1
                                 HostName = Mid(ClientTokens(J), Commaposition + 1, Len(ClientTokens(J)))
                                 Write_Security_log("Client #" + Trim(Str(Val(ClientTokens(J)))) + " on " + HostName + " logged off")
                             End If
+                            ClientTokens(J) = ""
                         End If
                     End If
                 Next
@@ -2298,22 +2299,23 @@ Public Class Service1
                         'The renewal file does not exist
                         If Map(J) = True Then
                             'The client has logged off
-                            'Erase the logon file
-                            Fname2 = Scratchpad_directory + "\Client token " + Trim(Str(Val(ClientTokens(J))))
-                            If System.IO.File.Exists(Fname2) Then
-                                System.IO.File.Delete(Fname2)
-                            End If
                             'Erase the confirm file
                             Fname2 = Scratchpad_directory + "\Client " + Trim(Str(Val(ClientTokens(J)))) + " confirmation"
                             If System.IO.File.Exists(Fname2) Then
                                 System.IO.File.Delete(Fname2)
                             End If
 
-                            'Write server logoff comment to record
+                            'Write server logoff comment to record (the logon data is still there: erasing the
+                            'logon file below makes FileSystemWatcher5_Deleted erase it)
                             K = InStr(ClientTokens(J), "|")
                             If K <> 0 Then
                                 S = Mid(ClientTokens(J), K + 1, Len(ClientTokens(J)))
                                 Write_Security_log("Client #" + Trim(Str(Val(ClientTokens(J)))) + " on " + S + " logged off by server")
+                            End If
+                            'Erase the logon file
+                            Fname2 = Scratchpad_directory + "\Client token " + Trim(Str(Val(ClientTokens(J))))
+                            If System.IO.File.Exists(Fname2) Then
+                                System.IO.File.Delete(Fname2)
                             End If
                             ClientTokens(J) = "" : Map(J) = False
                         Else

@@ -17,6 +17,7 @@ Public Class CommandTests
         Assert.True(FileHas("Activity file for M1", "Tool wear report received for tool#0005: 12.5 minutes"))
         F.Cnc(1).Send("-BCM-MILL7-T001" & vbCrLf)
         Assert.True(FileHas("Monitor file for MILL7", "-BCM-MILL7-T001"))
+        Assert.True(FileHas("Activity file for M1", "Barcode received from placard for machine MILL7 Tool position#T001"))
         F.Cnc(1).Send("-BCT-TAG9" & vbCrLf)
         Assert.True(FileHas("Monitor file for MILL7", "-BCT-TAG9"))
         Assert.True(FileHas("FactoryWizfile", "|-BCT-TAG9"))
@@ -93,6 +94,13 @@ Public Class CommandTests
         F.Cnc(1).Send("REDIR-CANCEL" & vbCrLf)
         Thread.Sleep(500)
         F.Cnc(1).Send("STATUS-" & vbCrLf)
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M1").EndsWith("Version and status of thread  0")))
+        'The first machine of the list can be named too, also after a cancel
+        ServiceFixture.SetQueue("M1")
+        For Each Line As String In {"REDIR-CANCEL", "REDIR-M1", "STATUS-", "REDIR-CANCEL"}
+            F.Cnc(4).Send(Line & vbCrLf)
+            Thread.Sleep(500)
+        Next
         Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M1").EndsWith("Version and status of thread  0")))
     End Sub
 

@@ -46,7 +46,9 @@ Public Class ReceiveTests
     <Fact>
     Public Sub D4_a_machine_with_no_ID_and_no_receive_command_stores_numbered_files()
         Upload(3, "G00 X3", "M30")
-        Assert.True(Saved(Recv & "00001", "G00 X3" & Environment.NewLine & "M30" & Environment.NewLine))
+        Assert.True(Saved(Recv & "00001.NCP", "G00 X3" & Environment.NewLine & "M30" & Environment.NewLine))
+        Upload(3, "G00 X4")
+        Assert.True(Saved(Recv & "00002.NCP", "G00 X4" & Environment.NewLine))
     End Sub
 
     <Fact>
@@ -79,6 +81,13 @@ Public Class ReceiveTests
         Assert.False(File.Exists(Recv & "MAN3.NC"))
         ServiceFixture.ServerCommand("reset M1")
         Assert.True(Saved(Recv & "MAN3.NC", "G4" & vbCrLf))
+        'After a reset, "/R" applies the receive rules
+        Dim Rules As String = Recv & "MAN4.NC"
+        Thread.Sleep(1500)
+        ServiceFixture.ServerCommand("receiveuntilpercent M1|" & Rules & "/R")
+        Thread.Sleep(1500)
+        F.Cnc(1).Send("HEADER" & vbCrLf & "G1 X1" & vbCrLf & "G2 X2" & vbCrLf & "TAIL%")
+        Assert.True(Saved(Rules, "G1 X1" & vbCrLf & "G2 X2" & vbCrLf))
     End Sub
 
     <Fact>

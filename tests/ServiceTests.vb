@@ -40,13 +40,24 @@ Public Class ServiceTests
         Assert.StartsWith("Idle", ServiceFixture.StatusOf("M1"))
     End Sub
 
+    Private Shared Sub LogOn(ByVal N As Integer)
+        File.WriteAllText(ServiceFixture.Pad & "/Client token " & N, "Client on: PC" & N & vbCrLf)
+        Assert.True(SecurityLogHas("Client from PC" & N & " has logged on to server as client #" & N))
+    End Sub
+
     <Fact>
     Public Sub S3_a_client_token_logs_the_client_on_and_its_deletion_logs_it_off()
-        File.WriteAllText(ServiceFixture.Pad & "/Client token 2", "Client on: PC7" & vbCrLf)
-        Assert.True(ServiceFixture.WaitFor(Function() File.Exists(ServiceFixture.Pad & "/Client 2 confirmation")))
-        Assert.True(SecurityLogHas("Client from PC7 has logged on to server as client #2"))
+        'Four clients take every place; the place a logoff frees takes a new client
+        For Each N As Integer In {2, 6, 7, 8}
+            LogOn(N)
+        Next
+        Assert.True(File.Exists(ServiceFixture.Pad & "/Client 2 confirmation"))
         File.Delete(ServiceFixture.Pad & "/Client token 2")
-        Assert.True(SecurityLogHas("Client #2 on PC7 logged off"))
+        Assert.True(SecurityLogHas("Client #2 on PC2 logged off"))
+        LogOn(10)
+        For Each N As Integer In {6, 7, 8, 10}
+            File.Delete(ServiceFixture.Pad & "/Client token " & N)
+        Next
     End Sub
 
     <Fact>
