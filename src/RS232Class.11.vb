@@ -43,6 +43,7 @@ Partial Public Class RS232Class
         Try
             TempWriter(currentthread) = New StreamWriter(Fname, True)
             TempWriter(currentthread).WriteLine()
+            If Append_Timestamp(currentthread) Then AppendText = Format(Now, "yyyy-MM-dd HH:mm:ss") & "|" & AppendText
             TempWriter(currentthread).WriteLine(AppendText)
             TempWriter(currentthread).Close()
         Catch ex As Exception

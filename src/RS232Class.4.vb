@@ -303,7 +303,10 @@ Partial Public Class RS232Class
             TempWriter(Currentthread).Close()
             update_activity(Currentthread, 84) ' CMT file saved at line
             CMT_FileData(Currentthread) = ""
-            If RemoteCmds_Internal(Currentthread).CMTReply Then Add_2_Top_Of_Queue(Currentthread, CMT_Fname)
+            If RemoteCmds_Internal(Currentthread).CMTReply Then
+                Add_2_Top_Of_Queue(Currentthread, CMT_Fname)
+                FileName(Currentthread) = CMT_Fname
+            End If
         Catch ex As Exception
             RaiseEvent ExceptionThrown(Currentthread, "Save_CMT_file", ex)
         End Try

@@ -1355,14 +1355,14 @@ Public Class Service1
                 FirstLine = Mid(FirstLine, 1, NextChar - 1)
             End If
 
-            'Look for "|" and "/R"
+            'Look for "|" and a closing "/R"
             NextChar = InStr(Message, "|")
             If NextChar <> 0 Then
                 CommandString = Mid(Message, NextChar + 1, Len(Message))
                 Message = Mid(Message, 1, NextChar - 1)
 
-                NextChar2 = InStr(CommandString, "/R")
-                If NextChar2 <> 0 Then
+                NextChar2 = InStrRev(CommandString, "/R")
+                If NextChar2 <> 0 And NextChar2 = Len(CommandString) - 1 Then
                     CommandString = Mid(CommandString, 1, NextChar2 - 1)
                     FileReceived = True
                 End If

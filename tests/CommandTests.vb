@@ -116,6 +116,15 @@ Public Class CommandTests
         F.Cnc(1).Send("AFTER" & vbCrLf)
         Assert.True(FileHas("Activity file for M1", "<AFTER>"))
         Assert.Equal(Environment.NewLine & "FIRST" & Environment.NewLine, ServiceFixture.Text(Appended))
+        'APPEND-T- puts the time on each line
+        Dim Stamped As String = ServiceFixture.Root & "/recv/STAMPED.TXT"
+        F.Cnc(1).Send("APPEND-T-STAMPED.TXT" & vbCrLf)
+        Thread.Sleep(500)
+        F.Cnc(1).Send("SPINDLE WARM" & vbCrLf)
+        Thread.Sleep(500)
+        F.Cnc(1).Send("APPEND-T-CANCEL" & vbCrLf)
+        Assert.True(FileHas(Stamped, "SPINDLE WARM"))
+        Assert.Matches("^\r?\n\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\|SPINDLE WARM\r?\n$", ServiceFixture.Text(Stamped))
     End Sub
 
     <Fact>

@@ -33,6 +33,14 @@ Public Class MazakTests
         Assert.Equal("p00" & EOT, Message("p1" & STX & "2000" & ETX & "4D"))
         Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.Text(Saved) <> ""))
         Assert.Equal("p2  (PC-DNC Plus CMT file)" & vbCrLf & "3111AB_1A" & vbCrLf & "300000FF_2B" & vbCrLf & "1000DATA|;MORE_3C" & vbCrLf & "2000_4D" & vbCrLf, ServiceFixture.Text(Saved))
+        'With auto queue on, the next download sends the upload back
+        Assert.Equal("p00" & EOT, Message("p8"))
+        For Each Block As String In {"3111AB_1A", "300000FF_2B", "1000DATA" & vbCrLf & "MORE_3C", "2000_4D"}
+            Assert.StartsWith("p00" & STX & Block & ETX, Message("p4"))
+        Next
+        Message("p4") 'the line end after the last block
+        F.Cnc(3).Send("p4" & EOT) 'the end of the file closes it
+        F.Cnc(3).Drain()
     End Sub
 
     <Fact>

@@ -81,8 +81,9 @@ Public Class ReceiveTests
         Assert.False(File.Exists(Recv & "MAN3.NC"))
         ServiceFixture.ServerCommand("reset M1")
         Assert.True(Saved(Recv & "MAN3.NC", "G4" & vbCrLf))
-        'After a reset, "/R" applies the receive rules
-        Dim Rules As String = Recv & "MAN4.NC"
+        'After a reset, "/R" applies the receive rules to a file in a folder whose name starts with R
+        Dim Rules As String = ServiceFixture.Root & "/Rules/MAN4.NC"
+        Directory.CreateDirectory(ServiceFixture.Root & "/Rules")
         Thread.Sleep(1500)
         ServiceFixture.ServerCommand("receiveuntilpercent M1|" & Rules & "/R")
         Thread.Sleep(1500)
