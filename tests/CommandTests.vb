@@ -77,7 +77,9 @@ Public Class CommandTests
 
     <Fact>
     Public Sub D6_a_Haas_machine_is_polled_with_Q500_and_its_reply_is_recorded()
-        Assert.Contains("Q500", F.Cnc(5).Receive("Q500", 10))
+        'Like a machine, reply only after a fresh poll has arrived whole: polls left unread are dropped
+        F.Cnc(5).Drain()
+        Assert.Contains("Q500" & vbCrLf, F.Cnc(5).Receive("Q500" & vbCrLf, 10))
         F.Cnc(5).Send(Chr(2) & "STATUS, BUSY" & Chr(23) & vbCrLf)
         Assert.True(FileHas("FactoryWizfile", "|RUNNING"))
         Assert.True(FileHas("FactoryWizfile", "M5|"))
