@@ -19,7 +19,7 @@ Public Class ServiceTests
         File.WriteAllLines(Pad & "/PC-DNC Plus COM port settings for HOST1", {"COM99", "1", "2", "2/8", "0", "3"})
         File.WriteAllText(Pad & "/Command list for HOST1", "")
         File.WriteAllText(Pad & "/Directory list for HOST1", "")
-        Dim Info As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Data & "/lock -d:" & Data & " " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PCDNCPro.exe")) With {.UseShellExecute = False}
+        Dim Info As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Data & "/lock -d:" & Data & " " & GetType(Service1).Assembly.Location) With {.UseShellExecute = False}
         Info.EnvironmentVariables("ALLUSERSPROFILE") = Data
         Dim Host As Process = Process.Start(Info)
         Try
