@@ -30,8 +30,8 @@ Public Class Service1
     Dim MaxNumberofMonitorPorts As Integer = 128
     Dim MessageForClients As String = ""
     Public Number_of_Machines As Integer = 0
-    Dim TempReader As IO.StreamReader  'Used when reading from a file
-    Dim TempWriter As IO.StreamWriter  'Used when writing to a file
+    <ThreadStatic()> Shared TempReader As IO.StreamReader  'Used when reading from a file, one per thread
+    <ThreadStatic()> Shared TempWriter As IO.StreamWriter  'Used when writing to a file, one per thread
     Dim TempBinReader As IO.BinaryReader  'Used when reading data from cable box
     Dim TempBinWriter As IO.BinaryWriter 'Used when sending data to cable box
     Dim Terminal_RX_data As String = ""
@@ -377,7 +377,7 @@ Public Class Service1
                 DNC_windows.SerialConfigs(b).Separate_files_by_IDs = False
 
                 Filename2Read = Scratchpad_directory + "\PC-DNC Plus COM port settings for " + DNC_windows.Machine_name(b)
-                My.Computer.FileSystem.FileExists(Filename2Read)
+                If Not My.Computer.FileSystem.FileExists(Filename2Read) Then Continue For
                 TempReader = New IO.StreamReader(Filename2Read)
                 j = 0
                 While TempReader.EndOfStream = False
@@ -455,7 +455,7 @@ Public Class Service1
                 End Select
 
                 'Get the EOB string
-                Selection = CInt(buffer(5))
+                Selection = IIf(IsNumeric(buffer(5)), Val(buffer(5)), -1)
                 Select Case Selection
                     Case 0 : DNC_windows.SerialConfigs(CInt(b)).EOBstring = "LF"
                     Case 1 : DNC_windows.SerialConfigs(CInt(b)).EOBstring = "CR"
@@ -690,6 +690,9 @@ Public Class Service1
                 DNC_windows.RemoteCmds(b).ClearQueueWhenFileIsRequested = False
                 DNC_windows.RemoteCmds(b).MonitorThisPort = False
                 DNC_windows.RemoteCmds(b).MonitorWithHaasProtocol = False
+                DNC_windows.RemoteCmds(b).MonitorWithRemoteCommands = False
+                DNC_windows.RemoteCmds(b).MonitorInDripFeed = False
+                DNC_windows.RemoteCmds(b).MonitorwithPin8 = False
                 DNC_windows.RemoteCmds(b).MonitorStartCommand = ""
                 DNC_windows.RemoteCmds(b).MonitorFinishCommand = ""
                 DNC_windows.RemoteCmds(b).MonitorProgIDCommand = ""
@@ -699,7 +702,7 @@ Public Class Service1
                 DNC_windows.IODirs(b).ActivityLogMaxSizeKB = 10
 
                 Filename2Read = Scratchpad_directory + "\Command list for " + DNC_windows.Machine_name(b)
-                My.Computer.FileSystem.FileExists(Filename2Read)
+                If Not My.Computer.FileSystem.FileExists(Filename2Read) Then Continue For
                 TempReader = New IO.StreamReader(Filename2Read)
                 Temp1 = 0
                 While TempReader.EndOfStream = False
@@ -846,7 +849,7 @@ Public Class Service1
                 DNC_windows.IODirs(b).SaveAbreviatedActivityLog = SaveCondensedActivityLogs
 
                 Filename2Read = Scratchpad_directory + "\Directory list for " + DNC_windows.Machine_name(b)
-                My.Computer.FileSystem.FileExists(Filename2Read)
+                If Not My.Computer.FileSystem.FileExists(Filename2Read) Then Continue For
                 TempReader = New IO.StreamReader(Filename2Read)
                 templong = 0
                 While TempReader.EndOfStream = False
@@ -1535,14 +1538,16 @@ Public Class Service1
             'Pad to 60 characters
             S = SecurityText + "  at: "
             If Len(S) < 60 Then
-                S = S + Space(65 - Len(S)) + S2
+                S = S + Space(60 - Len(S)) + S2
             Else
                 S = S + "  " + S2
             End If
             Dim Fname As String = Scratchpad_directory + "\Security log"
-            TempWriter = New IO.StreamWriter(Fname, True) 'Open the file
-            TempWriter.WriteLine(S + "  " + S2)
-            TempWriter.Close()
+            SyncLock Me 'one handler at a time opens the log
+                TempWriter = New IO.StreamWriter(Fname, True) 'Open the file
+                TempWriter.WriteLine(S)
+                TempWriter.Close()
+            End SyncLock
         Catch ex As Exception
             Add_Exception("Write_Security_log", ex.Message)
         End Try
@@ -1568,6 +1573,7 @@ Public Class Service1
                     Machine_number = J : Exit For
                 End If
             Next
+            If J = Number_of_Machines Then Exit Sub
 
             If System.IO.File.Exists(S) = False Then Exit Sub
 
@@ -2084,7 +2090,7 @@ Public Class Service1
 
         'No need to check for existing user, just delete and create.
         'This code is added to support legacy PC-DNC code.
-        Shell("net user DNCUSER /delete", AppWinStyle.MinimizedFocus, False)
+        Shell("net user DNCUSER /delete", AppWinStyle.MinimizedFocus, True)
         Shell("net user DNCUSER " + WinUser + " /ADD", AppWinStyle.MinimizedFocus, False)
 
         Return WinUser
@@ -2100,7 +2106,7 @@ Public Class Service1
     End Sub
 
     Private Sub ClientShareDelete()
-        Shell("net share PC-DNC_Pro /delete /Y", AppWinStyle.MinimizedFocus, False)
+        Shell("net share PC-DNC_Pro /delete /Y", AppWinStyle.MinimizedFocus, True)
     End Sub
 
     Private Sub Add_Exception(ByVal CurrentFunction As String, ByVal ExceptionText As String)
@@ -2288,6 +2294,7 @@ Public Class Service1
                     If System.IO.File.Exists(Fname2) Then
                         'Delete the renewal file
                         System.IO.File.Delete(Fname2)
+                        Map(J) = False
                         'Write the confirm file
                         Fname2 = Scratchpad_directory + "\Client " + Trim(Str(Val(ClientTokens(J)))) + " confirmation"
                         If System.IO.File.Exists(Fname2) = False Then

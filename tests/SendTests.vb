@@ -22,6 +22,15 @@ Public Class SendTests
     End Sub
 
     <Fact>
+    Public Sub D1_a_custom_EOB_string_ends_each_line()
+        File.WriteAllLines(Send & "EOB.NC", {"G1", "G2"})
+        ServiceFixture.SetQueue("M6", Send & "EOB.NC")
+        F.Cnc(6).Drain()
+        F.Cnc(6).Send(Chr(17))
+        Assert.Equal("G1" & vbCr & vbCrLf & "G2" & vbCr & vbCrLf, F.Cnc(6).Receive("G2" & vbCr & vbCrLf))
+    End Sub
+
+    <Fact>
     Public Sub D1_an_EIA_machine_gets_each_character_in_EIA_code()
         File.WriteAllLines(Send & "EIA.NC", {"G1 X2"})
         ServiceFixture.SetQueue("M2", Send & "EIA.NC")

@@ -7,15 +7,16 @@ Public Class ServiceFixture
 
     Public Const Root As String = "/tmp/pcdnc-test"
     Public Const Pad As String = Root & "/PC-DNC_Pro"
-    Public ReadOnly Cnc(5) As Cnc
+    Public ReadOnly Cnc(6) As Cnc
     Private ReadOnly Links As New List(Of Process)
 
     Public Sub New()
         If Directory.Exists(Root) Then Directory.Delete(Root, True)
-        For Each Folder As String In {"PC-DNC_Pro", "send/child", "recv", "recv4", "aq", "logs"}
+        For Each Folder As String In {"PC-DNC_Pro", "send/child", "recv", "recv4", "recv6", "aq", "logs"}
             Directory.CreateDirectory(Root & "/" & Folder)
         Next
-        File.WriteAllText(Pad & "/PC-DNC Plus IO device list", "M1" & vbCrLf & "M2" & vbCrLf & "M3" & vbCrLf & "M4" & vbCrLf & "M5" & vbCrLf)
+        'GHOST has no settings files: the machines after it are read all the same
+        File.WriteAllText(Pad & "/PC-DNC Plus IO device list", "M1" & vbCrLf & "M2" & vbCrLf & "M3" & vbCrLf & "M4" & vbCrLf & "GHOST" & vbCrLf & "M5" & vbCrLf & "M6" & vbCrLf)
         File.WriteAllText(Pad & "/FileNotFound.txt", "(NOT FOUND)" & vbCrLf)
         'M1: ASCII, CALL statements, skip rule, upper case, mask, searches, REV renames, monitoring
         Machine(1, {"3=2/8", "6=%CRLF", "7=%CRLF", "16=1", "21=1", "27=(SKIP)", "34=1"},
@@ -29,10 +30,12 @@ Public Class ServiceFixture
         Machine(4, {"3=2/8", "16=1", "29=1"}, {"0=PO", "4=PUT:", "15=100"}, {"1=" & Root & "/recv4", "10=3"})
         'M5: Haas monitoring
         Machine(5, {"3=2/8"}, {"15=100", "20=4"}, {"10=0"})
+        'M6: a custom EOB
+        Machine(6, {"3=2/8", "5=CRCRLF"}, {"4=PUT:", "15=100"}, {"1=" & Root & "/recv6", "2=" & Root & "/send", "10=0"})
         Environment.SetEnvironmentVariable("ALLUSERSPROFILE", Root)
         Service = New TestService
         Service.Start()
-        For J As Integer = 1 To 5
+        For J As Integer = 1 To 6
             Cnc(J) = New Cnc(Root & "/cnc" & J)
             Assert.True(WaitFor(Function() StatusOf("M" & J) = "Idle", 30), "M" & J & " did not open its port")
         Next

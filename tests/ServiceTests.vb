@@ -55,8 +55,12 @@ Public Class ServiceTests
         File.Delete(ServiceFixture.Pad & "/Client token 2")
         Assert.True(SecurityLogHas("Client #2 on PC2 logged off"))
         LogOn(10)
+        'All four at once: each logoff reaches the Security log
         For Each N As Integer In {6, 7, 8, 10}
             File.Delete(ServiceFixture.Pad & "/Client token " & N)
+        Next
+        For Each N As Integer In {6, 7, 8, 10}
+            Assert.True(SecurityLogHas("Client #" & N & " on PC" & N & " logged off"), "client " & N)
         Next
     End Sub
 
