@@ -147,7 +147,7 @@ Partial Public Class RS232Class
                 Case 47 'auto renaming old file with .BAK extension
                     Text = "Auto renaming old file with .BAK extension"
                 Case 48 'sending wiedemann checksum characters
-                    Text = "Wiedemann checksum (Hex value:" & Str(Wiedemann_checksum(CurrentThread)) & ") sent"
+                    Text = "Wiedemann checksum (Hex value:" & Hex(Wiedemann_checksum(CurrentThread)) & ") sent"
                 Case 49 ' checksum was not correct
                     Text = "Wiedemann returns NAK character - checksum not correct"
                 Case 50 ' sending xon to retransmit file

@@ -41,8 +41,8 @@ Partial Public Class RS232Class
         MyThreadStatus(CurrentThread) = Status_Captions_internal(3) & Fname
         Write_status_files(CurrentThread, MyThreadStatus(CurrentThread))
 
-        ' CTS and DSR are sampled before sending. The Moxa wait below ends only when a line that
-        ' was high here goes low.
+        ' CTS and DSR are sampled before sending. The Moxa wait below ends when a line that was
+        ' high here goes low, at once when neither was high, or on a halt/reset.
         Blocked_on_CTS = SerialComm(CurrentThread).Cts
         Blocked_on_DSR = SerialComm(CurrentThread).Dsr
         ' The handshake options stay in force for the whole transfer and are replaced by the
@@ -243,7 +243,7 @@ Partial Public Class RS232Class
                 Thread.Sleep(1000)
                 MyThreadStatus(CurrentThread) = Status_Captions_internal(6)
                 Write_status_files(CurrentThread, MyThreadStatus(CurrentThread))
-                Do Until (Blocked_on_CTS = True And SerialComm(CurrentThread).Cts = False) Or (Blocked_on_DSR = True And SerialComm(CurrentThread).Dsr = False)
+                Do Until (Blocked_on_CTS = True And SerialComm(CurrentThread).Cts = False) Or (Blocked_on_DSR = True And SerialComm(CurrentThread).Dsr = False) Or Not (Blocked_on_CTS Or Blocked_on_DSR) Or Thread_command(CurrentThread).HaltResetThread
                     Thread.Sleep(500)
                 Loop
             End If
@@ -272,6 +272,9 @@ Partial Public Class RS232Class
             MyMachineStatus(CurrentThread) = ""
             Write_status_files(CurrentThread, MyThreadStatus(CurrentThread))
         Catch ex As Exception
+            If TempReader(CurrentThread) IsNot Nothing Then TempReader(CurrentThread).Close()
+            If TempReader2(CurrentThread) IsNot Nothing Then TempReader2(CurrentThread).Close()
+            If TempReader3(CurrentThread) IsNot Nothing Then TempReader3(CurrentThread).Close()
             RaiseEvent ExceptionThrown(CurrentThread, "Send_file", ex)
         End Try
 
@@ -421,7 +424,7 @@ Partial Public Class RS232Class
             End If
             If Save_command_line(Currentthread) Then
                 'remove any control codes at the beginning of the command line
-                Do While Microsoft.VisualBasic.Asc(Microsoft.VisualBasic.Left(Command_line(Currentthread), 1)) < 32
+                Do While Len(Command_line(Currentthread)) > 0 AndAlso Microsoft.VisualBasic.Asc(Microsoft.VisualBasic.Left(Command_line(Currentthread), 1)) < 32
                     Command_line(Currentthread) = Microsoft.VisualBasic.Mid(Command_line(Currentthread), 2, Microsoft.VisualBasic.Len(Command_line(Currentthread)))
                 Loop
                 TempWriter(Currentthread).WriteLine(Mask_On_RX(Currentthread, Command_line(Currentthread)))
@@ -556,7 +559,7 @@ Partial Public Class RS232Class
             End If
             If Save_command_line(Currentthread) Then
                 'remove cntrl codes at the beginning of the command line
-                Do While Asc(Microsoft.VisualBasic.Left(Command_line(Currentthread), 1)) < 32
+                Do While Len(Command_line(Currentthread)) > 0 AndAlso Asc(Microsoft.VisualBasic.Left(Command_line(Currentthread), 1)) < 32
                     Command_line(Currentthread) = Microsoft.VisualBasic.Mid(Command_line(Currentthread), 2, Microsoft.VisualBasic.Len(Command_line(Currentthread)))
                 Loop
                 value &= Command_line(Currentthread) & Chr(ReceiveEOB(Currentthread))

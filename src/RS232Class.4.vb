@@ -59,6 +59,7 @@ Partial Public Class RS232Class
             Number_of_extracted_files(currentthread) += 1
             TempReader3(currentthread).Close()
         Catch ex As Exception
+            If TempReader3(currentthread) IsNot Nothing Then TempReader3(currentthread).Close()
             RaiseEvent ExceptionThrown(currentthread, "Separate_files", ex)
         End Try
     End Sub
@@ -123,6 +124,8 @@ Partial Public Class RS232Class
                                     percent_found = True
                                     Exit For
                                 End If
+                            Case Else
+                                EOB_found = False
                         End Select
                     Next
                 End If
@@ -189,6 +192,8 @@ Partial Public Class RS232Class
             Save_string_as_file = False
             tempstr = Mid(RX_ln, 1, 1024)
             Select Case True
+                Case InStr(tempstr, vbCrLf) <> 0 And InStr(tempstr, vbCrLf) < InStr(tempstr, vbLf)
+                    posit = 6
                 Case Not (InStr(tempstr, vbLf & vbCr & vbCr) = 0)
                     posit = 1
                 Case Not (InStr(tempstr, vbLf & vbCr) = 0)
@@ -222,6 +227,8 @@ Partial Public Class RS232Class
                             tempfilename = tempfilename + Code_convert_EIA_RX(currentthread, tempstr) + vbCrLf
                             posit = InStr(RX_ln, Chr(128))
                         End While
+                    Else
+                        tempfilename = RX_ln
                     End If
                 Case 6
                     tempfilename = RX_ln
@@ -253,6 +260,7 @@ Partial Public Class RS232Class
             Save_string_as_file = True
         Catch ex As Exception
             Save_string_as_file = False
+            RaiseEvent ExceptionThrown(currentthread, "Save_string_as_file", ex)
         End Try
     End Function
 

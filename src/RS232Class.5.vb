@@ -22,14 +22,12 @@ Partial Public Class RS232Class
         Dim Parse_result As Integer
         Dim Oneletter As String
         Dim MT_command As String
-        Dim DNC_Pro_GET_Request As String
         Dim CMT_File_Number_String As String
         Dim CMT_File_Id_String As String
         Dim CMT_File_Block_Name_String As String
         Dim Single_CMT_Block_Name As String = ""
         Dim Single_CMT_File_Id As String = ""
         Dim CMT_File_Data_String As String
-        Dim CMT_File_Name As String
         Dim CMT_File_Number As String
         Dim parse_count As Integer
         Dim start_location As Integer = 0
@@ -46,9 +44,7 @@ Partial Public Class RS232Class
         parse_count = 0
         Parse_result = 0
         CMT_File_Id_String = ""
-        DNC_Pro_GET_Request = ""
         CMT_File_Number_String = ""
-        CMT_File_Name = ""
 
         Try
             If Len(input_string) > 0 Then
@@ -209,9 +205,9 @@ Partial Public Class RS232Class
                             'if send_CMT appears to return an error and does not succeed in opening the file, then NACK the 
                             Bytes_sent(currentthread) = 0
                             update_activity(currentthread, 86)  '86-Sending CMT file through RS232 in response to machine request
+                            If Not File.Exists(FileName(currentthread)) Then CMT_send_mode(currentthread) = False
 
-                            ' NAK is sent only if CMT_send_mode was cleared again after being set
-                            ' True above.
+                            ' NAK is sent when the file to send does not exist.
                             If CMT_send_mode(currentthread) = False Then
                                 Serial_send(currentthread, "p01" & Chr(4))  'NACK
                                 update_activity(currentthread, 91)  '91-PC-DNC sends NAK to machine meaning the Send_CMT_file() failed to open the file
@@ -228,6 +224,8 @@ Partial Public Class RS232Class
                         ' lets the 3000 or 1100 block derive a new name.
                         CMT_FileData(currentthread) = ""
                         CMT_FileName(currentthread) = ""
+                        DNC_Pro_GET_Request(currentthread) = ""
+                        CMT_File_Name(currentthread) = ""
                         CMT_receive_mode(currentthread) = True
                         CMT_send_mode(currentthread) = False
 
@@ -345,7 +343,7 @@ Partial Public Class RS232Class
                                     Loop
 
 
-                                    DNC_Pro_GET_Request = CMT_File_Number_String
+                                    DNC_Pro_GET_Request(currentthread) = CMT_File_Number_String
                                     CMT_FileName(currentthread) = IODirs_Internal(currentthread).CMTFileNamePrefix & CMT_File_Number_String & IODirs_Internal(currentthread).CMTFileNameSuffix
                                 End If
 
@@ -365,7 +363,7 @@ Partial Public Class RS232Class
                                 RX_text(currentthread) &= Single_CMT_Block_Name & "_" & Single_CMT_File_Id & vbCrLf
                                 input_string = ""
                                 Serial_send(currentthread, "p00" & Chr(4))
-                                CMT_File_Name = ""
+                                CMT_File_Name(currentthread) = ""
                                 Select Case CMT_type(currentthread)
                                     Case "T+", "T32", "M32"
                                         block_number_start_pos = 23
@@ -375,7 +373,7 @@ Partial Public Class RS232Class
                                                 ' Each two hex characters become one character of
                                                 ' the name, and "00" pairs are skipped. 23 through
                                                 ' 55 is 17 pairs.
-                                                CMT_File_Name &= Chr(Val("&H" & Mid(Single_CMT_Block_Name, block_number_start_pos, 2)))
+                                                CMT_File_Name(currentthread) &= Chr(Val("&H" & Mid(Single_CMT_Block_Name, block_number_start_pos, 2)))
                                             End If
                                             block_number_start_pos += 2
                                         Loop Until block_number_start_pos > 55
@@ -384,7 +382,7 @@ Partial Public Class RS232Class
                                         block_number_start_pos = 63
                                         Do
                                             If Mid(Single_CMT_Block_Name, block_number_start_pos, 2) <> "00" Then
-                                                CMT_File_Name &= Chr(Val("&H" & Mid(Single_CMT_Block_Name, block_number_start_pos, 2)))
+                                                CMT_File_Name(currentthread) &= Chr(Val("&H" & Mid(Single_CMT_Block_Name, block_number_start_pos, 2)))
                                             End If
                                             block_number_start_pos += 2
 
@@ -398,7 +396,7 @@ Partial Public Class RS232Class
                                         Do Until Right(Single_CMT_File_Id, 1) <> "0"
                                             Single_CMT_File_Id = Left(Single_CMT_File_Id, Len(Single_CMT_File_Id) - 1)
                                         Loop
-                                        CMT_File_Name = Single_CMT_File_Id
+                                        CMT_File_Name(currentthread) = Single_CMT_File_Id
                                 End Select
 
 
@@ -430,7 +428,7 @@ Partial Public Class RS232Class
                                         CMT_File_Number_String = "0" & CMT_File_Number_String
                                     Loop
 
-                                    DNC_Pro_GET_Request = CMT_File_Number_String
+                                    DNC_Pro_GET_Request(currentthread) = CMT_File_Number_String
 
                                     CMT_FileName(currentthread) = IODirs_Internal(currentthread).CMTFileNamePrefix & CMT_File_Number_String & IODirs_Internal(currentthread).CMTFileNameSuffix
                                 End If
@@ -455,8 +453,8 @@ Partial Public Class RS232Class
                                 ' collected data is saved under CMT_FileName.
                                 CMT_send_mode(currentthread) = False
                                 CMT_receive_mode(currentthread) = False
-                                If (CMT_type(currentthread) = "T2" Or CMT_type(currentthread) = "T+" Or CMT_type(currentthread) = "T32" Or CMT_type(currentthread) = "M32" Or CMT_type(currentthread) = "Fusion") AndAlso DNC_Pro_GET_Request = RemoteCmds_Internal(currentthread).CommandStringToIgnore AndAlso CMT_File_Name <> "" Then
-                                    input_string = "GET-" & CMT_File_Name
+                                If (CMT_type(currentthread) = "T2" Or CMT_type(currentthread) = "T+" Or CMT_type(currentthread) = "T32" Or CMT_type(currentthread) = "M32" Or CMT_type(currentthread) = "Fusion") AndAlso DNC_Pro_GET_Request(currentthread) <> "" AndAlso DNC_Pro_GET_Request(currentthread) = RemoteCmds_Internal(currentthread).CommandStringToIgnore AndAlso CMT_File_Name(currentthread) <> "" Then
+                                    input_string = "GET-" & CMT_File_Name(currentthread)
                                     CMT_FileData(currentthread) = ""
                                     RX_text(currentthread) = ""
                                     CMT_RemoteRequest(currentthread) = input_string

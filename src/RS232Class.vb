@@ -90,6 +90,8 @@ Partial Public Class RS232Class
     Private CMT_FileData(128) As String
     Private CMT_LineBuffer(128) As String
     Private CMT_RemoteRequest(128) As String
+    Private DNC_Pro_GET_Request(128) As String 'the program number of the upload, kept until its 2000 block
+    Private CMT_File_Name(128) As String 'the program name of the upload, kept until its 2000 block
     Private Ev_description(128) As String
     Private Prefix2(128) As String
     Private Suffix2(128) As String
@@ -336,9 +338,8 @@ Partial Public Class RS232Class
         Try
 
             ' If the port was never opened for this machine (inhibited, missing, or Open failed
-            ' before assignment), SerialComm is Nothing and IsOpen throws a
-            ' NullReferenceException, which is caught and reported through ExceptionThrown.
-            If SerialComm(currentthread).IsOpen Then
+            ' before assignment), SerialComm is Nothing and there is nothing to close.
+            If SerialComm(currentthread) IsNot Nothing AndAlso SerialComm(currentthread).IsOpen Then
                 SerialComm(currentthread).Close()
                 update_activity(currentthread, 16)
             End If

@@ -41,10 +41,21 @@ Public Class MazakTests
         Message("p4") 'the line end after the last block
         F.Cnc(3).Send("p4" & EOT) 'the end of the file closes it
         F.Cnc(3).Drain()
+        'An upload of program 9999 requests the file its 1100 block names
+        File.WriteAllLines(ServiceFixture.Root & "/send/REQ1.NC", {"G00"})
+        For Each Text As String In {"p9", "p2", "p1" & STX & "3111AB" & ETX & "1A", "p1" & STX & "1100" & StrDup(10, "0") & "270F0000" & "524551312E4E43" & StrDup(20, "0") & ETX & "5E", "p1" & STX & "2000" & ETX & "4D"}
+            Assert.Equal("p00" & EOT, Message(Text))
+        Next
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M3").EndsWith("REQ1.NC")))
     End Sub
 
     <Fact>
     Public Sub D11_a_download_sends_the_queued_file_block_by_block()
+        'A file that is not there is refused
+        ServiceFixture.SetQueue("M3", ServiceFixture.Root & "/send/GONE.CMT")
+        F.Cnc(3).Drain()
+        F.Cnc(3).Send("p8" & EOT)
+        Assert.Equal("p00" & EOT & "p01" & EOT, F.Cnc(3).Receive("p01" & EOT, 5))
         Dim Queued As String = ServiceFixture.Root & "/send/DOWN.CMT"
         File.WriteAllLines(Queued, {"p2  (header)", "1000AAAA_01", "2000_02"})
         ServiceFixture.SetQueue("M3", Queued)

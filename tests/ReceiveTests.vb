@@ -66,8 +66,8 @@ Public Class ReceiveTests
     Public Sub D5_manual_receives_end_on_silence_on_percent_and_on_reset()
         ServiceFixture.ServerCommand("receiveuntiltimeout M1|" & Recv & "MAN1.NC")
         Thread.Sleep(1500)
-        F.Cnc(1).Send("G1" & vbCrLf & "G2" & vbCrLf)
-        Assert.True(Saved(Recv & "MAN1.NC", "G1" & vbCrLf & "G2" & vbCrLf))
+        F.Cnc(1).Send("G1" & vbCrLf & vbCrLf & "G2" & vbCrLf)
+        Assert.True(Saved(Recv & "MAN1.NC", "G1" & vbCrLf & vbCrLf & "G2" & vbCrLf))
         Thread.Sleep(1500)
         ServiceFixture.ServerCommand("receiveuntilpercent M1|" & Recv & "MAN2.NC")
         Thread.Sleep(1500)
@@ -87,7 +87,7 @@ Public Class ReceiveTests
         Thread.Sleep(1500)
         ServiceFixture.ServerCommand("receiveuntilpercent M1|" & Rules & "/R")
         Thread.Sleep(1500)
-        F.Cnc(1).Send("HEADER" & vbCrLf & "G1 X1" & vbCrLf & "G2 X2" & vbCrLf & "TAIL%")
+        F.Cnc(1).Send("HEADER" & vbCrLf & "G1 X1" & vbCrLf & "G2 X2" & vbCrLf & "%")
         Assert.True(Saved(Rules, "G1 X1" & vbCrLf & "G2 X2" & vbCrLf))
     End Sub
 

@@ -22,12 +22,16 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub D1_a_custom_EOB_string_ends_each_line()
+    Public Sub D1_a_custom_EOB_string_ends_each_line_and_a_halt_ends_the_Moxa_wait()
         File.WriteAllLines(Send & "EOB.NC", {"G1", "G2"})
         ServiceFixture.SetQueue("M6", Send & "EOB.NC")
         F.Cnc(6).Drain()
         F.Cnc(6).Send(Chr(17))
         Assert.Equal("G1" & vbCr & vbCrLf & "G2" & vbCr & vbCrLf, F.Cnc(6).Receive("G2" & vbCr & vbCrLf))
+        'CTS and DSR stay on here, so only a halt/reset ends the wait for them to turn off
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M6") = "Waiting for CTS or DSR signal to turn off"))
+        ServiceFixture.ServerCommand("crash M6")
+        Assert.True(ServiceFixture.Restarted("M6"))
     End Sub
 
     <Fact>

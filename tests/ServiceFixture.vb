@@ -24,14 +24,14 @@ Public Class ServiceFixture
                 {"1=" & Root & "/recv", "2=" & Root & "/send", "4=(CONFIRM)", "7=#", "9=1", "10=1", "12=1", "16=" & Root & "/aq", "29=" & Root & "/logs"})
         'M2: EIA code, one character a millisecond, a three-second safety timeout that resets the send
         Machine(2, {"3=3/8", "5=0", "15=3", "19=1", "32=1"}, {"15=100"}, {"2=" & Root & "/send", "10=0"})
-        'M3: Mazak CMT, auto-queued uploads, a receive extension
-        Machine(3, {"3=2/8", "47=1"}, {"15=100", "31=1"}, {"1=" & Root & "/recv", "2=" & Root & "/send", "5=.NCP", "10=0", "21=.CMT"})
+        'M3: Mazak CMT, auto-queued uploads, a receive extension, program 9999 requests a file
+        Machine(3, {"3=2/8", "47=1"}, {"11=9999", "15=100", "31=1"}, {"1=" & Root & "/recv", "2=" & Root & "/send", "5=.NCP", "10=0", "21=.CMT"})
         'M4: .BAK renames, separate files by IDs
         Machine(4, {"3=2/8", "16=1", "29=1"}, {"0=PO", "4=PUT:", "15=100"}, {"1=" & Root & "/recv4", "10=3"})
         'M5: Haas monitoring
         Machine(5, {"3=2/8"}, {"15=100", "20=4"}, {"10=0"})
-        'M6: a custom EOB
-        Machine(6, {"3=2/8", "5=CRCRLF"}, {"4=PUT:", "15=100"}, {"1=" & Root & "/recv6", "2=" & Root & "/send", "10=0"})
+        'M6: a custom EOB, the Moxa handshake
+        Machine(6, {"3=2/8", "5=CRCRLF", "72=1"}, {"4=PUT:", "15=100"}, {"1=" & Root & "/recv6", "2=" & Root & "/send", "10=0"})
         Environment.SetEnvironmentVariable("ALLUSERSPROFILE", Root)
         Service = New TestService
         Service.Start()
