@@ -17,22 +17,21 @@ Partial Public Class RS232Class
     ''' </summary>
     Private Sub Send_Terminal_RX_data(ByVal currentthread As UInt16, ByVal SendText As String)
         Dim file_name As String = ""
-        ' Static keeps the held text between calls; it is one variable for the instance, not one
-        ' per port.
-        Static PreviousData As String = ""
+        ' Static keeps the held text between calls, one entry per port.
+        Static PreviousData(128) As String
         Dim NewData As String
         Try
             file_name = Me.Scratchpad_directory & "\Terminal RX data for " & Me.Machine_name(currentthread)
             TempWriter(currentthread) = New StreamWriter(file_name, True)
-            NewData = PreviousData & SendText
+            NewData = PreviousData(currentthread) & SendText
             TempWriter(currentthread).Write(NewData)
             TempWriter(currentthread).Close()
             ' Cleared only after Close has succeeded; a failure on any step above keeps the text
             ' for the next call.
-            PreviousData = ""
+            PreviousData(currentthread) = ""
         Catch ex As Exception
             'see if file has been deleted due to miss-click
-            PreviousData = PreviousData & SendText
+            PreviousData(currentthread) = PreviousData(currentthread) & SendText
         End Try
     End Sub
     ''' <summary>

@@ -396,6 +396,7 @@ Partial Public Class RS232Class
                                             received_string = ""
                                             RX_data(Number) = ""
                                             char_code = 0
+                                            Exit For
                                         Else
                                             Advance_queue(Number)
                                         End If
@@ -408,6 +409,7 @@ Partial Public Class RS232Class
                                         received_string = ""
                                         RX_data(Number) = ""
                                         char_code = 0
+                                        Exit For
                                     End If
                                 Case 10, 13 'line feed, carriage return 
                                     ' In EIA send mode, CR and LF match this case but do nothing.

@@ -167,9 +167,12 @@ Partial Public Class RS232Class
 
                     Call update_activity(CurrentThread, 77) '77 = "Waiting for redirect."
 
+                    Redirect_thread(CurrentThread) = CurrentThread
                     For LineLength = 0 To 128
                         If UCase(Machine_name_Internal(LineLength)) = UCase(Redirect_command(CurrentThread)) Then Redirect_thread(CurrentThread) = LineLength
                     Next LineLength
+                    'No such machine: the commands stay with this one
+                    If Redirect_thread(CurrentThread) = CurrentThread Then Redirect_command(CurrentThread) = ""
                 Else
                     Call update_activity(CurrentThread, 80) 'thread's redirection canceled.
                 End If
@@ -331,7 +334,7 @@ Partial Public Class RS232Class
             LineLength = InStr(RX_l, "IDLE-MATERIAL")
             If LineLength Then
                 Operator_status(CurrentThread) = "Waiting for material"
-                MonitorReturnLine_S = "MONITOR  -Waiting for material"
+                MonitorReturnLine_S = "MONITOR  -IDLE-Waiting for material"
                 Return MonitorReturnLine_S
             End If
 
@@ -344,15 +347,15 @@ Partial Public Class RS232Class
 
             LineLength = InStr(RX_l, "PAUSED-")
             If LineLength Then
-                Operator_status(CurrentThread) = Mid(RX_l, LineLength + 6, Len(RX_l))
-                MonitorReturnLine_S = "MONITOR  -PAUSED-Waiting for material"
+                Operator_status(CurrentThread) = Mid(RX_l, LineLength + 7, Len(RX_l))
+                MonitorReturnLine_S = "MONITOR  -PAUSED-" & Operator_status(CurrentThread)
                 If RemoteCmds_Internal(CurrentThread).MonitorWithHaasProtocol = True Then Haas_paused(CurrentThread) = True
                 Return MonitorReturnLine_S
             End If
 
             LineLength = InStr(RX_l, "RESUME-")
             If LineLength Then
-                Operator_status(CurrentThread) = Mid(RX_l, 8, Len(RX_l))
+                Operator_status(CurrentThread) = Mid(RX_l, LineLength + 7, Len(RX_l))
                 MonitorReturnLine_S = "MONITOR  -RESUME-"
                 If RemoteCmds_Internal(CurrentThread).MonitorWithHaasProtocol = True Then Haas_paused(CurrentThread) = False
                 Return MonitorReturnLine_S

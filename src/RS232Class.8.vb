@@ -328,8 +328,8 @@ Partial Public Class RS232Class
                 i_as_UInteger = Len(BeginningOrEndOfCycle)
                 If (i_as_UInteger <> 0) Then
                     BeginningOrEndOfCycle = BeginningOrEndOfCycle & Space(36 - i_as_UInteger)
-                    ' hh gives 12-hour hours, here and in the event payload below.
-                    BeginningOrEndOfCycle = BeginningOrEndOfCycle & Format(Now, "MM-dd-yyyy  hh:mm:ss")
+                    ' HH gives 24-hour hours, here and in the event payload below.
+                    BeginningOrEndOfCycle = BeginningOrEndOfCycle & Format(Now, "MM-dd-yyyy  HH:mm:ss")
                 End If
                 ' The test ignores case, so "program-1234" yields "Program ID: 1234" and replaces
                 ' any cycle caption.
@@ -337,9 +337,9 @@ Partial Public Class RS232Class
                     BeginningOrEndOfCycle = "Program ID: " & Mid(d, 9, Len(d))
                 End If
 
-                ' The payload is "source|yyyy-MM-dd hh:mm:ss|data"; a "|" inside the source or
+                ' The payload is "source|yyyy-MM-dd HH:mm:ss|data"; a "|" inside the source or
                 ' data would add extra fields.
-                RaiseEvent Monitor_data(CurrentThread, (DataSource & "|" & Format(Now, "yyyy-MM-dd hh:mm:ss") & "|" & d), BeginningOrEndOfCycle)
+                RaiseEvent Monitor_data(CurrentThread, (DataSource & "|" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "|" & d), BeginningOrEndOfCycle)
                 ' Set before the status files are written.
                 MyMachineStatus(CurrentThread) = d
                 Write_status_files(CurrentThread, MyThreadStatus(CurrentThread))

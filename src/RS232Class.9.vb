@@ -174,9 +174,11 @@ Partial Public Class RS232Class
                         k = InStr(short_filename, "\")        'search for the next "\"
                     End While
                     'remove .TXT extension
-                    k = InStr(short_filename, ".")       'searches for the first "."
+                    k = InStrRev(short_filename, ".")       'searches for the last "."
                     If Not (k = 0) Then
                         Fname_only = Left(short_filename, k - 1)  'chops off the .txt extension
+                    Else
+                        Fname_only = short_filename
                     End If
 
                     'increment file name each time
@@ -184,7 +186,7 @@ Partial Public Class RS232Class
                     Do          'start at the highest and work down.  The lower file names will be overwritten over time
                         Fname = Fname2 + " (REV." + Str(X) + ")" + extension2
                         If My.Computer.FileSystem.FileExists(Fname) Then
-                            My.Computer.FileSystem.RenameFile(Fname, Fname_only + " (REV." + Str(X + 1) + ")" + extension2)  'add 1; rev. 1 file dissapears first then rev 2 is renamed to rev 1
+                            My.Computer.FileSystem.MoveFile(Fname, Fname2 + " (REV." + Str(X + 1) + ")" + extension2, True)  'add 1; the highest rev. replaces the one above it
                         End If
                         X = X - 1
                     Loop Until X < 1
@@ -205,7 +207,7 @@ Partial Public Class RS232Class
                         k = InStr(short_filename, "\")        'search for the next "\"
                     End While
                     'remove .TXT extension
-                    k = InStr(short_filename, ".")       'searches for the first "."
+                    k = InStrRev(short_filename, ".")       'searches for the last "."
                     If Not (k = 0) Then       'give base file - minus extension - .bak extension
                         Fname_only = Left(short_filename, k - 1) 'chops off the .txt extension
                     Else
@@ -257,7 +259,7 @@ Partial Public Class RS232Class
                 End If
             End If
             If Not (IODirs_Internal(CurrentThread).FileNameSuffix = "") Then
-                X = InStr(Fname, ".")
+                X = InStr(Fname.LastIndexOf("\") + 2, Fname, ".")
                 If X Then
                     Fname = Left(Fname, X - 1) + IODirs_Internal(CurrentThread).FileNameSuffix + Right(Fname, Len(Fname) - X + 1)
                 Else
@@ -299,7 +301,7 @@ Partial Public Class RS232Class
                 End If
             End If
             If Not (IODirs_Internal(currentthread).FileNameSuffix = "") Then
-                IX = InStr(Fname, ".")
+                IX = InStr(Fname.LastIndexOf("\") + 2, Fname, ".")
                 If IX Then
                     Fname = Left(Fname, IX - 1) + IODirs_Internal(currentthread).FileNameSuffix + Right(Fname, Len(Fname) - IX + 1)
                 Else
@@ -336,7 +338,7 @@ Partial Public Class RS232Class
             'get rid of spurious "dir:" data -- convert first character if a commmand is used
             'if there is no resonable substitution (i.e. it's the same as the CRT character, don't bother removing it.
             If Not (RemoteCmds_Internal(CurrentThread).SubstituteColonCharacter = "") AndAlso
-                Not (RemoteCmds_Internal(CurrentThread).SubstituteBackslashCharacter = ":") Then
+                Not (RemoteCmds_Internal(CurrentThread).SubstituteColonCharacter = ":") Then
                 If InStr(f, RemoteCmds_Internal(CurrentThread).SubstituteColonCharacter) = 2 Then
                     Mid(f, 2, 1) = ":"
                 End If

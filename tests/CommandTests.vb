@@ -53,8 +53,11 @@ Public Class CommandTests
 
     <Fact>
     Public Sub D6_monitor_commands_write_the_FactoryWiz_and_monitor_files()
+        Dim Hour As String = Format(Now, "yyyy-MM-dd HH")
         F.Cnc(1).Send("CYCLE START" & vbCrLf)
         Assert.True(FileHas("Monitor file for M1", "Beginning of cycle :"))
+        'The time is on the 24-hour clock
+        Assert.True(FileHas("FactoryWizfile", "M1|" & Hour) Or FileHas("FactoryWizfile", "M1|" & Format(Now, "yyyy-MM-dd HH")))
         F.Cnc(1).Send("PROGRAM=O77" & vbCrLf)
         Assert.True(FileHas("Monitor file for M1", "Program ID: O77"))
         F.Cnc(1).Send("CYCLE END" & vbCrLf)
@@ -70,7 +73,7 @@ Public Class CommandTests
         F.Cnc(1).Send("OPERATOR-" & vbCrLf)
         Thread.Sleep(500)
         F.Cnc(1).Send("JOB 12" & vbCrLf)
-        For Each Recorded As String In {"|MODE-AUTO", "|IDLE-Setup", "|IDLE-LUNCH", "|PAUSED-Waiting for material", "|RESUME-", "|OPERATOR-JOB 12"}
+        For Each Recorded As String In {"|MODE-AUTO", "|IDLE-Setup", "|IDLE-LUNCH", "|PAUSED-X", "|RESUME-", "|OPERATOR-JOB 12"}
             Assert.True(FileHas("FactoryWizfile", Recorded), Recorded)
         Next
     End Sub
@@ -104,6 +107,13 @@ Public Class CommandTests
             Thread.Sleep(500)
         Next
         Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M1").EndsWith("Version and status of thread  0")))
+        'A machine that is not in the list: the commands stay with this one
+        ServiceFixture.SetQueue("M4")
+        For Each Line As String In {"REDIR-NOSUCH", "STATUS-", "REDIR-CANCEL"}
+            F.Cnc(4).Send(Line & vbCrLf)
+            Thread.Sleep(500)
+        Next
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M4").EndsWith("Version and status of thread  3")))
     End Sub
 
     <Fact>

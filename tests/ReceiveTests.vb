@@ -60,6 +60,32 @@ Public Class ReceiveTests
         Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.Text(Folder & "2B").Contains("G2")))
         Assert.Equal("PO1A" & Environment.NewLine & "G1" & Environment.NewLine, ServiceFixture.Text(Folder & "BOTH.BAK"))
         Assert.Contains("PO1A" & vbCrLf & "G1", ServiceFixture.Text(Folder & "1A"))
+        'A name with two dots keeps both parts in its backup
+        Upload(4, "PUT:A.B.NC", "PO3C", "G3")
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.Text(Folder & "A.B.NC").Contains("G3")))
+        Upload(4, "PUT:A.B.NC", "PO3C", "G4")
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.Text(Folder & "A.B.BAK").Contains("G3")))
+    End Sub
+
+    <Fact>
+    Public Sub D4_auto_rename_moves_each_older_program_up_one_REV_number()
+        Dim Folder As String = ServiceFixture.Root & "/recv6/"
+        For Each Name As String In {"Q.V2.NC", "NOEXT"}
+            Upload(6, "PUT:" & Name, "G1")
+            Assert.True(Saved(Folder & Name, "G1" & Environment.NewLine))
+            Upload(6, "PUT:" & Name, "G2")
+            Assert.True(Saved(Folder & Name, "G2" & Environment.NewLine))
+        Next
+        Assert.Equal("G1" & Environment.NewLine, ServiceFixture.Text(Folder & "Q.V2 (REV. 1).NC"))
+        Assert.Equal("G1" & Environment.NewLine, ServiceFixture.Text(Folder & "NOEXT (REV. 1)"))
+        'The highest revision replaces the one above it
+        File.WriteAllText(Folder & "R.NC", "OLD")
+        File.WriteAllText(Folder & "R (REV. 128).NC", "128")
+        File.WriteAllText(Folder & "R (REV. 129).NC", "129")
+        Upload(6, "PUT:R.NC", "NEW")
+        Assert.True(Saved(Folder & "R.NC", "NEW" & Environment.NewLine))
+        Assert.Equal("OLD", ServiceFixture.Text(Folder & "R (REV. 1).NC"))
+        Assert.Equal("128", ServiceFixture.Text(Folder & "R (REV. 129).NC"))
     End Sub
 
     <Fact>

@@ -16,9 +16,12 @@ Public Class SendTests
         File.WriteAllLines(Send & "D1.NC", {"o100 (first)", "G01 X1 (SKIP)", "g02 y2#"})
         ServiceFixture.SetQueue("M1", Send & "D1.NC", Send & "NEXT.NC")
         F.Cnc(1).Drain()
-        F.Cnc(1).Send(Chr(17))
+        F.Cnc(1).Send(Chr(17) & "X") 'what follows DC1 in the same read is dropped
         Assert.Equal("%" & vbCrLf & "O100 (FIRST)" & vbCrLf & "G02 Y2" & vbCrLf & "%" & vbCrLf, F.Cnc(1).Receive("Y2" & vbCrLf & "%" & vbCrLf))
         Assert.True(HeadOfQueue("M1", "NEXT.NC"))
+        F.Cnc(1).Send("STATUS-" & vbCrLf) 'the machine's thread goes on
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M1").EndsWith("Version and status of thread  0")))
+        ServiceFixture.SetQueue("M1")
     End Sub
 
     <Fact>
@@ -26,6 +29,8 @@ Public Class SendTests
         File.WriteAllLines(Send & "EOB.NC", {"G1", "G2"})
         ServiceFixture.SetQueue("M6", Send & "EOB.NC")
         F.Cnc(6).Drain()
+        F.Cnc(6).Send(Chr(18) & "X") 'RS491: DC2 is answered with DC1
+        Assert.Equal(Chr(17), F.Cnc(6).Receive(Chr(17)))
         F.Cnc(6).Send(Chr(17))
         Assert.Equal("G1" & vbCr & vbCrLf & "G2" & vbCr & vbCrLf, F.Cnc(6).Receive("G2" & vbCr & vbCrLf))
         'CTS and DSR stay on here, so only a halt/reset ends the wait for them to turn off

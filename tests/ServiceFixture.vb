@@ -30,8 +30,8 @@ Public Class ServiceFixture
         Machine(4, {"3=2/8", "16=1", "29=1"}, {"0=PO", "4=PUT:", "15=100"}, {"1=" & Root & "/recv4", "10=3"})
         'M5: Haas monitoring
         Machine(5, {"3=2/8"}, {"15=100", "20=4"}, {"10=0"})
-        'M6: a custom EOB, the Moxa handshake
-        Machine(6, {"3=2/8", "5=CRCRLF", "72=1"}, {"4=PUT:", "15=100"}, {"1=" & Root & "/recv6", "2=" & Root & "/send", "10=0"})
+        'M6: a custom EOB, RS491, the Moxa handshake, renames that move older programs up one REV number
+        Machine(6, {"3=2/8", "5=CRCRLF", "50=1", "72=1"}, {"4=PUT:", "15=100"}, {"1=" & Root & "/recv6", "2=" & Root & "/send", "10=2"})
         Environment.SetEnvironmentVariable("ALLUSERSPROFILE", Root)
         Service = New TestService
         Service.Start()
