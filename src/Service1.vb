@@ -1559,7 +1559,6 @@ Public Class Service1
         Dim Temp3 As String = ""
         Dim StringField(256) As String
         Dim J, Machine_number As Integer
-        Dim TempReader As IO.StreamReader
         J = 0 : Machine_number = 0
         Try
 
