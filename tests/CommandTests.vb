@@ -57,7 +57,7 @@ Public Class CommandTests
         F.Cnc(1).Send("CYCLE START" & vbCrLf)
         Assert.True(FileHas("Monitor file for M1", "Beginning of cycle :"))
         'The time is on the 24-hour clock
-        Assert.True(FileHas("FactoryWizfile", "M1|" & Hour) Or FileHas("FactoryWizfile", "M1|" & Format(Now, "yyyy-MM-dd HH")))
+        Assert.True(FileHas("FactoryWizfile", "M1|" & Hour) OrElse FileHas("FactoryWizfile", "M1|" & Format(Now, "yyyy-MM-dd HH")))
         F.Cnc(1).Send("PROGRAM=O77" & vbCrLf)
         Assert.True(FileHas("Monitor file for M1", "Program ID: O77"))
         F.Cnc(1).Send("CYCLE END" & vbCrLf)
