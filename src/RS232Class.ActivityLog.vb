@@ -1,7 +1,5 @@
 Imports System.IO.Ports
 Imports System.Threading
-Imports PCDNC_Pro.ProServer
-Imports CommStudio.Comm
 
 Partial Public Class RS232Class
     'END EVENTS DEFINITIONS
@@ -396,7 +394,7 @@ Partial Public Class RS232Class
         'OUT         None
         'LOCAL       none
 
-        Dim activity_length As UInt32 = 0, Point As UInt32 = 0, temp_length As UInt32 = 0, _
+        Dim Point As UInt32 = 0, _
         length As UInt32 = 0, temp_string2 As String = "", Maxlength As UInt32 = 0, file_info As IO.FileInfo
 
         Try

@@ -4,9 +4,8 @@ Imports System.IO
 Partial Public Class RS232Class
 
     Private Sub Separate_files(ByVal currentthread As UShort, ByVal Fname As String)
-        Dim new_filename As String = "", temp_str As String = "", temp_filename As String = "", rembuf As String = "", posit As Integer, i As Integer, programid1 As String = "", programid2 As String = "", truncatechars As String = "", tmp As String = ""
+        Dim new_filename As String = "", temp_str As String = "", temp_filename As String = "", rembuf As String = "", posit As Integer, i As Integer, programid1 As String = "", truncatechars As String = ""
         programid1 = RemoteCmds_Internal(currentthread).ProgramID1
-        programid2 = RemoteCmds_Internal(currentthread).ProgramID2
         truncatechars = IODirs_Internal(currentthread).TruncateCharacters
         Number_of_extracted_files(currentthread) = 0
         Try
@@ -104,7 +103,7 @@ Partial Public Class RS232Class
 
     Private Sub Receive_file_until_percent(ByVal currentthread As Short, ByVal Fname As String)
         Dim DataLen As Integer, temp_str As String = "", temp_char As String, i As UInt32 = 0, EOB_found As Boolean
-        Dim percent_found As Boolean = False, EOB_started As Boolean = False, receivebuffer As String = ""
+        Dim percent_found As Boolean = False, receivebuffer As String = ""
         Try
             While DataLen = 0 And Not Thread_command(currentthread).ResetFile And Not Thread_command(currentthread).HaltResetThread
                 Threading.Thread.Sleep(200)
@@ -151,7 +150,7 @@ Partial Public Class RS232Class
     End Sub
 
     Private Sub Receive_file_until_reset(ByVal currentthread As Short, ByVal Fname As String)
-        Dim DataLen As Integer, temp_str As String = "", temp_char As String = "", i As UInt32 = 0, receivebuffer As String = ""
+        Dim DataLen As Integer, temp_str As String = "", i As UInt32 = 0, receivebuffer As String = ""
         Try
             While DataLen = 0 And Not Thread_command(currentthread).ResetFile And Not Thread_command(currentthread).HaltResetThread
                 Threading.Thread.Sleep(200)
@@ -321,7 +320,7 @@ Partial Public Class RS232Class
     End Sub
 
     Public Sub Send_CMT_file(ByVal currentthread As UShort, ByVal CMT_Fname As String)
-        Dim Tempchar As String = "", retstr As String = "", last_bytes_sent As Long = 0, posit As Long = 0
+        Dim Tempchar As String = "", retstr As String = "", posit As Long = 0
         Try
             If CMTFileIsOpen(currentthread) = False Then
                 TempReader(currentthread) = New StreamReader(CMT_Fname, False) ' open temp file

@@ -18,32 +18,18 @@ Partial Public Class RS232Class
     ''' currentthread here.
     ''' </summary>
     Private Sub Mazatrol(ByVal currentthread As UInt16, ByVal input_string As String)
-        Dim commandstring As String
         Dim Parse_result As Integer
         Dim Oneletter As String
-        Dim MT_command As String
         Dim CMT_File_Number_String As String
-        Dim CMT_File_Id_String As String
-        Dim CMT_File_Block_Name_String As String
         Dim Single_CMT_Block_Name As String = ""
         Dim Single_CMT_File_Id As String = ""
-        Dim CMT_File_Data_String As String
-        Dim CMT_File_Number As String
-        Dim parse_count As Integer
-        Dim start_location As Integer = 0
         Dim first_special_character_start_location As Integer = 0
         Dim first_special_character_end_location As Integer = 0
         Dim slash_location As Integer = 0
-        Dim check_location As Integer = 0
         Dim block_number_start_pos As Integer = 0
-        Dim File_Id_Length As Integer = 0
 
-        commandstring = ""
         Oneletter = ""
-        MT_command = ""
-        parse_count = 0
         Parse_result = 0
-        CMT_File_Id_String = ""
         CMT_File_Number_String = ""
 
         Try

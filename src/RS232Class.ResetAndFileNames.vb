@@ -121,7 +121,6 @@ Partial Public Class RS232Class
     '--------------------------------------------------------------------------
     Private Function Add_Version_number(ByVal currentthread As UShort, ByVal Fname As String) As String
 
-        Dim myResult As String
         Dim k As UShort
         Dim X, Y As Integer
         Dim Fname2 As String
@@ -141,7 +140,6 @@ Partial Public Class RS232Class
         Fname_only = ""              'File name without the extension and directory structure
         long_filename = ""           'full path and file name. No prefix, version, but with file extensions
         short_filename = ""          'file name and extension only. No prefix, version or directory structure
-        myResult = Fname
         long_filename = Fname       'this is the original file name, includes prefix and suffix, but no version rev. prior to calling this function
         Try
 

@@ -18,7 +18,6 @@ Partial Public Class RS232Class
         Dim NULL_String As String = ""
         Dim Char_pos As UInteger = 0
         Dim Place_holder As UInteger = 0
-        Dim Start_Pause_Info As UInteger = 0
         Dim End_pause_info As UInteger = 0
         Dim Num_NULLS As UInteger = 0
         Dim j As UInteger = 0
@@ -110,7 +109,6 @@ Partial Public Class RS232Class
     End Function
 
     Private Function Match_key_words(ByVal CurrentThread As UShort, ByVal fname As String) As String
-        Dim Max_num As Integer = 0
         Dim Count As Integer = 0
         Dim i As Integer = 0
         Dim s As Integer = 0
@@ -120,7 +118,6 @@ Partial Public Class RS232Class
         Dim s2 As String = ""
         Dim Path As String = ""
         Dim dirs() As String
-        Dim Temp_str As String = ""
         Dim results As String = ""
 
         Try
@@ -156,7 +153,6 @@ Partial Public Class RS232Class
                 Else
                     Array_Of_bits(p) = f1
                     f1 = ""
-                    Max_num = p
                 End If
             Next
 
@@ -175,9 +171,6 @@ Partial Public Class RS232Class
             dirs = Directory.GetFiles(Path) 'currently set to the file directory
             For Count = LBound(dirs) To UBound(dirs)
                 f1 = dirs(Count)
-                s = 1
-
-                s = s + 1
                 For p = 1 To 5
                     If Array_Of_bits(p) <> "" Then
                         If Left(Array_Of_bits(p), 1) <> "/" Then
@@ -228,7 +221,6 @@ Partial Public Class RS232Class
                 Next
                 ' The first file GetFiles lists that satisfies every word wins.
                 results = f1
-                Temp_str = "(" & f1 & ")"
                 GoTo Skip_to_end
 100:        Next Count
 
@@ -243,12 +235,10 @@ Skip_to_end:
 
     Private Function Find_it(ByVal CurrentThread As UShort, ByVal Path As String, ByVal fname As String) As String
         Dim dirs() As String
-        Dim s2 As String = ""
         Dim s3 As String
         Dim Results As String = ""
         Dim i As Integer = 0
         Dim j As Integer = 0
-        Dim temp_str As String = ""
 
         Try
             ' A trailing "\" is removed so that the joins below never produce a doubled separator.
@@ -401,7 +391,6 @@ baddy:  Return s3
         Dim Count As Integer = 0
         Dim s As Integer = 0
         Dim Path As String = ""
-        Dim str As String = ""
         Dim Fname As String = ""
 
 
@@ -429,12 +418,11 @@ baddy:  Return s3
                     Fname = Mid(Fname, s + 1, Len(Fname))
                     s = InStr(Fname, IO.Path.DirectorySeparatorChar)
                 End While
-                str = Fname
                 ' The copy into "Queued files" overwrites any earlier file of the same name. That
                 ' subfolder is not listed again, because GetFiles returns files only.
-                File.Copy(dirs(Count), Path & "\Queued files\" & str, True)
+                File.Copy(dirs(Count), Path & "\Queued files\" & Fname, True)
 
-                Add_2_Bottom_Of_Queue(CurrentThread, Path & "\Queued files\" & str)
+                Add_2_Bottom_Of_Queue(CurrentThread, Path & "\Queued files\" & Fname)
                 ' The original is deleted only after the copy has been queued. If the copy fails,
                 ' the original stays for the next pass. If the delete fails, the file is queued
                 ' again next time.

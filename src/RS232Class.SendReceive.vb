@@ -1,6 +1,5 @@
 Imports System.Runtime.InteropServices
 Imports System.IO
-Imports CommStudio.PCCOMM.Modem
 Imports CommStudio.Connections.SerialConnection
 Imports CommStudio.Connections
 Imports Microsoft.Win32

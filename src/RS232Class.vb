@@ -172,15 +172,6 @@ Partial Public Class RS232Class
     '''</summary>  
     Private Sub Open_Serial_Port(ByVal CurrentThread As UShort)
 
-        Dim Counter2 As UInteger = 0
-        Dim tempportname As String
-        Dim TempString As String
-        Dim Counter3 As UInteger
-
-        tempportname = CStr(0)
-        TempString = ""
-        Counter3 = 0
-
         Try
 
             ' The inhibit check comes first, so an inhibited machine never builds options or

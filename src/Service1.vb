@@ -175,10 +175,6 @@ Public Class Service1
     ' Stop this service.
     Protected Overrides Sub OnStop()
         Dim J As Integer = 0
-        Dim Stop_now As Boolean = True
-
-        Dim MyProcess As New Process
-        Dim MyProcessInfo As New ProcessStartInfo
 
         Try
             Erase_client_files()
@@ -204,12 +200,7 @@ Public Class Service1
 
     Private Sub Start_me()
 
-        Dim J, K As Integer
-        Dim cpstr, ln, hold As String
-
-        cpstr = ""
-        ln = ""
-        hold = ""
+        Dim J As Integer
 
         Try
 
@@ -807,11 +798,10 @@ Public Class Service1
         Dim buffer(128) As Object
         Dim s As String = ""
         Dim GetPort, GetKey As Integer
-        Dim b, Temp1 As UInt32
+        Dim b As UInt32
         Dim Filename2Read As String
         Dim templong As UInt16
         b = 0
-        Temp1 = 0
         templong = 0
         Filename2Read = ""
         GetPort = 0 : GetKey = Number_of_Machines - 1
@@ -1555,7 +1545,7 @@ Public Class Service1
     End Sub
 
     Private Sub FileSystemWatcher3_Changed(ByVal sender As Object, ByVal e As System.IO.FileSystemEventArgs) Handles FileSystemWatcher3.Changed
-        Dim S As String = "", S3 As String = ""
+        Dim S As String = ""
         Dim Temp3 As String = ""
         Dim StringField(256) As String
         Dim J, Machine_number As Integer
@@ -1994,8 +1984,6 @@ Public Class Service1
 
     Private Sub Write_queue_file(ByVal Mach_index As UInt16)
         Dim J As Integer = 0, S As String = ""
-        Dim FileOK As Boolean = False
-        Dim mach As UInt16 = 0
 
         Try
             FileSystemWatcher3.EnableRaisingEvents = False
@@ -2011,8 +1999,6 @@ Public Class Service1
             TempWriter.Close()
             Thread.Sleep(200)
             FileSystemWatcher3.EnableRaisingEvents = True
-
-            FileOK = True
 
         Catch ex As Exception
             Add_Exception("Write_queue_file", ex.Message)
@@ -2338,9 +2324,7 @@ Public Class Service1
 
     Private Sub Timer2A_tick(ByVal pSender As Object, ByVal pArgs As System.Timers.ElapsedEventArgs)
         Dim S As String = ""
-        Dim S2 As String = ""
         Dim J As Integer = 0
-        S2 = ""
         Try
 
 
