@@ -283,18 +283,18 @@ Partial Public Class RS232Class
     ''' </summary>
     Public Class previous_activity
         Public Enum enumstatus As Integer
-            Reserved_15 = 15
-            CurrentfileName = 100
-            Redirected = 6
+            OutputWindowOpened = 15
+            FileQueuedExternally = 100
+            SendNowIssued = 6
             Redirection = 45
             Sending = 18
-            FileTransmit = 21
-            AutoQueueExternal = 0
-            idle_B = 124
+            AsciiCommandReceived = 21
+            FileRequest = 0
+            FoundAndQueued = 124
             Receiving = 104
             Ignored = 22
-            Reserved_9 = 127
-            Reserved_16 = 128
+            AutoHaltReset = 127
+            OperatorInputTimeout = 128
         End Enum
     End Class
 

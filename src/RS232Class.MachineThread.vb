@@ -101,7 +101,7 @@ Partial Public Class RS232Class
             ' thread is indexed by it.
             Number = Thread_Counter 'for readability 
 
-            update_activity(Number, previous_activity.enumstatus.Reserved_15)
+            update_activity(Number, previous_activity.enumstatus.OutputWindowOpened)
 
             If SerialConfigs_Internal(Number).SendCode = CodeTypeOptions.EIA Then
                 inherrentlyEIA = True
@@ -267,7 +267,7 @@ Partial Public Class RS232Class
                     If Queue(Number, 0) <> "" Then
                         MyThreadStatus(Number) = Status_Captions_internal(5) & Queue(Number, 0)
                         FileName(Number) = Queue(Number, 0)
-                        update_activity(Number, previous_activity.enumstatus.CurrentfileName)
+                        update_activity(Number, previous_activity.enumstatus.FileQueuedExternally)
                     Else : MyThreadStatus(Number) = Status_Captions_internal(4)
                     End If
                     Write_status_files(Number, MyThreadStatus(Number))
@@ -296,7 +296,7 @@ Partial Public Class RS232Class
                         End If
                         If File.Exists(QueuedFile) Then
                             FileName(Number) = QueuedFile
-                            update_activity(Number, previous_activity.enumstatus.Redirected)
+                            update_activity(Number, previous_activity.enumstatus.SendNowIssued)
                             Send_file(Number, QueuedFile)
                             ' After a manual send, the thread always resets itself.
                             System.Threading.Thread.Sleep(2000)
@@ -429,7 +429,7 @@ Partial Public Class RS232Class
                                             ' command is handled per pass.
                                             RX_data(Number) = Mid(RX_data(Number), count + 1, Len(RX_data(Number)))
                                             RX_line_array(Number) = received_string
-                                            update_activity(Number, previous_activity.enumstatus.FileTransmit)
+                                            update_activity(Number, previous_activity.enumstatus.AsciiCommandReceived)
                                             ReturnedData = Process_command(Number, received_string)
                                             received_string = ""
                                             ' Records whether LF (10) or CR (13) ended the last
@@ -456,7 +456,7 @@ Partial Public Class RS232Class
                 Select Case received_line
                     Case "TRANSMIT -"
                         FileName(Number) = Mid(ReturnedData, 11, Len(ReturnedData))
-                        update_activity(Number, previous_activity.enumstatus.AutoQueueExternal)
+                        update_activity(Number, previous_activity.enumstatus.FileRequest)
                         received_line = Search_output_directories(Number, FileName(Number))
 
                         FileName(Number) = received_line
@@ -465,7 +465,7 @@ Partial Public Class RS232Class
                             If RemoteCmds(Number).ClearQueueWhenFileIsRequested = True Then Clear_queue(Number)
 
                             Add_2_Top_Of_Queue(Number, received_line)
-                            update_activity(Number, previous_activity.enumstatus.idle_B)
+                            update_activity(Number, previous_activity.enumstatus.FoundAndQueued)
                             MyThreadStatus(Number) = Status_Captions_internal(4)
                             If Queue(Number, 0) <> "" Then MyThreadStatus(Number) = Status_Captions_internal(5) & Queue(Number, 0)
                             Write_status_files(Number, MyThreadStatus(Number))
@@ -480,14 +480,14 @@ Partial Public Class RS232Class
                         End If
                     Case "DIRECTORY-"
                         FileName(Number) = Mid(ReturnedData, 11, Len(ReturnedData)) 'this is the filemask 
-                        update_activity(Number, previous_activity.enumstatus.AutoQueueExternal)
+                        update_activity(Number, previous_activity.enumstatus.FileRequest)
                         received_line = FileName(Number)
                         If received_line <> "" Then
 
                             If RemoteCmds(Number).ClearQueueWhenFileIsRequested = True Then Clear_queue(Number)
 
                             Add_2_Top_Of_Queue(Number, received_line)
-                            update_activity(Number, previous_activity.enumstatus.idle_B) 'register in previous activities 
+                            update_activity(Number, previous_activity.enumstatus.FoundAndQueued) 'register in previous activities 
                             MyThreadStatus(Number) = Status_Captions_internal(4)
                             If Queue(Number, 0) <> "" Then MyThreadStatus(Number) = Status_Captions_internal(5) & Queue(Number, 0)
                             Write_status_files(Number, MyThreadStatus(Number))
@@ -584,7 +584,7 @@ Partial Public Class RS232Class
                 If ID_counter > 100 Then
                     If WaitForNextCommand(Number) = True Then
                         WaitForNextCommand(Number) = False
-                        update_activity(Number, previous_activity.enumstatus.Reserved_16)
+                        update_activity(Number, previous_activity.enumstatus.OperatorInputTimeout)
                     End If
                     ID_counter = 0
                 End If
@@ -618,7 +618,7 @@ Partial Public Class RS232Class
         Try
             'this sub closes the serial port, pauses for 2 seconds and then clears all variables 
 
-            update_activity(CUShort(currentthread), previous_activity.enumstatus.Reserved_9)
+            update_activity(CUShort(currentthread), previous_activity.enumstatus.AutoHaltReset)
             Close_Serial_Port(currentthread)
             MyThreadStatus(CInt(currentthread)) = Status_Captions_internal(13)
             Write_status_files(CUShort(currentthread), MyThreadStatus(CInt(currentthread)))

@@ -303,7 +303,7 @@ Partial Public Class RS232Class
             ' thread status are left as they were and no status file is written.
             If SerialComm(CurrentThread).IsOpen Then
                 PortOpenedOK(CurrentThread) = True
-                update_activity(CurrentThread, 15)
+                update_activity(CurrentThread, previous_activity.enumstatus.OutputWindowOpened)
                 MyThreadStatus(CurrentThread) = Status_Captions_internal(4)
                 Write_status_files(CurrentThread, MyThreadStatus(CurrentThread))
             End If
