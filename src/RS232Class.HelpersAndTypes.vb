@@ -85,7 +85,7 @@ Partial Public Class RS232Class
         Dim i As UInt32
         Try
             'this procedure is called every 1 seconds from within the RS232ServiceClass
-            TimerCount += CType(1, UInt32)
+            TimerCount += 1
             ' Visits ports 0 to 128, so every array indexed here must have index 128. An exception
             ' ends the loop silently, and the remaining ports wait for the next tick.
             For i = 0 To 128
@@ -203,7 +203,7 @@ Partial Public Class RS232Class
                 TempWriter(currentthread).WriteLine(Me.IODirs(currentthread).ReplyPrefix)
             End If
             For FileIndex = 0 To CType(DirectoryInfo.Length - 1, UInt32)
-                filename = DirectoryInfo(CType(FileIndex, System.Int32))
+                filename = DirectoryInfo(FileIndex)
                 ' Strips the folder from each name. For "D:\send\O1234.nc", SlashPosition = 7, Mid
                 ' starts at 9, and the name written is "(O1234.nc)".
                 SlashPosition = CType(filename.LastIndexOf(IO.Path.DirectorySeparatorChar), UInt32)   'find the last folder separator in the fully qualified file specification

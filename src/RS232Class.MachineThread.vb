@@ -613,41 +613,41 @@ Partial Public Class RS232Class
     ''' Closes the port, clears and reloads per-port state, then reopens. It does not return until
     ''' the port opens or the thread is aborted.
     ''' </summary>
-    Private Sub Auto_Halt_Reset(ByVal currentthread As Object)
+    Private Sub Auto_Halt_Reset(ByVal currentthread As UShort)
         Dim count As Integer = 0
         Try
             'this sub closes the serial port, pauses for 2 seconds and then clears all variables 
 
-            update_activity(CUShort(currentthread), previous_activity.enumstatus.AutoHaltReset)
+            update_activity(currentthread, previous_activity.enumstatus.AutoHaltReset)
             Close_Serial_Port(currentthread)
-            MyThreadStatus(CInt(currentthread)) = Status_Captions_internal(13)
-            Write_status_files(CUShort(currentthread), MyThreadStatus(CInt(currentthread)))
+            MyThreadStatus(currentthread) = Status_Captions_internal(13)
+            Write_status_files(currentthread, MyThreadStatus(currentthread))
             Thread.Sleep(2000)
 
             ' The port is already closed and 2 s have passed before the variables are cleared and
             ' the configuration is reloaded.
             Clear_all_Variables(currentthread)
-            MyThreadStatus(CInt(currentthread)) = Status_Captions_internal(14)
-            Write_status_files(CUShort(currentthread), MyThreadStatus(CInt(currentthread)))
+            MyThreadStatus(currentthread) = Status_Captions_internal(14)
+            Write_status_files(currentthread, MyThreadStatus(currentthread))
             Update_configurations(currentthread, currentthread)
 
             Open_Serial_Port(currentthread)
-            MyThreadStatus(CInt(currentthread)) = Status_Captions_internal(15)
-            Write_status_files(CUShort(currentthread), MyThreadStatus(CInt(currentthread)))
+            MyThreadStatus(currentthread) = Status_Captions_internal(15)
+            Write_status_files(currentthread, MyThreadStatus(currentthread))
 
             Thread.Sleep(2000)
 
 
-            Do While PortOpenedOK(CInt(currentthread)) = False
+            Do While PortOpenedOK(currentthread) = False
 
                 ' Waits RetryPortOpenEveryMinutes in one-second steps and checks for abort each
                 ' second. With a setting of 0 this wait is skipped and the port is reopened
                 ' immediately on every pass.
-                For count = 1 To (SerialConfigs_Internal(CInt(currentthread)).RetryPortOpenEveryMinutes * 60)
+                For count = 1 To (SerialConfigs_Internal(currentthread).RetryPortOpenEveryMinutes * 60)
                     Thread.Sleep(1000)
-                    If Thread_command(CInt(currentthread)).AbortThread = True Then
-                        MyThreadStatus(CInt(currentthread)) = Status_Captions_internal(7)
-                        Write_status_files(CUShort(currentthread), MyThreadStatus(CInt(currentthread)))
+                    If Thread_command(currentthread).AbortThread = True Then
+                        MyThreadStatus(currentthread) = Status_Captions_internal(7)
+                        Write_status_files(currentthread, MyThreadStatus(currentthread))
                         Thread.Sleep(1000)
                         System.Threading.Thread.CurrentThread.Abort()
                     End If
@@ -657,11 +657,11 @@ Partial Public Class RS232Class
             Loop
             Thread.Sleep(2000)
 
-            MyThreadStatus(CInt(currentthread)) = Status_Captions_internal(4)
-            Write_status_files(CUShort(currentthread), MyThreadStatus(CInt(currentthread)))
+            MyThreadStatus(currentthread) = Status_Captions_internal(4)
+            Write_status_files(currentthread, MyThreadStatus(currentthread))
 
         Catch ex As System.Exception
-            RaiseEvent ExceptionThrown(CUInt(currentthread), "Auto_halt_reset", ex)
+            RaiseEvent ExceptionThrown(currentthread, "Auto_halt_reset", ex)
 
         End Try
 

@@ -274,7 +274,7 @@ Partial Public Class RS232Class
             posit = InStr(final_ext, ";")
             If Not (posit = 0) Then final_ext = Microsoft.VisualBasic.Left(final_ext, posit - 1)
             temp_receive_dir = Receive_dirs_internal(Currentthread, 0)
-            If Not (CStr(Microsoft.VisualBasic.Right(temp_receive_dir, 1)) = "\") Then temp_receive_dir += "\"
+            If Not (Microsoft.VisualBasic.Right(temp_receive_dir, 1) = "\") Then temp_receive_dir += "\"
             If IODirs_Internal(Currentthread).CMTSequentialNames Or CMT_Fname = "" Then
                 counter = 0
                 sec_fname = "0000"

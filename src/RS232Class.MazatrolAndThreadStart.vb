@@ -497,7 +497,7 @@ Partial Public Class RS232Class
             Next  'ends loop depending on number of connections in current connections file
         Catch ex As Exception
             ' Failures here are reported under thread "0".
-            RaiseEvent ExceptionThrown("0", "Startthreads()", ex)
+            RaiseEvent ExceptionThrown(0, "Startthreads()", ex)
         End Try
 
     End Sub

@@ -423,7 +423,7 @@ Partial Public Class RS232Class
         CLT = ""
 
         Try
-            For X = 1 To CType(Len(l), UInteger)
+            For X = 1 To Len(l)
                 'convert ascii to binary 8 bit EIA code
                 CLT = CLT + Chr(CE(Asc(Mid(l, X, 1))))   ' convert ascii to EIA hex code for transmit
             Next X

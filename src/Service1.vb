@@ -382,9 +382,9 @@ Public Class Service1
                 'Process the data read off buffer
                 s = buffer(0) 'COM port number
                 If InStr(s, "COM", CompareMethod.Binary) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).ComPortNumber = Val(Mid(s, 4, 3))
+                    DNC_windows.SerialConfigs(b).ComPortNumber = Val(Mid(s, 4, 3))
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).ComPortNumber = CUInt(4 - Val(s))
+                    DNC_windows.SerialConfigs(b).ComPortNumber = CUInt(4 - Val(s))
                 End If
 
                 'Get the baud rate
@@ -408,235 +408,235 @@ Public Class Service1
                     Case 10 : cpbaud = 300
                     Case 11 : cpbaud = 110
                 End Select
-                DNC_windows.SerialConfigs(CInt(b)).BaudRate = cpbaud
+                DNC_windows.SerialConfigs(b).BaudRate = cpbaud
 
                 'Get the stop bits
                 Selection = CInt(Val(buffer(2)))
                 Select Case Selection
-                    Case 0 : DNC_windows.SerialConfigs(CInt(b)).StopBits = IO.Ports.StopBits.Two
-                    Case 1 : DNC_windows.SerialConfigs(CInt(b)).StopBits = IO.Ports.StopBits.OnePointFive
-                    Case 2 : DNC_windows.SerialConfigs(CInt(b)).StopBits = IO.Ports.StopBits.One
+                    Case 0 : DNC_windows.SerialConfigs(b).StopBits = IO.Ports.StopBits.Two
+                    Case 1 : DNC_windows.SerialConfigs(b).StopBits = IO.Ports.StopBits.OnePointFive
+                    Case 2 : DNC_windows.SerialConfigs(b).StopBits = IO.Ports.StopBits.One
                 End Select
 
                 'Get the data bits
                 s = buffer(3)
                 If InStr(s, "/7", CompareMethod.Binary) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).DataBits = 7
+                    DNC_windows.SerialConfigs(b).DataBits = 7
                 End If
                 If InStr(s, "/8", CompareMethod.Binary) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).DataBits = 8
+                    DNC_windows.SerialConfigs(b).DataBits = 8
                 End If
 
                 'Get the code type
                 Selection = CInt(Val(buffer(3)))
                 Select Case Selection
-                    Case 0 : DNC_windows.SerialConfigs(CInt(b)).SendCode = RS232Class.CodeTypeOptions.AsciiEven
-                    Case 1 : DNC_windows.SerialConfigs(CInt(b)).SendCode = RS232Class.CodeTypeOptions.AsciiOdd
-                    Case 2 : DNC_windows.SerialConfigs(CInt(b)).SendCode = RS232Class.CodeTypeOptions.AsciiNone
-                    Case 3 : DNC_windows.SerialConfigs(CInt(b)).SendCode = RS232Class.CodeTypeOptions.EIA
+                    Case 0 : DNC_windows.SerialConfigs(b).SendCode = RS232Class.CodeTypeOptions.AsciiEven
+                    Case 1 : DNC_windows.SerialConfigs(b).SendCode = RS232Class.CodeTypeOptions.AsciiOdd
+                    Case 2 : DNC_windows.SerialConfigs(b).SendCode = RS232Class.CodeTypeOptions.AsciiNone
+                    Case 3 : DNC_windows.SerialConfigs(b).SendCode = RS232Class.CodeTypeOptions.EIA
                 End Select
 
                 'Get the handshaking
                 s = buffer(4)
                 Select Case s
-                    Case "0" : DNC_windows.SerialConfigs(CInt(b)).HandShake = RS232Class.HandshakeTypeOptions.None
-                    Case "1" : DNC_windows.SerialConfigs(CInt(b)).HandShake = RS232Class.HandshakeTypeOptions.XonXoff
-                    Case "2" : DNC_windows.SerialConfigs(CInt(b)).HandShake = RS232Class.HandshakeTypeOptions.RtsCts
-                    Case "3" : DNC_windows.SerialConfigs(CInt(b)).HandShake = RS232Class.HandshakeTypeOptions.Both
+                    Case "0" : DNC_windows.SerialConfigs(b).HandShake = RS232Class.HandshakeTypeOptions.None
+                    Case "1" : DNC_windows.SerialConfigs(b).HandShake = RS232Class.HandshakeTypeOptions.XonXoff
+                    Case "2" : DNC_windows.SerialConfigs(b).HandShake = RS232Class.HandshakeTypeOptions.RtsCts
+                    Case "3" : DNC_windows.SerialConfigs(b).HandShake = RS232Class.HandshakeTypeOptions.Both
                 End Select
 
                 'Get the EOB string
                 Selection = IIf(IsNumeric(buffer(5)), Val(buffer(5)), -1)
                 Select Case Selection
-                    Case 0 : DNC_windows.SerialConfigs(CInt(b)).EOBstring = "LF"
-                    Case 1 : DNC_windows.SerialConfigs(CInt(b)).EOBstring = "CR"
-                    Case 2 : DNC_windows.SerialConfigs(CInt(b)).EOBstring = "LFCR"
-                    Case 3 : DNC_windows.SerialConfigs(CInt(b)).EOBstring = "CRLF"
-                    Case Else : DNC_windows.SerialConfigs(CInt(b)).EOBstring = buffer(5)
+                    Case 0 : DNC_windows.SerialConfigs(b).EOBstring = "LF"
+                    Case 1 : DNC_windows.SerialConfigs(b).EOBstring = "CR"
+                    Case 2 : DNC_windows.SerialConfigs(b).EOBstring = "LFCR"
+                    Case 3 : DNC_windows.SerialConfigs(b).EOBstring = "CRLF"
+                    Case Else : DNC_windows.SerialConfigs(b).EOBstring = buffer(5)
                 End Select
 
                 'Get leader and trailer
-                DNC_windows.SerialConfigs(CInt(b)).Leader = buffer(6)
-                DNC_windows.SerialConfigs(CInt(b)).Trailer = buffer(7)
+                DNC_windows.SerialConfigs(b).Leader = buffer(6)
+                DNC_windows.SerialConfigs(b).Trailer = buffer(7)
 
                 'Get Ignore data before first EOB
                 If buffer(8) = "YES" Then
-                    DNC_windows.SerialConfigs(CInt(b)).IgnoreDataBeforeFirstEOB = True
+                    DNC_windows.SerialConfigs(b).IgnoreDataBeforeFirstEOB = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).IgnoreDataBeforeFirstEOB = False
+                    DNC_windows.SerialConfigs(b).IgnoreDataBeforeFirstEOB = False
                 End If
 
                 'Get Ignore data after last EOB
                 If buffer(9) = "YES" Then
-                    DNC_windows.SerialConfigs(CInt(b)).IgnoreDataAfterLastEOB = True
+                    DNC_windows.SerialConfigs(b).IgnoreDataAfterLastEOB = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).IgnoreDataAfterLastEOB = False
+                    DNC_windows.SerialConfigs(b).IgnoreDataAfterLastEOB = False
                 End If
 
                 'Get "Skip lines that start with"
-                DNC_windows.SerialConfigs(CInt(b)).SkipLinesThatStartWith = buffer(14)
+                DNC_windows.SerialConfigs(b).SkipLinesThatStartWith = buffer(14)
 
                 'Get safety timout
-                If buffer(15) <> "" Then DNC_windows.SerialConfigs(CInt(b)).SafetyTimoutSeconds = CUInt(Val(buffer(15)))
+                If buffer(15) <> "" Then DNC_windows.SerialConfigs(b).SafetyTimoutSeconds = CUInt(Val(buffer(15)))
 
                 'Get receive timeout
-                If buffer(16) <> "" Then DNC_windows.SerialConfigs(CInt(b)).TimeoutWhenReceiving = CUInt(Val(buffer(16)))
+                If buffer(16) <> "" Then DNC_windows.SerialConfigs(b).TimeoutWhenReceiving = CUInt(Val(buffer(16)))
 
                 'Print after RX
                 If Val(buffer(18)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).PrintAfterFileRX = True
+                    DNC_windows.SerialConfigs(b).PrintAfterFileRX = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).PrintAfterFileRX = False
+                    DNC_windows.SerialConfigs(b).PrintAfterFileRX = False
                 End If
 
                 'Get delay between characters
-                DNC_windows.SerialConfigs(CInt(b)).TimeDelayBetweenCharactersMS = CUInt(Val(buffer(19)))
+                DNC_windows.SerialConfigs(b).TimeDelayBetweenCharactersMS = CUInt(Val(buffer(19)))
 
                 'Get delay between data blocks
-                DNC_windows.SerialConfigs(CInt(b)).TimeDelayBetweenBlocksMS = CUInt(Val(buffer(20)))
+                DNC_windows.SerialConfigs(b).TimeDelayBetweenBlocksMS = CUInt(Val(buffer(20)))
 
                 'Use CALL statements
                 If Val(buffer(21)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).Use_CALL_statements = True
+                    DNC_windows.SerialConfigs(b).Use_CALL_statements = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).Use_CALL_statements = False
+                    DNC_windows.SerialConfigs(b).Use_CALL_statements = False
                 End If
 
-                DNC_windows.SerialConfigs(CInt(b)).ExpectIDonLine = CInt(Val(buffer(22)))
+                DNC_windows.SerialConfigs(b).ExpectIDonLine = CInt(Val(buffer(22)))
 
-                DNC_windows.SerialConfigs(CInt(b)).SkipLinesThatContain = buffer(27)
+                DNC_windows.SerialConfigs(b).SkipLinesThatContain = buffer(27)
 
                 'Get "Don't send blank lines"
                 If Val(buffer(28)) = 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).SendBlankLines = True
+                    DNC_windows.SerialConfigs(b).SendBlankLines = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).SendBlankLines = False
+                    DNC_windows.SerialConfigs(b).SendBlankLines = False
                 End If
 
                 'Separate files by IDs
                 If Val(buffer(29)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).Separate_files_by_IDs = True
+                    DNC_windows.SerialConfigs(b).Separate_files_by_IDs = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).Separate_files_by_IDs = False
+                    DNC_windows.SerialConfigs(b).Separate_files_by_IDs = False
                 End If
 
                 'Ignore Fadal checksum
                 If Val(buffer(30)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).IgnoreFadalChecksum = True
+                    DNC_windows.SerialConfigs(b).IgnoreFadalChecksum = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).IgnoreFadalChecksum = False
+                    DNC_windows.SerialConfigs(b).IgnoreFadalChecksum = False
                 End If
 
                 'Skip data upto
-                DNC_windows.SerialConfigs(CInt(b)).SkipDataUpto = buffer(31)
+                DNC_windows.SerialConfigs(b).SkipDataUpto = buffer(31)
 
                 'Reset on safety timout
                 If Val(buffer(32)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).ResetOnSafetyTimout = True
+                    DNC_windows.SerialConfigs(b).ResetOnSafetyTimout = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).ResetOnSafetyTimout = False
+                    DNC_windows.SerialConfigs(b).ResetOnSafetyTimout = False
                 End If
 
                 'Receive and store blank lines
                 If Val(buffer(33)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).ReceiveBlankLines = True
+                    DNC_windows.SerialConfigs(b).ReceiveBlankLines = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).ReceiveBlankLines = False
+                    DNC_windows.SerialConfigs(b).ReceiveBlankLines = False
                 End If
 
                 'Force upper case
                 If Val(buffer(34)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).ForceUpperCase = True
+                    DNC_windows.SerialConfigs(b).ForceUpperCase = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).ForceUpperCase = False
+                    DNC_windows.SerialConfigs(b).ForceUpperCase = False
                 End If
 
                 'Limit time delays to first block
                 If Val(buffer(35)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).LimitTimeDelayToFirstBlock = True
+                    DNC_windows.SerialConfigs(b).LimitTimeDelayToFirstBlock = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).LimitTimeDelayToFirstBlock = False
+                    DNC_windows.SerialConfigs(b).LimitTimeDelayToFirstBlock = False
                 End If
 
                 'Send Xon every 2 seconds
                 If Val(buffer(36)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).SendXonEvery2Sec = True
+                    DNC_windows.SerialConfigs(b).SendXonEvery2Sec = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).SendXonEvery2Sec = False
+                    DNC_windows.SerialConfigs(b).SendXonEvery2Sec = False
                 End If
 
                 'Handshake using device driver
                 If Val(buffer(37)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).DeviceDriverHandshaking = True
+                    DNC_windows.SerialConfigs(b).DeviceDriverHandshaking = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).DeviceDriverHandshaking = False
+                    DNC_windows.SerialConfigs(b).DeviceDriverHandshaking = False
                 End If
 
                 'Don't timeout on RX
                 If Val(buffer(38)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).DontTimeOutonRX = True
+                    DNC_windows.SerialConfigs(b).DontTimeOutonRX = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).DontTimeOutonRX = False
+                    DNC_windows.SerialConfigs(b).DontTimeOutonRX = False
                 End If
 
                 'Skip characters after
-                DNC_windows.SerialConfigs(CInt(b)).SkipCharactersAfter = buffer(42)
+                DNC_windows.SerialConfigs(b).SkipCharactersAfter = buffer(42)
 
                 'Skip M02/M30 in CALLed files
                 If Val(buffer(44)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).Skip_M02_M30_in_CALL_statements = True
+                    DNC_windows.SerialConfigs(b).Skip_M02_M30_in_CALL_statements = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).Skip_M02_M30_in_CALL_statements = False
+                    DNC_windows.SerialConfigs(b).Skip_M02_M30_in_CALL_statements = False
                 End If
 
                 'Get skip lines after
-                DNC_windows.SerialConfigs(CInt(b)).SkipLinesAfter = buffer(45)
+                DNC_windows.SerialConfigs(b).SkipLinesAfter = buffer(45)
 
                 'CMT mode
                 If Val(buffer(47)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).CMTmodeEnabled = True
+                    DNC_windows.SerialConfigs(b).CMTmodeEnabled = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).CMTmodeEnabled = False
+                    DNC_windows.SerialConfigs(b).CMTmodeEnabled = False
                 End If
 
                 'Retry opening port
-                DNC_windows.SerialConfigs(CInt(b)).RetryPortOpenEveryMinutes = CUInt(Val(buffer(49)))
-                If Val(buffer(48)) = 0 Then DNC_windows.SerialConfigs(CInt(b)).RetryPortOpenEveryMinutes = 0
+                DNC_windows.SerialConfigs(b).RetryPortOpenEveryMinutes = CUInt(Val(buffer(49)))
+                If Val(buffer(48)) = 0 Then DNC_windows.SerialConfigs(b).RetryPortOpenEveryMinutes = 0
 
                 'RS491
                 If Val(buffer(50)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).RS491 = True
+                    DNC_windows.SerialConfigs(b).RS491 = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).RS491 = False
+                    DNC_windows.SerialConfigs(b).RS491 = False
                 End If
 
                 'Time delay after file send
-                DNC_windows.SerialConfigs(CInt(b)).TimeDelayAfterFileSend = CUInt(Val(buffer(69)))
+                DNC_windows.SerialConfigs(b).TimeDelayAfterFileSend = CUInt(Val(buffer(69)))
 
                 'Memory protect key
                 If Val(buffer(70)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).MemoryProtectKeyControl = True
+                    DNC_windows.SerialConfigs(b).MemoryProtectKeyControl = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).MemoryProtectKeyControl = False
+                    DNC_windows.SerialConfigs(b).MemoryProtectKeyControl = False
                 End If
 
                 'Print file after TX
                 If Val(buffer(71)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).PrintAfterFileTX = True
+                    DNC_windows.SerialConfigs(b).PrintAfterFileTX = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).PrintAfterFileTX = False
+                    DNC_windows.SerialConfigs(b).PrintAfterFileTX = False
                 End If
 
                 'Moxa handshake method
                 If Val(buffer(72)) <> 0 Then
-                    DNC_windows.SerialConfigs(CInt(b)).MoxaHandshakeMethod = True
+                    DNC_windows.SerialConfigs(b).MoxaHandshakeMethod = True
                 Else
-                    DNC_windows.SerialConfigs(CInt(b)).MoxaHandshakeMethod = False
+                    DNC_windows.SerialConfigs(b).MoxaHandshakeMethod = False
                 End If
 
                 'Halt/reset port every
-                DNC_windows.SerialConfigs(CInt(b)).HaltResetEveryMinutes = CUInt(Val(buffer(74)))
-                If Val(buffer(73)) = 0 Then DNC_windows.SerialConfigs(CInt(b)).HaltResetEveryMinutes = 0
+                DNC_windows.SerialConfigs(b).HaltResetEveryMinutes = CUInt(Val(buffer(74)))
+                If Val(buffer(73)) = 0 Then DNC_windows.SerialConfigs(b).HaltResetEveryMinutes = 0
 
             Next
 
@@ -709,7 +709,7 @@ Public Class Service1
                 DNC_windows.RemoteCmds(b).ProgramID2 = buffer(1)
                 Temp1 = CUInt(InStr(buffer(2), "|", CompareMethod.Binary))
                 If Temp1 <> 0 Then
-                    DNC_windows.RemoteCmds(CInt(b)).FileTransmitRequest = Mid(buffer(2), 1, Temp1 - 1)
+                    DNC_windows.RemoteCmds(b).FileTransmitRequest = Mid(buffer(2), 1, Temp1 - 1)
                 Else
                     DNC_windows.RemoteCmds(b).FileTransmitRequest = buffer(2)
                 End If
@@ -723,9 +723,9 @@ Public Class Service1
                 DNC_windows.RemoteCmds(b).SubstituteBackslashCharacter = buffer(10)
                 DNC_windows.RemoteCmds(b).CommandStringToIgnore = buffer(11)
                 If buffer(14) = "YES" Then
-                    DNC_windows.RemoteCmds(CInt(b)).LoadFromQueueAfterOneCycle = True
+                    DNC_windows.RemoteCmds(b).LoadFromQueueAfterOneCycle = True
                 Else
-                    DNC_windows.RemoteCmds(CInt(b)).LoadFromQueueAfterOneCycle = False
+                    DNC_windows.RemoteCmds(b).LoadFromQueueAfterOneCycle = False
                 End If
                 DNC_windows.IODirs(b).ActivityLogMaxSizeKB = CUInt(buffer(15))
                 DNC_windows.SerialConfigs(b).SendWithoutXonAfterSeconds = CUShort(Val(buffer(17)))
@@ -761,9 +761,9 @@ Public Class Service1
                 DNC_windows.RemoteCmds(b).ContinuousDNCFileRequest = buffer(24)
                 'Advance via RESET
                 If Val(buffer(25)) <> 0 Then
-                    DNC_windows.RemoteCmds(CInt(b)).AdvanceQonRemoteReset = True
+                    DNC_windows.RemoteCmds(b).AdvanceQonRemoteReset = True
                 Else
-                    DNC_windows.RemoteCmds(CInt(b)).AdvanceQonRemoteReset = False
+                    DNC_windows.RemoteCmds(b).AdvanceQonRemoteReset = False
                 End If
                 DNC_windows.RemoteCmds(b).LaunchApplication = buffer(29)
                 DNC_windows.RemoteCmds(b).Application2Launch = buffer(30)
@@ -775,9 +775,9 @@ Public Class Service1
                 End If
                 'Clear queue when file is requested
                 If Val(buffer(35)) <> 0 Then
-                    DNC_windows.RemoteCmds(CInt(b)).ClearQueueWhenFileIsRequested = True
+                    DNC_windows.RemoteCmds(b).ClearQueueWhenFileIsRequested = True
                 Else
-                    DNC_windows.RemoteCmds(CInt(b)).ClearQueueWhenFileIsRequested = False
+                    DNC_windows.RemoteCmds(b).ClearQueueWhenFileIsRequested = False
                 End If
                 'Perform key word search for file name
                 If Val(buffer(36)) <> 0 Then
@@ -860,16 +860,16 @@ Public Class Service1
                 DNC_windows.SerialConfigs(b).Characters2MaskWhenSending = buffer(7)
                 DNC_windows.SerialConfigs(b).Characters2MaskwhenReceiving = buffer(8)
                 If Val(buffer(9)) <> 0 Then
-                    DNC_windows.IODirs(CInt(b)).SearchChildDirectories = True
+                    DNC_windows.IODirs(b).SearchChildDirectories = True
                 Else
-                    DNC_windows.IODirs(CInt(b)).SearchChildDirectories = False
+                    DNC_windows.IODirs(b).SearchChildDirectories = False
                 End If
                 DNC_windows.IODirs(b).AutoFileRename = CUInt(buffer(10))
                 DNC_windows.IODirs(b).FileExtensionsBIN = buffer(11)
                 If Val(buffer(12)) <> 0 Then
-                    DNC_windows.IODirs(CInt(b)).SearchWithinFilesForID = True
+                    DNC_windows.IODirs(b).SearchWithinFilesForID = True
                 Else
-                    DNC_windows.IODirs(CInt(b)).SearchWithinFilesForID = False
+                    DNC_windows.IODirs(b).SearchWithinFilesForID = False
                 End If
                 DNC_windows.IODirs(b).FileNamePrefix = buffer(13)
                 DNC_windows.IODirs(b).FileNameSuffix = buffer(14)
@@ -881,12 +881,12 @@ Public Class Service1
                 DNC_windows.IODirs(b).CMTFileNamePrefix = buffer(20)
                 DNC_windows.IODirs(b).CMTFileNameSuffix = buffer(21)
                 If UCase(buffer(24)) = "TRUE" Then
-                    DNC_windows.IODirs(CInt(b)).CMTSequentialNames = True
+                    DNC_windows.IODirs(b).CMTSequentialNames = True
                 Else
-                    DNC_windows.IODirs(CInt(b)).CMTSequentialNames = False
+                    DNC_windows.IODirs(b).CMTSequentialNames = False
                 End If
                 DNC_windows.IODirs(b).CMTMachineType = buffer(25)
-                If buffer(29) <> "" Then DNC_windows.IODirs(CInt(b)).ActivityLogDirectory = buffer(29)
+                If buffer(29) <> "" Then DNC_windows.IODirs(b).ActivityLogDirectory = buffer(29)
 
             Next
         Catch ex As Exception
@@ -1577,9 +1577,9 @@ Public Class Service1
 
             'Transfer string fields to the client command queue
             For J = 0 To 128
-                DNC_windows.Queue(CInt(Machine_number), J) = StringField(J)
+                DNC_windows.Queue(Machine_number, J) = StringField(J)
             Next
-            DNC_windows.Thread_command(CInt(Machine_number)).QueueHasChanged = True
+            DNC_windows.Thread_command(Machine_number).QueueHasChanged = True
 
         Catch ex As Exception
             Add_Exception("FileSystemWatcher3_Changed", ex.Message)
@@ -1608,7 +1608,7 @@ Public Class Service1
 
 
             'Transfer string fields from file to the DNC terminal mode buffer
-            DNC_windows.Thread_command(CInt(J)).TerminalTX = Terminal_TX
+            DNC_windows.Thread_command(J).TerminalTX = Terminal_TX
 
 
         Catch ex As Exception
@@ -1770,12 +1770,12 @@ Public Class Service1
                     While TempReader.EndOfStream = False
                         S = TempReader.ReadLine()
                         If S <> "" Then
-                            DNC_windows.Queue(CInt(J), K) = S
+                            DNC_windows.Queue(J, K) = S
                             K += 1
                         End If
                     End While
                     TempReader.Close()
-                    If K <> 0 Then DNC_windows.Thread_command(CInt(J)).QueueHasChanged = True
+                    If K <> 0 Then DNC_windows.Thread_command(J).QueueHasChanged = True
                 End If
             Next
         Catch ex As Exception
@@ -1992,8 +1992,8 @@ Public Class Service1
             TempWriter = New IO.StreamWriter(S, False) 'Open the file
 
             For J = 0 To 128
-                If DNC_windows.Queue(CInt(Mach_index), J) <> "" Then
-                    TempWriter.WriteLine(DNC_windows.Queue(CInt(Mach_index), J))
+                If DNC_windows.Queue(Mach_index, J) <> "" Then
+                    TempWriter.WriteLine(DNC_windows.Queue(Mach_index, J))
                 End If
             Next
             TempWriter.Close()
@@ -2330,9 +2330,9 @@ Public Class Service1
 
             'See if there is anything in the machine queue lists
             For J = 0 To 128
-                If QueueListChanged(CInt(J)) Then
+                If QueueListChanged(J) Then
                     Write_queue_file(CUShort(J))
-                    QueueListChanged(CInt(J)) = False
+                    QueueListChanged(J) = False
                 End If
             Next
 
