@@ -12,28 +12,28 @@ Partial Public Class RS232Class
 
         'Ignore commands which are to be redirected to another port.
         Dim CommandStringS As String = "", MonitorReturnLine_S As String, ThisLine_S As String = ""
-        Dim ParenthStack As Boolean = False, LineLength As UInt32 = 0, line As String = "", PCDNCcommand As UInt32 = 0
+        Dim ParenthStack As Boolean = False, Position As UInt32 = 0, line As String = "", ContinuousDNCSearch As UInt32 = 0
         Dim InsideComment As Boolean = False, FilenameToInsert As String = ""
-        Dim BackslashInUserFilename As UInt32 = 0, FileTransmitSearch As UInt32 = 0
+        Dim FileReceiveSearch As UInt32 = 0, FileTransmitSearch As UInt32 = 0
 
         Try
 #Region "parse out excess characters including backspace"
 
             'Strip out unwanted characters.
             CommandStringS = ""
-            For LineLength = 1 To Len(RX_l)
-                If Asc(Mid(RX_l, LineLength, 1)) = 8 Then
+            For Position = 1 To Len(RX_l)
+                If Asc(Mid(RX_l, Position, 1)) = 8 Then
                     If Len(CommandStringS) > 0 Then 'If there is nothing left to erase, then ignore the backspace.
                         CommandStringS = Microsoft.VisualBasic.Left(CommandStringS, Len(CommandStringS) - 1)
                     End If
                 Else
-                    CommandStringS = CommandStringS & Mid(RX_l, LineLength, 1)
+                    CommandStringS = CommandStringS & Mid(RX_l, Position, 1)
                 End If
-            Next LineLength
+            Next Position
             RX_l = CommandStringS
             CommandStringS = ""
 
-            LineLength = 0
+            Position = 0
 #End Region
 
             '*******************************************************************
@@ -78,16 +78,16 @@ Partial Public Class RS232Class
                         End If
                     End If
                     If Microsoft.VisualBasic.Left(RX_l, 9) = Chr(2) & "PROGRAM," Then 'Program, parts,running,O0.
-                        LineLength = InStr(RX_l, "PARTS,")
-                        If LineLength Then
-                            Haas_counter(CurrentThread) = CUInt(Val(Mid(RX_l, LineLength + 6, Len(RX_l))))
+                        Position = InStr(RX_l, "PARTS,")
+                        If Position Then
+                            Haas_counter(CurrentThread) = CUInt(Val(Mid(RX_l, Position + 6, Len(RX_l))))
                         End If
-                        LineLength = InStr(RX_l, ",O")
-                        If LineLength Then
-                            Haas_program(CurrentThread) = Mid(RX_l, LineLength + 1, Len(RX_l))
-                            LineLength = InStr(Haas_program(CurrentThread), ",")
-                            If LineLength Then
-                                Haas_program(CurrentThread) = Microsoft.VisualBasic.Left(Haas_program(CurrentThread), LineLength - 1)
+                        Position = InStr(RX_l, ",O")
+                        If Position Then
+                            Haas_program(CurrentThread) = Mid(RX_l, Position + 1, Len(RX_l))
+                            Position = InStr(Haas_program(CurrentThread), ",")
+                            If Position Then
+                                Haas_program(CurrentThread) = Microsoft.VisualBasic.Left(Haas_program(CurrentThread), Position - 1)
                             End If
                         End If
 
@@ -152,9 +152,9 @@ Partial Public Class RS232Class
             'Redirect a command to another serial port if requested. ************************************************
             'This portion of code replaces the CRT exe which is used to redirect commands.
             'Here I will look for commands like "REDIR-MC_0" and "REDIR-CANCEL".
-            LineLength = InStr(RX_l, "REDIR-")
-            If LineLength Then
-                Redirect_command(CurrentThread) = Trim(Mid(RX_l, LineLength + 6, Len(RX_l)))
+            Position = InStr(RX_l, "REDIR-")
+            If Position Then
+                Redirect_command(CurrentThread) = Trim(Mid(RX_l, Position + 6, Len(RX_l)))
 
                 'Cancel the redirection request.
                 If Redirect_command(CurrentThread) = "CANCEL" Then
@@ -168,9 +168,9 @@ Partial Public Class RS232Class
                     Call update_activity(CurrentThread, 77) '77 = "Waiting for redirect."
 
                     Redirect_thread(CurrentThread) = CurrentThread
-                    For LineLength = 0 To 128
-                        If UCase(Machine_name_Internal(LineLength)) = UCase(Redirect_command(CurrentThread)) Then Redirect_thread(CurrentThread) = LineLength
-                    Next LineLength
+                    For Position = 0 To 128
+                        If UCase(Machine_name_Internal(Position)) = UCase(Redirect_command(CurrentThread)) Then Redirect_thread(CurrentThread) = Position
+                    Next Position
                     'No such machine: the commands stay with this one
                     If Redirect_thread(CurrentThread) = CurrentThread Then Redirect_command(CurrentThread) = ""
                 Else
@@ -206,8 +206,8 @@ Partial Public Class RS232Class
                 MonitorReturnLine_S = "MONITOR  -OPERATOR-" & RX_l
                 Return MonitorReturnLine_S
             End If
-            LineLength = InStr(RX_l, "OPERATOR-")
-            If LineLength Then
+            Position = InStr(RX_l, "OPERATOR-")
+            If Position Then
                 If Len(RX_l) = 9 Then 'Look for "OPERATOR-".  In most cases, this will be sent before any code is sent.
                     WaitForNextCommand(CurrentThread) = True
                     MonitorReturnLine_S = ""
@@ -218,8 +218,8 @@ Partial Public Class RS232Class
             End If
 
             'Some machines respond with status on their own -- for example -- Japax.  So I handle those cases too.
-            LineLength = InStr(RX_l, "STATUS-")
-            If LineLength Then
+            Position = InStr(RX_l, "STATUS-")
+            If Position Then
                 'Get the requested version from shared memory for the Nth software thread.
                 Call Queue_Version_report(CurrentThread)
                 Call update_activity(CurrentThread, 129) '129 = "Processing status request(s)."
@@ -228,17 +228,17 @@ Partial Public Class RS232Class
             End If
 
             'Get confirmation from the machine when requested by a foreign software package.
-            LineLength = InStr(RX_l, "CONFIRM-")
-            If LineLength Then
+            Position = InStr(RX_l, "CONFIRM-")
+            If Position Then
                 Call Queue_Received_file_confirmation(CurrentThread, LastFileReceived(CurrentThread), BytesReceived(CurrentThread), LastLine(CurrentThread))
                 Call update_activity(CurrentThread, 129) '129 = "Processing status request(s)."
                 MonitorReturnLine_S = ""
                 Return MonitorReturnLine_S
             End If
 
-            LineLength = InStr(RX_l, "-BCM-")
-            If LineLength Then
-                ThisLine_S = Mid(RX_l, LineLength + 5, Len(RX_l))
+            Position = InStr(RX_l, "-BCM-")
+            If Position Then
+                ThisLine_S = Mid(RX_l, Position + 5, Len(RX_l))
                 Barcode_machine(CurrentThread) = Microsoft.VisualBasic.Left(ThisLine_S, Len(ThisLine_S) - 5)
                 Barcode_tool(CurrentThread) = Microsoft.VisualBasic.Right(ThisLine_S, 4)
 
@@ -255,9 +255,9 @@ Partial Public Class RS232Class
                 Return MonitorReturnLine_S
             End If
 
-            LineLength = InStr(RX_l, "-BCT-")
-            If LineLength Then
-                Barcode_tag(CurrentThread) = Mid(RX_l, LineLength + 5, Len(RX_l))
+            Position = InStr(RX_l, "-BCT-")
+            If Position Then
+                Barcode_tag(CurrentThread) = Mid(RX_l, Position + 5, Len(RX_l))
                 Call Send_barcode(CurrentThread, RX_l)
 
                 Call update_activity(CurrentThread, 65)
@@ -266,10 +266,10 @@ Partial Public Class RS232Class
             End If
 
             'Toolwear report
-            LineLength = InStr(RX_l, "-TLW-")
-            If LineLength Then
-                Tool_number(CurrentThread) = Mid(RX_l, LineLength + 5, 4)
-                Tool_wear(CurrentThread) = Mid(RX_l, LineLength + 10, Len(RX_l))
+            Position = InStr(RX_l, "-TLW-")
+            If Position Then
+                Tool_number(CurrentThread) = Mid(RX_l, Position + 5, 4)
+                Tool_wear(CurrentThread) = Mid(RX_l, Position + 10, Len(RX_l))
                 ThisLine_S = Barcode_machine(CurrentThread)
                 Barcode_machine(CurrentThread) = Machine_name_Internal(CurrentThread)
                 Call Send_barcode(CurrentThread, RX_l)
@@ -288,83 +288,83 @@ Partial Public Class RS232Class
             'MODE-JOG
             'MODE-REF_PT
 
-            LineLength = InStr(RX_l, "MODE-")
-            If LineLength Then
-                Machine_mode(CurrentThread) = Mid(RX_l, LineLength + 5, Len(RX_l))
+            Position = InStr(RX_l, "MODE-")
+            If Position Then
+                Machine_mode(CurrentThread) = Mid(RX_l, Position + 5, Len(RX_l))
                 MonitorReturnLine_S = "MONITOR  -MODE-" & Machine_mode(CurrentThread)
                 Return MonitorReturnLine_S
             End If
 
 
-            LineLength = InStr(RX_l, "IDLE-SETUP")
-            If LineLength Then
+            Position = InStr(RX_l, "IDLE-SETUP")
+            If Position Then
                 Operator_status(CurrentThread) = "Setup"
                 MonitorReturnLine_S = "MONITOR  -IDLE-Setup"
                 Return MonitorReturnLine_S
             End If
 
-            LineLength = InStr(RX_l, "IDLE-MAINT")
-            If LineLength Then
+            Position = InStr(RX_l, "IDLE-MAINT")
+            If Position Then
                 Operator_status(CurrentThread) = "Maintenance needed"
                 MonitorReturnLine_S = "MONITOR  -IDLE-Maintenance needed"
                 Return MonitorReturnLine_S
             End If
 
-            LineLength = InStr(RX_l, "IDLE-STAFF")
-            If LineLength Then
+            Position = InStr(RX_l, "IDLE-STAFF")
+            If Position Then
                 Operator_status(CurrentThread) = "No staff available"
                 MonitorReturnLine_S = "MONITOR  -IDLE-No staff available"
                 Return MonitorReturnLine_S
             End If
 
-            LineLength = InStr(RX_l, "IDLE-WORK")
-            If LineLength Then
+            Position = InStr(RX_l, "IDLE-WORK")
+            If Position Then
                 Operator_status(CurrentThread) = "No work"
                 MonitorReturnLine_S = "MONITOR  -IDLE-No work"
                 Return MonitorReturnLine_S
             End If
 
-            LineLength = InStr(RX_l, "IDLE-PROGRAMMING")
-            If LineLength Then
+            Position = InStr(RX_l, "IDLE-PROGRAMMING")
+            If Position Then
                 Operator_status(CurrentThread) = "Waiting for programming"
                 MonitorReturnLine_S = "MONITOR  -IDLE-Waiting for programming"
                 Return MonitorReturnLine_S
             End If
 
-            LineLength = InStr(RX_l, "IDLE-MATERIAL")
-            If LineLength Then
+            Position = InStr(RX_l, "IDLE-MATERIAL")
+            If Position Then
                 Operator_status(CurrentThread) = "Waiting for material"
                 MonitorReturnLine_S = "MONITOR  -IDLE-Waiting for material"
                 Return MonitorReturnLine_S
             End If
 
-            LineLength = InStr(RX_l, "IDLE-")
-            If LineLength Then
-                Operator_status(CurrentThread) = Mid(RX_l, LineLength + 5, Len(RX_l))
+            Position = InStr(RX_l, "IDLE-")
+            If Position Then
+                Operator_status(CurrentThread) = Mid(RX_l, Position + 5, Len(RX_l))
                 MonitorReturnLine_S = "MONITOR  -IDLE-" & Operator_status(CurrentThread)
                 Return MonitorReturnLine_S
             End If
 
-            LineLength = InStr(RX_l, "PAUSED-")
-            If LineLength Then
-                Operator_status(CurrentThread) = Mid(RX_l, LineLength + 7, Len(RX_l))
+            Position = InStr(RX_l, "PAUSED-")
+            If Position Then
+                Operator_status(CurrentThread) = Mid(RX_l, Position + 7, Len(RX_l))
                 MonitorReturnLine_S = "MONITOR  -PAUSED-" & Operator_status(CurrentThread)
                 If RemoteCmds_Internal(CurrentThread).MonitorWithHaasProtocol = True Then Haas_paused(CurrentThread) = True
                 Return MonitorReturnLine_S
             End If
 
-            LineLength = InStr(RX_l, "RESUME-")
-            If LineLength Then
-                Operator_status(CurrentThread) = Mid(RX_l, LineLength + 7, Len(RX_l))
+            Position = InStr(RX_l, "RESUME-")
+            If Position Then
+                Operator_status(CurrentThread) = Mid(RX_l, Position + 7, Len(RX_l))
                 MonitorReturnLine_S = "MONITOR  -RESUME-"
                 If RemoteCmds_Internal(CurrentThread).MonitorWithHaasProtocol = True Then Haas_paused(CurrentThread) = False
                 Return MonitorReturnLine_S
             End If
 
             'Handle append commands.
-            LineLength = InStr(RX_l, "APPEND-T-")
-            If LineLength Then
-                CommandStringS = Trim(Mid(RX_l, LineLength + 9, Len(RX_l)))
+            Position = InStr(RX_l, "APPEND-T-")
+            If Position Then
+                CommandStringS = Trim(Mid(RX_l, Position + 9, Len(RX_l)))
                 CommandStringS = Parse_filename(CurrentThread, CommandStringS)
 
                 If CommandStringS = "CANCEL" Then
@@ -380,9 +380,9 @@ Partial Public Class RS232Class
                 Return MonitorReturnLine_S
             End If
 
-            LineLength = InStr(RX_l, "APPEND-")
-            If LineLength Then
-                CommandStringS = Trim(Mid(RX_l, LineLength + 7, Len(RX_l)))
+            Position = InStr(RX_l, "APPEND-")
+            If Position Then
+                CommandStringS = Trim(Mid(RX_l, Position + 7, Len(RX_l)))
                 CommandStringS = Parse_filename(CurrentThread, CommandStringS)
 
                 If CommandStringS = "CANCEL" Then
@@ -416,22 +416,22 @@ Partial Public Class RS232Class
             Nth_directory(CurrentThread) = 0
             CommandStringS = RemoteCmds_Internal(CurrentThread).Search_in_Nth_directory
             If Len(CommandStringS) Then
-                LineLength = InStr(RX_l, CommandStringS)
-                If LineLength Then
-                    line = Mid(RX_l, LineLength + Len(CommandStringS), Len(RX_l))
-                    CommandStringS = Mid(RX_l, 1, LineLength - 1)
+                Position = InStr(RX_l, CommandStringS)
+                If Position Then
+                    line = Mid(RX_l, Position + Len(CommandStringS), Len(RX_l))
+                    CommandStringS = Mid(RX_l, 1, Position - 1)
                     If Len(line) Then Nth_directory(CurrentThread) = Val(line)
 
 
                     'Strip out the number from the front of the user_function.
-                    For LineLength = 1 To Len(line)
+                    For Position = 1 To Len(line)
                         If Asc(Mid(line, 1, 1)) > 47 And Asc(Mid(line, 1, 1)) < 58 Then
                             'Strip out the character if it is a number.
                             line = Mid(line, 2, Len(line))
                         Else
                             Exit For
                         End If
-                    Next LineLength
+                    Next Position
 
                     RX_l = CommandStringS & line
                 End If
@@ -440,10 +440,10 @@ Partial Public Class RS232Class
             CommandStringS = RemoteCmds_Internal(CurrentThread).FileTransmitRequest
             If Len(CommandStringS) > 1 Then
                 'look for the Transmit command.
-                LineLength = InStr(RX_l, CommandStringS)
-                If LineLength Then
+                Position = InStr(RX_l, CommandStringS)
+                If Position Then
 
-                    line = Parse_filename(CurrentThread, Mid(RX_l, LineLength + Len(CommandStringS), Len(RX_l)))
+                    line = Parse_filename(CurrentThread, Mid(RX_l, Position + Len(CommandStringS), Len(RX_l)))
                     'Add the prefix and suffix to the filename if requested.
                     line = Add_Prefix_Suffix_extension(CurrentThread, line)
                     MonitorReturnLine_S = "TRANSMIT -" & line 'Flag this machine as one to transmit to.
@@ -458,9 +458,9 @@ Partial Public Class RS232Class
             DirectoryToRequest(CurrentThread) = 0
             CommandStringS = RemoteCmds_Internal(CurrentThread).DirectoryRequest
             If Len(CommandStringS) Then
-                LineLength = InStr(RX_l, CommandStringS)
-                If LineLength Then
-                    line = Mid(RX_l, LineLength + Len(CommandStringS), Len(RX_l))
+                Position = InStr(RX_l, CommandStringS)
+                If Position Then
+                    line = Mid(RX_l, Position + Len(CommandStringS), Len(RX_l))
                     If Len(line) Then DirectoryToRequest(CurrentThread) = Val(line)
 
                     CommandStringS = Create_directory_file(CurrentThread, DirectoryToRequest(CurrentThread), Nth_directory(CurrentThread))
@@ -473,9 +473,9 @@ Partial Public Class RS232Class
                 End If
             End If
 
-            LineLength = InStr(RX_l, "GET-")
-            If LineLength Then
-                line = Parse_filename(CurrentThread, Mid(RX_l, LineLength + 4, Len(RX_l)))
+            Position = InStr(RX_l, "GET-")
+            If Position Then
+                line = Parse_filename(CurrentThread, Mid(RX_l, Position + 4, Len(RX_l)))
                 'Add the prefix and suffix to the filename if requested.
                 line = Add_Prefix_Suffix_extension(CurrentThread, line)
                 MonitorReturnLine_S = "TRANSMIT -" & line 'Flag this machine as one to transmit to.
@@ -489,10 +489,10 @@ Partial Public Class RS232Class
             CommandStringS = RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest
             If Len(CommandStringS) > 1 Then
                 'Look for the ContinuousDNC command.
-                LineLength = InStr(RX_l, CommandStringS)
-                If LineLength Then
+                Position = InStr(RX_l, CommandStringS)
+                If Position Then
 
-                    line = Parse_filename(CurrentThread, Mid(RX_l, LineLength + Len(CommandStringS), Len(RX_l)))
+                    line = Parse_filename(CurrentThread, Mid(RX_l, Position + Len(CommandStringS), Len(RX_l)))
                     MonitorReturnLine_S = "TRANSMIT -" & line 'Flag this machine as one to transmit to.
                     ContinuousDNC(CurrentThread) = True
                     Call Clear_Input_Buffer(CurrentThread)
@@ -505,10 +505,10 @@ Partial Public Class RS232Class
             CommandStringS = RemoteCmds_Internal(CurrentThread).FileReceiveRequest
             If Len(CommandStringS) > 1 Then
                 'look for the Receive command.
-                LineLength = InStr(RX_l, CommandStringS)
-                If LineLength Then
+                Position = InStr(RX_l, CommandStringS)
+                If Position Then
 
-                    line = Parse_filename(CurrentThread, Mid(RX_l, LineLength + Len(CommandStringS), Len(RX_l)))
+                    line = Parse_filename(CurrentThread, Mid(RX_l, Position + Len(CommandStringS), Len(RX_l)))
                     'Add the prefix and suffix to the filename if requested.
                     line = Add_Prefix_Suffix_extensionRX(CurrentThread, line)
 
@@ -525,10 +525,10 @@ Partial Public Class RS232Class
                 End If
             End If
 
-            LineLength = InStr(RX_l, "PUT-")
-            If LineLength Then
+            Position = InStr(RX_l, "PUT-")
+            If Position Then
 
-                line = Parse_filename(CurrentThread, Mid(RX_l, LineLength + 4, Len(RX_l)))
+                line = Parse_filename(CurrentThread, Mid(RX_l, Position + 4, Len(RX_l)))
                 'Add the prefix and suffix to the filename if requested.
                 line = Add_Prefix_Suffix_extensionRX(CurrentThread, line)
 
@@ -550,11 +550,11 @@ Partial Public Class RS232Class
             'there.  This stops GE machines from asking for a file to receive every
             'pass through.  At least GE2 and GE3 store their whole program.
             If Len(RemoteCmds_Internal(CurrentThread).ProgramID1) = 0 And Len(RemoteCmds_Internal(CurrentThread).ProgramID2) = 0 And Len(RemoteCmds_Internal(CurrentThread).FileReceiveRequest) = 0 Then
-                LineLength = 1
+                Position = 1
                 CommandStringS = "00001"
                 Do While File.Exists(Receive_dirs_internal(CurrentThread, 0) & "\" & Add_Prefix_Suffix_extensionRX(CurrentThread, CommandStringS))
-                    LineLength = LineLength + 1
-                    CommandStringS = Str(LineLength)
+                    Position = Position + 1
+                    CommandStringS = Str(Position)
                     'Strip out the spaces.
                     If Microsoft.VisualBasic.Left(CommandStringS, 1) = " " Then CommandStringS = Mid(CommandStringS, 2, 5)
 
@@ -574,11 +574,11 @@ Partial Public Class RS232Class
             End If
 
             If Len(RemoteCmds_Internal(CurrentThread).ProgramID1) > 1 Or RemoteCmds_Internal(CurrentThread).ProgramID1 = "(" Then
-                LineLength = InStr(RX_l, RemoteCmds_Internal(CurrentThread).ProgramID1)
-                If LineLength Then
-                    If Not (RemoteCmds_Internal(CurrentThread).ProgramID1 = "(" AndAlso RemoteCmds_Internal(CurrentThread).PermitCommandsInComments = True) OrElse ((RemoteCmds_Internal(CurrentThread).FileTransmitRequest = "" OrElse (InStr(RX_l, RemoteCmds_Internal(CurrentThread).FileTransmitRequest) <= LineLength)) AndAlso (RemoteCmds_Internal(CurrentThread).FileReceiveRequest = "" OrElse (InStr(RX_l, RemoteCmds_Internal(CurrentThread).FileReceiveRequest) <= LineLength)) AndAlso (RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest = "" OrElse (InStr(RX_l, RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest) <= LineLength))) Then
+                Position = InStr(RX_l, RemoteCmds_Internal(CurrentThread).ProgramID1)
+                If Position Then
+                    If Not (RemoteCmds_Internal(CurrentThread).ProgramID1 = "(" AndAlso RemoteCmds_Internal(CurrentThread).PermitCommandsInComments = True) OrElse ((RemoteCmds_Internal(CurrentThread).FileTransmitRequest = "" OrElse (InStr(RX_l, RemoteCmds_Internal(CurrentThread).FileTransmitRequest) <= Position)) AndAlso (RemoteCmds_Internal(CurrentThread).FileReceiveRequest = "" OrElse (InStr(RX_l, RemoteCmds_Internal(CurrentThread).FileReceiveRequest) <= Position)) AndAlso (RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest = "" OrElse (InStr(RX_l, RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest) <= Position))) Then
 
-                        line = Parse_filename(CurrentThread, Mid(RX_l, LineLength + Len(RemoteCmds_Internal(CurrentThread).ProgramID1) - 1, Len(RX_l)))
+                        line = Parse_filename(CurrentThread, Mid(RX_l, Position + Len(RemoteCmds_Internal(CurrentThread).ProgramID1) - 1, Len(RX_l)))
                         'Add the prefix and suffix to the filename if requested.
                         line = Add_Prefix_Suffix_extensionRX(CurrentThread, line)
 
@@ -596,11 +596,11 @@ Partial Public Class RS232Class
             End If
 
             If Len(RemoteCmds_Internal(CurrentThread).ProgramID2) > 1 Or RemoteCmds_Internal(CurrentThread).ProgramID2 = "(" Then
-                LineLength = InStr(RX_l, RemoteCmds_Internal(CurrentThread).ProgramID2)
-                If LineLength Then
-                    If Not (RemoteCmds_Internal(CurrentThread).ProgramID2 = "(" AndAlso RemoteCmds_Internal(CurrentThread).PermitCommandsInComments = True) OrElse ((RemoteCmds_Internal(CurrentThread).FileTransmitRequest = "" OrElse (InStr(RX_l, RemoteCmds_Internal(CurrentThread).FileTransmitRequest) <= LineLength)) AndAlso (RemoteCmds_Internal(CurrentThread).FileReceiveRequest = "" OrElse (InStr(RX_l, RemoteCmds_Internal(CurrentThread).FileReceiveRequest) <= LineLength)) AndAlso (RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest = "" OrElse (InStr(RX_l, RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest) <= LineLength))) Then
+                Position = InStr(RX_l, RemoteCmds_Internal(CurrentThread).ProgramID2)
+                If Position Then
+                    If Not (RemoteCmds_Internal(CurrentThread).ProgramID2 = "(" AndAlso RemoteCmds_Internal(CurrentThread).PermitCommandsInComments = True) OrElse ((RemoteCmds_Internal(CurrentThread).FileTransmitRequest = "" OrElse (InStr(RX_l, RemoteCmds_Internal(CurrentThread).FileTransmitRequest) <= Position)) AndAlso (RemoteCmds_Internal(CurrentThread).FileReceiveRequest = "" OrElse (InStr(RX_l, RemoteCmds_Internal(CurrentThread).FileReceiveRequest) <= Position)) AndAlso (RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest = "" OrElse (InStr(RX_l, RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest) <= Position))) Then
 
-                        line = Parse_filename(CurrentThread, Mid(RX_l, LineLength + Len(RemoteCmds_Internal(CurrentThread).ProgramID2) - 1, Len(RX_l)))
+                        line = Parse_filename(CurrentThread, Mid(RX_l, Position + Len(RemoteCmds_Internal(CurrentThread).ProgramID2) - 1, Len(RX_l)))
                         'Add the prefix and suffix to the filename if requested.
                         line = Add_Prefix_Suffix_extensionRX(CurrentThread, line)
 
@@ -638,15 +638,15 @@ Partial Public Class RS232Class
             '7.  Execute this command.
 
             If Len(RemoteCmds_Internal(CurrentThread).FileTransmitRequest) = 1 Then FileTransmitSearch = InStr(RX_l, RemoteCmds_Internal(CurrentThread).FileTransmitRequest)
-            If Len(RemoteCmds_Internal(CurrentThread).FileReceiveRequest) = 1 Then BackslashInUserFilename = InStr(RX_l, RemoteCmds_Internal(CurrentThread).FileReceiveRequest)
-            If Len(RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest) = 1 Then PCDNCcommand = InStr(RX_l, RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest)
-            If FileTransmitSearch Or BackslashInUserFilename Or PCDNCcommand Then
+            If Len(RemoteCmds_Internal(CurrentThread).FileReceiveRequest) = 1 Then FileReceiveSearch = InStr(RX_l, RemoteCmds_Internal(CurrentThread).FileReceiveRequest)
+            If Len(RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest) = 1 Then ContinuousDNCSearch = InStr(RX_l, RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest)
+            If FileTransmitSearch Or FileReceiveSearch Or ContinuousDNCSearch Then
                 If RemoteCmds_Internal(CurrentThread).PermitCommandsInComments Then
                     InsideComment = True
                 Else
-                    LineLength = InStr(RX_l, "(")
-                    If LineLength Then
-                        If (FileTransmitSearch And (FileTransmitSearch < LineLength)) Or (BackslashInUserFilename And (BackslashInUserFilename < LineLength)) Or (PCDNCcommand And (PCDNCcommand < LineLength)) Then
+                    Position = InStr(RX_l, "(")
+                    If Position Then
+                        If (FileTransmitSearch And (FileTransmitSearch < Position)) Or (FileReceiveSearch And (FileReceiveSearch < Position)) Or (ContinuousDNCSearch And (ContinuousDNCSearch < Position)) Then
                             InsideComment = True
                         End If
                     Else
@@ -657,8 +657,8 @@ Partial Public Class RS232Class
 
             'Checks to see if a transmit or receive request is embedded in the file.
             'Such commands must be followed by a line return.
-            For LineLength = 1 To Len(RX_l)
-                ThisLine_S = Mid(RX_l, LineLength, 1)
+            For Position = 1 To Len(RX_l)
+                ThisLine_S = Mid(RX_l, Position, 1)
                 If ThisLine_S = "(" Then ParenthStack = True
                 If ThisLine_S = ")" Then ParenthStack = False
 
@@ -666,7 +666,7 @@ Partial Public Class RS232Class
                 'If I am planning on permitting commands within comments, then I cannot ignore them here.
                 If RemoteCmds_Internal(CurrentThread).PermitCommandsInComments = True Or ParenthStack = False Then
                     If ThisLine_S = RemoteCmds_Internal(CurrentThread).ProgramID1 And InsideComment = False Then
-                        FilenameToInsert = Parse_filename(CurrentThread, Mid(RX_l, LineLength + 1, Len(RX_l)))
+                        FilenameToInsert = Parse_filename(CurrentThread, Mid(RX_l, Position + 1, Len(RX_l)))
 
                         'Add the prefix and suffix to the filename if requested.
                         FilenameToInsert = Add_Prefix_Suffix_extensionRX(CurrentThread, FilenameToInsert)
@@ -680,7 +680,7 @@ Partial Public Class RS232Class
                     End If
 
                     If ThisLine_S = RemoteCmds_Internal(CurrentThread).ProgramID2 And InsideComment = False Then
-                        FilenameToInsert = Parse_filename(CurrentThread, Mid(RX_l, LineLength + 1, Len(RX_l)))
+                        FilenameToInsert = Parse_filename(CurrentThread, Mid(RX_l, Position + 1, Len(RX_l)))
 
                         'Add the prefix and suffix to the filename if requested.
                         FilenameToInsert = Add_Prefix_Suffix_extensionRX(CurrentThread, FilenameToInsert)
@@ -696,7 +696,7 @@ Partial Public Class RS232Class
 
                     'Look for the Transmit command.
                     If ThisLine_S = RemoteCmds_Internal(CurrentThread).FileTransmitRequest Then
-                        line = Parse_filename(CurrentThread, Mid(RX_l, LineLength + 1, Len(RX_l)))
+                        line = Parse_filename(CurrentThread, Mid(RX_l, Position + 1, Len(RX_l)))
 
                         'Add the prefix and suffix to the filename if requested.
                         line = Add_Prefix_Suffix_extension(CurrentThread, line)
@@ -709,7 +709,7 @@ Partial Public Class RS232Class
 
                     'Respond to QM command.
                     If ThisLine_S = RemoteCmds_Internal(CurrentThread).ContinuousDNCFileRequest Then
-                        line = Parse_filename(CurrentThread, Mid(RX_l, LineLength + 1, Len(RX_l)))
+                        line = Parse_filename(CurrentThread, Mid(RX_l, Position + 1, Len(RX_l)))
 
                         'Add the prefix and suffix to the filename if requested.
                         line = Add_Prefix_Suffix_extension(CurrentThread, line)
@@ -722,7 +722,7 @@ Partial Public Class RS232Class
 
                     'Look for the Receive command.
                     If ThisLine_S = RemoteCmds_Internal(CurrentThread).FileReceiveRequest Then
-                        line = Parse_filename(CurrentThread, Mid(RX_l, LineLength + 1, Len(RX_l)))
+                        line = Parse_filename(CurrentThread, Mid(RX_l, Position + 1, Len(RX_l)))
 
                         'Add the prefix and suffix to the filename if requested.
                         line = Add_Prefix_Suffix_extensionRX(CurrentThread, line)
@@ -738,7 +738,7 @@ Partial Public Class RS232Class
 
 
                 End If
-            Next LineLength
+            Next Position
 
             'This section of code checks to see if the machine outputs to the screen that it is calculating geometry, and then is running a program (or some other
             'phrase).
@@ -770,9 +770,9 @@ Partial Public Class RS232Class
             'What if no text is specified.  Then don't search.
             CommandStringS = RemoteCmds_Internal(CurrentThread).MonitorProgIDCommand
             If Not CommandStringS = "" Then
-                LineLength = InStr(RX_l, CommandStringS)
-                If LineLength Then
-                    MonitorReturnLine_S = "MONITOR  -PROGRAM-" & Mid(RX_l, LineLength + Len(CommandStringS), Len(RX_l))
+                Position = InStr(RX_l, CommandStringS)
+                If Position Then
+                    MonitorReturnLine_S = "MONITOR  -PROGRAM-" & Mid(RX_l, Position + Len(CommandStringS), Len(RX_l))
                     Return MonitorReturnLine_S
                 End If
             End If

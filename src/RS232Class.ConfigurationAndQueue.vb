@@ -10,15 +10,15 @@ Partial Public Class RS232Class
     ''' must be added here too, or its copy keeps the old value.
     ''' </summary>
     Private Sub Update_configurations(ByVal Currentthread As UShort, ByVal ThreadNumber As UShort)
-        Dim RX_current_directory_as_string As String
-        Dim c_as_integer As UInteger
-        Dim c1_as_integer As UInteger
+        Dim Directory_list As String
+        Dim Position As UInteger
+        Dim Slot As UInteger
 
         Try
 
-            RX_current_directory_as_string = ""
-            c_as_integer = 0
-            c1_as_integer = 0
+            Directory_list = ""
+            Position = 0
+            Slot = 0
 
             Machine_name_Internal(ThreadNumber) = Machine_name(ThreadNumber)
 
@@ -97,14 +97,12 @@ Partial Public Class RS232Class
             RemoteCmds_Internal(ThreadNumber).Application2Launch = RemoteCmds(ThreadNumber).Application2Launch
             RemoteCmds_Internal(ThreadNumber).CMTReply = RemoteCmds(ThreadNumber).CMTReply
             RemoteCmds_Internal(ThreadNumber).UseKeyWordSearch = RemoteCmds(ThreadNumber).UseKeyWordSearch
-            If (SerialConfigs_Internal(ThreadNumber).RetryPortOpenEveryMinutes = 0) Then
-            End If
 
             ' Empties all 129 slots first, so a shorter directory list does not keep entries from
             ' a longer previous one. Both arrays need a second dimension of at least 129.
-            For c_as_integer = 0 To 128
-                Send_dirs_internal(ThreadNumber, c_as_integer) = ""
-                Receive_dirs_internal(ThreadNumber, c_as_integer) = ""
+            For Position = 0 To 128
+                Send_dirs_internal(ThreadNumber, Position) = ""
+                Receive_dirs_internal(ThreadNumber, Position) = ""
             Next
 
             'RX Dirs...
@@ -115,34 +113,33 @@ Partial Public Class RS232Class
             ' none, always fills the next slot. An empty setting therefore gives one empty entry,
             ' and a trailing comma gives an empty last entry. Nothing is trimmed, so a space after
             ' a comma stays in the path.
-            RX_current_directory_as_string = IODirs(ThreadNumber).ReceivedFileDirectory
-            c_as_integer = 0
-            c1_as_integer = 0
-            c_as_integer = InStr(RX_current_directory_as_string, ",")
-            Do Until (c_as_integer = 0)
-                Receive_dirs_internal(ThreadNumber, c1_as_integer) = Left(RX_current_directory_as_string, c_as_integer - 1)
-                c1_as_integer = c1_as_integer + 1
-                RX_current_directory_as_string = Mid(RX_current_directory_as_string, c_as_integer + 1, Len(RX_current_directory_as_string))
-                c_as_integer = InStr(RX_current_directory_as_string, ",")
+            Directory_list = IODirs(ThreadNumber).ReceivedFileDirectory
+            Position = 0
+            Slot = 0
+            Position = InStr(Directory_list, ",")
+            Do Until (Position = 0)
+                Receive_dirs_internal(ThreadNumber, Slot) = Left(Directory_list, Position - 1)
+                Slot = Slot + 1
+                Directory_list = Mid(Directory_list, Position + 1, Len(Directory_list))
+                Position = InStr(Directory_list, ",")
             Loop
-            Receive_dirs_internal(ThreadNumber, c1_as_integer) = RX_current_directory_as_string
+            Receive_dirs_internal(ThreadNumber, Slot) = Directory_list
 
             'TX Dirs..
             IODirs_Internal(ThreadNumber).SendFileDirectory = IODirs(ThreadNumber).SendFileDirectory
 
-            ' Same split as the receive list; the variable named for receive is reused for the
-            ' send list.
-            RX_current_directory_as_string = IODirs(ThreadNumber).SendFileDirectory
-            c_as_integer = 0
-            c1_as_integer = 0
-            c_as_integer = InStr(RX_current_directory_as_string, ",")
-            Do Until (c_as_integer = 0)
-                Send_dirs_internal(ThreadNumber, c1_as_integer) = Left(RX_current_directory_as_string, c_as_integer - 1)
-                c1_as_integer = c1_as_integer + 1
-                RX_current_directory_as_string = Mid(RX_current_directory_as_string, c_as_integer + 1, Len(RX_current_directory_as_string))
-                c_as_integer = InStr(RX_current_directory_as_string, ",")
+            ' Same split as the receive list.
+            Directory_list = IODirs(ThreadNumber).SendFileDirectory
+            Position = 0
+            Slot = 0
+            Position = InStr(Directory_list, ",")
+            Do Until (Position = 0)
+                Send_dirs_internal(ThreadNumber, Slot) = Left(Directory_list, Position - 1)
+                Slot = Slot + 1
+                Directory_list = Mid(Directory_list, Position + 1, Len(Directory_list))
+                Position = InStr(Directory_list, ",")
             Loop
-            Send_dirs_internal(ThreadNumber, c1_as_integer) = RX_current_directory_as_string
+            Send_dirs_internal(ThreadNumber, Slot) = Directory_list
 
             IODirs_Internal(ThreadNumber).AutoQueueDirectory = IODirs(ThreadNumber).AutoQueueDirectory
             IODirs_Internal(ThreadNumber).ActivityLogDirectory = IODirs(ThreadNumber).ActivityLogDirectory
@@ -179,8 +176,8 @@ Partial Public Class RS232Class
     End Sub
 
     Sub Add_2_Top_Of_Queue(ByVal currentthread As UShort, ByVal Fname As String)
-        Dim i_as_integer As Integer = 0
-        Dim last_location_used_as_integer As Integer = 0
+        Dim i As Integer = 0
+        Dim Last_used As Integer = 0
         Try
             ' When the head slot holds one of the three placeholder entries, the new file takes
             ' its place instead of pushing it down. The method then returns without updating
@@ -203,12 +200,12 @@ Partial Public Class RS232Class
 
             ' Finds the first empty slot, then moves everything below it down one place. With A,
             ' B, "" the loop stops at 2, B moves to 2, A to 1, and Fname goes into 0.
-            Do While Queue(currentthread, i_as_integer) <> ""
-                i_as_integer = i_as_integer + 1
+            Do While Queue(currentthread, i) <> ""
+                i = i + 1
             Loop
-            last_location_used_as_integer = i_as_integer
-            For i_as_integer = last_location_used_as_integer To 1 Step -1
-                Queue(currentthread, i_as_integer) = Queue(currentthread, i_as_integer - 1)
+            Last_used = i
+            For i = Last_used To 1 Step -1
+                Queue(currentthread, i) = Queue(currentthread, i - 1)
             Next
             Queue(currentthread, 0) = Fname
             ' Status shows caption 4 for an empty queue, otherwise caption 5 followed by the head
@@ -226,18 +223,18 @@ Partial Public Class RS232Class
     End Sub
 
     Sub Add_2_Bottom_Of_Queue(ByVal currentthread As UShort, ByVal Fname As String)
-        Dim i_as_integer As Integer = 0
-        Dim last_location_used_as_integer As Integer = 0
+        Dim i As Integer = 0
+        Dim Last_used As Integer = 0
         Try
             ' The new name goes into the first empty slot, so entries beyond an earlier gap are
             ' never reached.
-            Do While Queue(currentthread, i_as_integer) <> ""
-                i_as_integer = i_as_integer + 1
+            Do While Queue(currentthread, i) <> ""
+                i = i + 1
             Loop
 
-            last_location_used_as_integer = i_as_integer
+            Last_used = i
 
-            Queue(currentthread, last_location_used_as_integer) = Fname
+            Queue(currentthread, Last_used) = Fname
             MyThreadStatus(currentthread) = Status_Captions_internal(4)
             MyMachineStatus(currentthread) = ""
             If (Queue(currentthread, 0) <> "") Then
@@ -252,13 +249,13 @@ Partial Public Class RS232Class
     End Sub
 
     Sub Clear_queue(ByVal currentthread As UShort)
-        Dim Index_as_integer As UInteger = 0
+        Dim Index As UInteger = 0
         Try
-            Index_as_integer = 0
+            Index = 0
             ' All 129 slots are emptied, so the status below always ends up as caption 4.
-            Do Until (Index_as_integer > 128)
-                Queue(currentthread, Index_as_integer) = ""
-                Index_as_integer = Index_as_integer + 1
+            Do Until (Index > 128)
+                Queue(currentthread, Index) = ""
+                Index = Index + 1
             Loop
             MyThreadStatus(currentthread) = Status_Captions_internal(4)
             MyMachineStatus(currentthread) = ""
@@ -275,11 +272,11 @@ Partial Public Class RS232Class
     End Sub
 
     Sub Advance_queue(ByVal currentthread As UShort)
-        Dim Index_as_integer As Integer = 0
+        Dim Index As Integer = 0
         Try
             ' Drops the head and moves slots 1 to 128 up into 0 to 127.
-            For Index_as_integer = 0 To 127
-                Queue(currentthread, Index_as_integer) = Queue(currentthread, (Index_as_integer + 1))
+            For Index = 0 To 127
+                Queue(currentthread, Index) = Queue(currentthread, (Index + 1))
             Next
             ' Only this method sets QueueHasChanged; the add and clear methods signal through the
             ' QueueChanged event alone.
@@ -303,7 +300,7 @@ Partial Public Class RS232Class
         Dim DataSource As String = ""
         Dim BeginningOrEndOfCycle As String = ""
 
-        Dim i_as_UInteger As UInteger = 0
+        Dim Caption_length As UInteger = 0
         Try
             ' When monitoring is off for this port, the data is dropped with no event and no
             ' status change.
@@ -325,9 +322,9 @@ Partial Public Class RS232Class
                 ' time is added. The caption is padded with spaces to 36 characters before the
                 ' time. "Beginning of cycle :" is 20 characters and gets 16 spaces, and "Finish of
                 ' cycle :" is 17 and gets 19.
-                i_as_UInteger = Len(BeginningOrEndOfCycle)
-                If (i_as_UInteger <> 0) Then
-                    BeginningOrEndOfCycle = BeginningOrEndOfCycle & Space(36 - i_as_UInteger)
+                Caption_length = Len(BeginningOrEndOfCycle)
+                If (Caption_length <> 0) Then
+                    BeginningOrEndOfCycle = BeginningOrEndOfCycle & Space(36 - Caption_length)
                     ' HH gives 24-hour hours, here and in the event payload below.
                     BeginningOrEndOfCycle = BeginningOrEndOfCycle & Format(Now, "MM-dd-yyyy  HH:mm:ss")
                 End If

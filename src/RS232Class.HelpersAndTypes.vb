@@ -189,7 +189,7 @@ Partial Public Class RS232Class
             End Select
             If DirectoryPathName = "" Then Exit Function
             If My.Computer.FileSystem.DirectoryExists(DirectoryPathName) = False Then Exit Function
-            Dim DirectoryInfo As String() = Directory.GetFiles(DirectoryPathName)
+            Dim File_list As String() = Directory.GetFiles(DirectoryPathName)
             Dim filename As String
             Dim FileIndex As UInt32
             Dim SlashPosition As UInt32
@@ -202,8 +202,8 @@ Partial Public Class RS232Class
             If Me.IODirs_Internal(currentthread).ReplyPrefix <> "" Then
                 TempWriter(currentthread).WriteLine(Me.IODirs(currentthread).ReplyPrefix)
             End If
-            For FileIndex = 0 To CType(DirectoryInfo.Length - 1, UInt32)
-                filename = DirectoryInfo(FileIndex)
+            For FileIndex = 0 To CType(File_list.Length - 1, UInt32)
+                filename = File_list(FileIndex)
                 ' Strips the folder from each name. For "D:\send\O1234.nc", SlashPosition = 7, Mid
                 ' starts at 9, and the name written is "(O1234.nc)".
                 SlashPosition = CType(filename.LastIndexOf(IO.Path.DirectorySeparatorChar), UInt32)   'find the last folder separator in the fully qualified file specification

@@ -74,27 +74,27 @@ Partial Public Class RS232Class
         Dim receivedchar As String
         Dim inherrentlyEIA As Boolean = False
         Dim SolicitedStatus As Boolean = False
-        Dim eobstack As UInteger = 0
-        Dim Millisecondtimer As ULong
+        Dim IdlePasses As UInteger = 0
+        Dim HaltResetPasses As ULong
         Dim ReturnedData As String
         Dim QueuedFile As String
-        Dim ReceivingCMTFile As Byte
+        Dim ReceivedByte As Byte
         Dim count As UInteger
-        Dim linenumber As Integer
-        Dim ID_counter As UInteger
+        Dim UnansweredPolls As Integer
+        Dim OperatorWaitPasses As UInteger
 
         receivedchar = ""
         count = 0
         char_code = 0
         inherrentlyEIA = False
         SolicitedStatus = False
-        eobstack = 0
-        Millisecondtimer = 0
-        ID_counter = 0
+        IdlePasses = 0
+        HaltResetPasses = 0
+        OperatorWaitPasses = 0
         QueuedFile = ""
         ReturnedData = ""
         byte_count = 0
-        linenumber = 0
+        UnansweredPolls = 0
 
         Try
             ' The port index is read once from the shared counter. Every per-port array in this
@@ -238,7 +238,7 @@ Partial Public Class RS232Class
                     If count = 0 Then
                         MyThreadStatus(Number) = Status_Captions_internal(9)
                         Write_status_files(Number, MyThreadStatus(Number))
-                        Millisecondtimer = 0
+                        HaltResetPasses = 0
                         count = 1
                     End If
 
@@ -272,7 +272,7 @@ Partial Public Class RS232Class
                     End If
                     Write_status_files(Number, MyThreadStatus(Number))
                     count = 0
-                    Millisecondtimer = 0
+                    HaltResetPasses = 0
                 End If
 
 
@@ -307,7 +307,7 @@ Partial Public Class RS232Class
                             Advance_queue(Number)
                         End If
                     End If
-                    Millisecondtimer = 0
+                    HaltResetPasses = 0
                 End If
 
 
@@ -321,7 +321,7 @@ Partial Public Class RS232Class
                     RX_line_array(Number) = received_string 'record this for later use 
                     update_activity(Number, previous_activity.enumstatus.Redirection)
                     ReturnedData = Process_command(Number, received_string)
-                    Millisecondtimer = 0
+                    HaltResetPasses = 0
                 Else
                     'this runs if no redirected command
                     received_string = ""
@@ -330,10 +330,10 @@ Partial Public Class RS232Class
                     If byte_count Then
 
                         For count = 1 To byte_count
-                            ReceivingCMTFile = SerialComm(Number).Read()
+                            ReceivedByte = SerialComm(Number).Read()
                             ' Read values of 0 and 1 are skipped and never reach RX_data.
-                            If ReceivingCMTFile > 1 Then
-                                receivedchar = receivedchar & Chr(ReceivingCMTFile)
+                            If ReceivedByte > 1 Then
+                                receivedchar = receivedchar & Chr(ReceivedByte)
                             End If
                         Next
 
@@ -344,17 +344,17 @@ Partial Public Class RS232Class
                     ' idle counters. The clearing under Case "" below lets them run again.
                     If Len(RX_data(Number)) = 0 Then
                         System.Threading.Thread.Sleep(200)
-                        eobstack += 1
+                        IdlePasses += 1
                         If SerialConfigs_Internal(Number).HaltResetEveryMinutes > 0 Then
-                            Millisecondtimer += 1
+                            HaltResetPasses += 1
                         End If
-                        ID_counter += 1
+                        OperatorWaitPasses += 1
                     Else
 
                         System.Threading.Thread.Sleep(200)
-                        eobstack = 0
-                        Millisecondtimer = 0
-                        ID_counter = 0
+                        IdlePasses = 0
+                        HaltResetPasses = 0
+                        OperatorWaitPasses = 0
                         ' RX_data is rescanned from its start every pass and received_string is
                         ' rebuilt. A line without a terminator keeps accumulating until one
                         ' arrives.
@@ -515,7 +515,7 @@ Partial Public Class RS232Class
 
                     Case "MONITOR  -"
                         Haas_query(Number) = False
-                        linenumber = 0
+                        UnansweredPolls = 0
                         received_line = Mid(ReturnedData, 11, Len(ReturnedData))
                         Send_Monitor_Data(Number, received_line)
                         MyThreadStatus(Number) = Status_Captions_internal(4)
@@ -547,23 +547,23 @@ Partial Public Class RS232Class
                 End Select
 
                 ReturnedData = "" 'zero this out 
-                ' eobstack counts consecutive idle passes, and more than 10 is about 2.2 s of
+                ' IdlePasses counts consecutive idle passes, and more than 10 is about 2.2 s of
                 ' silence. Each time, a status query may be sent and the auto-queue directory is
                 ' checked, then the count starts over.
-                If eobstack > 10 Then
+                If IdlePasses > 10 Then
                     If SolicitedStatus = True Then
                         Serial_send(Number, "Q500" & vbCrLf)
                         Haas_query(Number) = True
-                        ' linenumber counts queries with no reply. A MONITOR reply sets it back to
+                        ' UnansweredPolls counts queries with no reply. A MONITOR reply sets it back to
                         ' 0. After 21 unanswered queries, about 46 s, DISCONNECTED is reported
                         ' once and counting starts again.
-                        linenumber += 1
-                        If linenumber > 20 Then
-                            linenumber = 0
+                        UnansweredPolls += 1
+                        If UnansweredPolls > 20 Then
+                            UnansweredPolls = 0
                             Send_Monitor_Data(Number, "DISCONNECTED")
                         End If
                     End If
-                    eobstack = 0
+                    IdlePasses = 0
 
 
                     If IODirs_Internal(Number).AutoQueueDirectory <> "" Then Check_AutoQueue_Directory(Number)
@@ -571,22 +571,22 @@ Partial Public Class RS232Class
                 If SerialConfigs_Internal(Number).HaltResetEveryMinutes > 0 Then
                     ' Idle passes sleep 200 ms each, so HaltResetEveryMinutes * 300 passes is
                     ' roughly that many minutes of silence. For example, 5 gives 1500 passes,
-                    ' about 300 s, plus loop overhead. Any received byte sets Millisecondtimer
+                    ' about 300 s, plus loop overhead. Any received byte sets HaltResetPasses
                     ' back to 0, so the reset only happens after continuous quiet.
-                    If Millisecondtimer > (SerialConfigs_Internal(Number).HaltResetEveryMinutes * 300) Then
+                    If HaltResetPasses > (SerialConfigs_Internal(Number).HaltResetEveryMinutes * 300) Then
                         Auto_Halt_Reset(Number)
-                        Millisecondtimer = 0
+                        HaltResetPasses = 0
                     End If
-                Else : Millisecondtimer = 0
+                Else : HaltResetPasses = 0
                 End If
 
                 ' More than 100 idle passes, about 20 s, ends a pending wait for the next command.
-                If ID_counter > 100 Then
+                If OperatorWaitPasses > 100 Then
                     If WaitForNextCommand(Number) = True Then
                         WaitForNextCommand(Number) = False
                         update_activity(Number, previous_activity.enumstatus.OperatorInputTimeout)
                     End If
-                    ID_counter = 0
+                    OperatorWaitPasses = 0
                 End If
 
             Loop

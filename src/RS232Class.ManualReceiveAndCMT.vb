@@ -4,13 +4,13 @@ Imports System.IO
 Partial Public Class RS232Class
 
     Private Sub Separate_files(ByVal currentthread As UShort, ByVal Fname As String)
-        Dim new_filename As String = "", temp_str As String = "", temp_filename As String = "", rembuf As String = "", posit As Integer, i As Integer, programid1 As String = "", truncatechars As String = ""
+        Dim Folder As String = "", temp_str As String = "", temp_filename As String = "", rembuf As String = "", posit As Integer, i As Integer, programid1 As String = "", truncatechars As String = ""
         programid1 = RemoteCmds_Internal(currentthread).ProgramID1
         truncatechars = IODirs_Internal(currentthread).TruncateCharacters
         Number_of_extracted_files(currentthread) = 0
         Try
             posit = Fname.LastIndexOf("\") + 1
-            new_filename = Mid(Fname, 1, posit)
+            Folder = Mid(Fname, 1, posit)
             temp_str = Mid(Fname, posit + 1, Len(Fname))
             Filename_to_separate(currentthread) = temp_str
             update_activity(currentthread, 41) ' separating files started at line
@@ -43,7 +43,7 @@ Partial Public Class RS232Class
                             temp_filename += IODirs_Internal(currentthread).FileExtensionsRX
                         End If
                     End If
-                    temp_filename = new_filename + temp_filename
+                    temp_filename = Folder + temp_filename
                 End If
                 rembuf = rembuf + temp_str + vbCrLf
             Loop
@@ -186,7 +186,7 @@ Partial Public Class RS232Class
     End Sub
 
     Private Function Save_string_as_file(ByVal currentthread As Short, ByVal RX_ln As String, ByVal Fname As String) As Boolean
-        Dim posit As Integer = 0, tempstr As String = "", temp_char As String = "", tempfilename As String = ""
+        Dim posit As Integer = 0, tempstr As String = "", temp_char As String = "", FileText As String = ""
         Try
             Save_string_as_file = False
             tempstr = Mid(RX_ln, 1, 1024)
@@ -210,51 +210,51 @@ Partial Public Class RS232Class
                 Case 0
                     Exit Function
                 Case 1
-                    tempfilename = Replace(RX_ln, vbLf & vbCr & vbCr, vbCrLf)
+                    FileText = Replace(RX_ln, vbLf & vbCr & vbCr, vbCrLf)
                 Case 2
-                    tempfilename = Replace(RX_ln, vbLf & vbCr, vbCrLf)
+                    FileText = Replace(RX_ln, vbLf & vbCr, vbCrLf)
                 Case 3
-                    tempfilename = Replace(RX_ln, vbLf, vbCrLf)
+                    FileText = Replace(RX_ln, vbLf, vbCrLf)
                 Case 4
-                    tempfilename = Replace(RX_ln, vbCr, vbCrLf)
+                    FileText = Replace(RX_ln, vbCr, vbCrLf)
                 Case 5
                     If SerialConfigs_Internal(currentthread).SendCode = CodeTypeOptions.EIA Then
                         posit = InStr(RX_ln, Chr(128))
                         While Not (posit = 0)
                             tempstr = (Mid(RX_ln, 1, posit - 1))
                             RX_ln = (Mid(RX_ln, posit + 1, Len(RX_ln)))
-                            tempfilename = tempfilename + Code_convert_EIA_RX(currentthread, tempstr) + vbCrLf
+                            FileText = FileText + Code_convert_EIA_RX(currentthread, tempstr) + vbCrLf
                             posit = InStr(RX_ln, Chr(128))
                         End While
                     Else
-                        tempfilename = RX_ln
+                        FileText = RX_ln
                     End If
                 Case 6
-                    tempfilename = RX_ln
+                    FileText = RX_ln
             End Select
             '######################################
             '####   Masking characters code    ####
             '######################################
             If Thread_command(currentthread).FileToManuallyReceive = "" Or Thread_command(currentthread).ApplyRulesWhileReceiving Then
-                posit = InStr(tempfilename, vbCrLf)
+                posit = InStr(FileText, vbCrLf)
                 If Not (posit = 0) Then
                     If SerialConfigs_Internal(currentthread).IgnoreDataBeforeFirstEOB Then
-                        tempfilename = Mid(tempfilename, posit + 2, Len(tempfilename))
+                        FileText = Mid(FileText, posit + 2, Len(FileText))
                     End If
                 End If
-                posit = tempfilename.LastIndexOf(vbLf)
+                posit = FileText.LastIndexOf(vbLf)
                 If SerialConfigs_Internal(currentthread).IgnoreDataAfterLastEOB Then
-                    tempfilename = Mid(tempfilename, 1, posit + 1)
+                    FileText = Mid(FileText, 1, posit + 1)
                 End If
                 '####   Masking characters code
                 For i As Int32 = 1 To Len(SerialConfigs_Internal(currentthread).Characters2MaskwhenReceiving)
                     temp_char = (Mid(SerialConfigs_Internal(currentthread).Characters2MaskwhenReceiving, i, 1))
-                    tempfilename = Replace(tempfilename, temp_char, "")
+                    FileText = Replace(FileText, temp_char, "")
                 Next
             End If
             '######################################
             TempWriter(currentthread) = New StreamWriter(Fname, False) ' open temp file
-            TempWriter(currentthread).Write(tempfilename)
+            TempWriter(currentthread).Write(FileText)
             TempWriter(currentthread).Close()
             Save_string_as_file = True
         Catch ex As Exception

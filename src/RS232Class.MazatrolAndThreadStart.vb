@@ -25,7 +25,7 @@ Partial Public Class RS232Class
         Dim Single_CMT_File_Id As String = ""
         Dim first_special_character_start_location As Integer = 0
         Dim first_special_character_end_location As Integer = 0
-        Dim slash_location As Integer = 0
+        Dim Char_location As Integer = 0
         Dim block_number_start_pos As Integer = 0
 
         Oneletter = ""
@@ -236,15 +236,15 @@ Partial Public Class RS232Class
                         ' LF becomes ";" and CR becomes "|". This keeps each block on one line
                         ' once it is stored with vbCrLf. Example: "AB" CR LF "CD" becomes
                         ' "AB|;CD".
-                        slash_location = InStr(Single_CMT_Block_Name, Chr(10))
-                        Do Until slash_location = 0
-                            Mid(Single_CMT_Block_Name, slash_location, 1) = ";"
-                            slash_location = InStr(Single_CMT_Block_Name, Chr(10))
+                        Char_location = InStr(Single_CMT_Block_Name, Chr(10))
+                        Do Until Char_location = 0
+                            Mid(Single_CMT_Block_Name, Char_location, 1) = ";"
+                            Char_location = InStr(Single_CMT_Block_Name, Chr(10))
                         Loop
-                        slash_location = InStr(Single_CMT_Block_Name, Chr(13))
-                        Do Until slash_location = 0
-                            Mid(Single_CMT_Block_Name, slash_location, 1) = "|"
-                            slash_location = InStr(Single_CMT_Block_Name, Chr(13))
+                        Char_location = InStr(Single_CMT_Block_Name, Chr(13))
+                        Do Until Char_location = 0
+                            Mid(Single_CMT_Block_Name, Char_location, 1) = "|"
+                            Char_location = InStr(Single_CMT_Block_Name, Chr(13))
                         Loop
                         ' The two characters after ETX are stored after "_" with every block.
                         Single_CMT_File_Id = Mid(input_string, first_special_character_end_location + 1, 2)

@@ -14,18 +14,18 @@ Partial Public Class RS232Class
 #Region "Thread Methods"
     Private Function Parse_string(ByVal currentthread As UShort, ByVal em As String) As String
         'returns the original em with modifications
-        Dim Pause_duration As String = ""
-        Dim NULL_String As String = ""
+        Dim Repeated_chars As String = ""
+        Dim Bracket_text As String = ""
         Dim Char_pos As UInteger = 0
-        Dim Place_holder As UInteger = 0
-        Dim End_pause_info As UInteger = 0
-        Dim Num_NULLS As UInteger = 0
+        Dim Comma_pos As UInteger = 0
+        Dim Close_pos As UInteger = 0
+        Dim Repeats As UInteger = 0
         Dim j As UInteger = 0
         Dim m As String
 
         Try
 
-            Num_NULLS = 0
+            Repeats = 0
 
             ' Word tokens are replaced wherever they occur, even inside other text. They are
             ' replaced before brackets are expanded, so bracket output is never turned back into a
@@ -67,33 +67,33 @@ Partial Public Class RS232Class
             ' character it produces that is itself "<" or ">" gets parsed again.
             While InStr(em, "<") <> 0 'finds an opening bracket
                 Char_pos = InStr(em, "<")
-                End_pause_info = InStr(em, ">")
+                Close_pos = InStr(em, ">")
 
 
                 ' The first ">" in the whole string is used. A stray ">" ahead of the next "<"
                 ' therefore stops expansion, and every later bracket stays as literal text.
-                If End_pause_info = 0 Or End_pause_info < Char_pos Then Exit While  'if no closing bracket exists or out of order, quit loop
+                If Close_pos = 0 Or Close_pos < Char_pos Then Exit While  'if no closing bracket exists or out of order, quit loop
 
-                NULL_String = Mid(em, Char_pos + 1, End_pause_info - Char_pos - 1)
-                Place_holder = InStr(NULL_String, ",")
-                If Place_holder > 0 Then ' if there's a comma inbetween, extract the number of repeats
+                Bracket_text = Mid(em, Char_pos + 1, Close_pos - Char_pos - 1)
+                Comma_pos = InStr(Bracket_text, ",")
+                If Comma_pos > 0 Then ' if there's a comma inbetween, extract the number of repeats
                     ' Only the first three characters after the comma count, so at most 999
                     ' repeats. Val ignores whatever follows them.
-                    Num_NULLS = Val(Mid(NULL_String, Place_holder + 1, 3))
-                    If Num_NULLS > 0 Then
-                        Pause_duration = ""
-                        For j = 1 To Num_NULLS
+                    Repeats = Val(Mid(Bracket_text, Comma_pos + 1, 3))
+                    If Repeats > 0 Then
+                        Repeated_chars = ""
+                        For j = 1 To Repeats
                             ' Val of the text before the comma gives the character code. A code
                             ' outside Chr's range raises, and the catch below then returns an
                             ' empty string rather than a partial result.
-                            Pause_duration = Pause_duration & Chr(Val(NULL_String))
+                            Repeated_chars = Repeated_chars & Chr(Val(Bracket_text))
                         Next j
-                        em = Left(em, Char_pos - 1) & (Pause_duration & Mid(em, End_pause_info + 1, Len(em)))
+                        em = Left(em, Char_pos - 1) & (Repeated_chars & Mid(em, Close_pos + 1, Len(em)))
                     Else ' if number of repeats is <=0 then just extract a single character for <>
-                        em = Left(em, Char_pos - 1) & Chr(Val(NULL_String)) & Mid(em, End_pause_info + 1, Len(em))
+                        em = Left(em, Char_pos - 1) & Chr(Val(Bracket_text)) & Mid(em, Close_pos + 1, Len(em))
                     End If
                 Else 'if no comma inbetween then
-                    em = Left(em, Char_pos - 1) & Chr(Val(NULL_String)) & Mid(em, End_pause_info + 1, Len(em))
+                    em = Left(em, Char_pos - 1) & Chr(Val(Bracket_text)) & Mid(em, Close_pos + 1, Len(em))
 
                 End If
             End While
@@ -142,26 +142,26 @@ Partial Public Class RS232Class
                 results = ""
                 GoTo Skip_to_end
             End If
-            Dim Array_Of_bits() As String = New String(5) {}
+            Dim Words() As String = New String(5) {}
             ' The last segment is split on spaces into at most five words. Anything after the
             ' fifth space is dropped. Index 0 is never used.
             For p = 1 To 5
                 s = InStr(f1, " ")
                 If s <> 0 Then
-                    Array_Of_bits(p) = Left(f1, s - 1)
+                    Words(p) = Left(f1, s - 1)
                     f1 = Mid(f1, s + 1, Len(f1))
                 Else
-                    Array_Of_bits(p) = f1
+                    Words(p) = f1
                     f1 = ""
                 End If
             Next
 
             For p = 1 To 5
-                If Array_Of_bits(p) <> "" Then
+                If Words(p) <> "" Then
                     ' A word starting with "/" is a qualifier. It must occur in the search
                     ' directory's path, otherwise nothing is returned.
-                    If Left(Array_Of_bits(p), 1) = "/" Then 'qualifier
-                        If InStr(UCase(Path), Mid(Array_Of_bits(p), 2, (Len(Array_Of_bits(p)) - 1))) = 0 Then
+                    If Left(Words(p), 1) = "/" Then 'qualifier
+                        If InStr(UCase(Path), Mid(Words(p), 2, (Len(Words(p)) - 1))) = 0 Then
                             GoTo Skip_to_end
                         End If
                     End If
@@ -172,19 +172,19 @@ Partial Public Class RS232Class
             For Count = LBound(dirs) To UBound(dirs)
                 f1 = dirs(Count)
                 For p = 1 To 5
-                    If Array_Of_bits(p) <> "" Then
-                        If Left(Array_Of_bits(p), 1) <> "/" Then
+                    If Words(p) <> "" Then
+                        If Left(Words(p), 1) <> "/" Then
                             ' Keywords are tested against the full uppercased path from GetFiles,
                             ' so a word found only in a directory name also matches.
-                            If InStr(UCase(f1), Array_Of_bits(p)) = 0 Then
+                            If InStr(UCase(f1), Words(p)) = 0 Then
                                 ' Any word other than an OP word that is missing rejects this
                                 ' file. An OP word gets a second chance through the spelled-out
                                 ' variants below.
-                                If Left(Array_Of_bits(p), 2) <> "OP" Then GoTo 100
+                                If Left(Words(p), 2) <> "OP" Then GoTo 100
                                 ' Up to three digits after "OP" form the number. For example,
                                 ' "OP10" accepts "OP 10", "OP#10", "OP #10" or "10TH OP" in the
                                 ' file path.
-                                i = Val(Mid(Array_Of_bits(p), 3, 3))
+                                i = Val(Mid(Words(p), 3, 3))
                                 Select Case i
                                     Case 1
                                         ' Continue For moves on to the next keyword of the same
@@ -264,7 +264,7 @@ Skip_to_end:
 
                     If Results <> "" Then
                         s3 = Results
-                        GoTo baddy
+                        GoTo Finish
                     End If
 
                 End If
@@ -278,14 +278,14 @@ Skip_to_end:
                     For i = LBound(dirs) To UBound(dirs)
                         If InStr(File.ReadAllText(dirs(i)), fname) <> 0 Then
                             s3 = dirs(i)
-                            GoTo baddy
+                            GoTo Finish
                         End If
                     Next
                 End If
 
             Else
                 s3 = Results
-                GoTo baddy
+                GoTo Finish
             End If
 
             If IODirs_Internal(CurrentThread).SearchChildDirectories = True Then
@@ -293,7 +293,7 @@ Skip_to_end:
                 dirs = Directory.GetDirectories(Path)
                 If dirs.Length = 0 Then
                     s3 = ""
-                    GoTo baddy
+                    GoTo Finish
                 End If
 
                 For j = LBound(dirs) To UBound(dirs)
@@ -302,15 +302,15 @@ Skip_to_end:
                     Results = Find_it(CurrentThread, dirs(j), fname)
                     If Results <> "" Then
                         s3 = Results
-                        GoTo baddy
+                        GoTo Finish
                     End If
                 Next
 
                 s3 = ""
-                GoTo baddy
+                GoTo Finish
             Else
                 s3 = ""
-                GoTo baddy
+                GoTo Finish
             End If
 
         Catch ex As Exception
@@ -318,7 +318,7 @@ Skip_to_end:
             RaiseEvent ExceptionThrown(CurrentThread, "Find_it", ex)
         End Try
 
-baddy:  Return s3
+Finish:  Return s3
     End Function
 
     Private Function Mask_On_RX(ByVal CurrentThread As UShort, ByVal text As String) As String

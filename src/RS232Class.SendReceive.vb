@@ -14,15 +14,15 @@ Partial Public Class RS232Class
         Dim l As Long
         Dim value As UInteger
         Dim slen As UInteger
-        Dim templen As UInteger
+        Dim ProgressStep As UInteger
         Dim Blocked_on_CTS As Boolean
         Dim Blocked_on_DSR As Boolean
-        Dim SendingLine As Boolean = False
+        Dim SkipThisLine As Boolean = False
         Dim Templn As Long = 0
-        Dim FiveCTemp As Long = 0
+        Dim LastProgress As Long = 0
         Dim Percent As String = ""
         Dim LastPercent As String = ""
-        Dim SkipBlankLines As Boolean = True
+        Dim SendingAllowed As Boolean = True
         Dim FileReadBreak As Boolean = False
         Dim KickInterval As UInteger = 0
         Dim CallLine As String
@@ -54,20 +54,19 @@ Partial Public Class RS232Class
             Thread.Sleep(200)
         End If
 
-        ' When SkipDataUpto is set, sending starts disabled. SkipBlankLines being True means lines
-        ' may be sent.
+        ' When SkipDataUpto is set, sending starts disabled.
         If SerialConfigs_Internal(CurrentThread).SkipDataUpto <> "" Then
-            SkipBlankLines = False
+            SendingAllowed = False
         End If
         Try
             l = FileLen(Fname)
             ' Progress is rewritten about every 1/40 of the file, but never more often than every
             ' 1000 characters. For example, 200,000 bytes gives 5000, while 20,000 bytes gives
             ' 500, which is raised to 1000.
-            templen = CUInt(l / 40)
+            ProgressStep = CUInt(l / 40)
             ' if the number is too small, there would be too much IO done to update the progress - Modified V2.2.9 July 9, 2008
-            If templen < 1000 Then
-                templen = 1000
+            If ProgressStep < 1000 Then
+                ProgressStep = 1000
             End If
             FileSendStatus(CurrentThread, 0) = l
             TempReader(CurrentThread) = My.Computer.FileSystem.OpenTextFileReader(Fname)
@@ -146,7 +145,7 @@ Partial Public Class RS232Class
                 value = Len(SerialConfigs_Internal(CurrentThread).SkipLinesThatContain)
                 If value <> 0 Then
                     If InStr(s, SerialConfigs_Internal(CurrentThread).SkipLinesThatContain) Then
-                        SendingLine = True
+                        SkipThisLine = True
                     End If
                 End If
 
@@ -157,7 +156,7 @@ Partial Public Class RS232Class
                     ' longer.
                     If Len(s) > value Then
                         If Left(s, value) = SerialConfigs_Internal(CurrentThread).SkipLinesThatStartWith Then
-                            SendingLine = True
+                            SkipThisLine = True
                         End If
                     End If
                 End If
@@ -177,8 +176,8 @@ Partial Public Class RS232Class
                 'Are we allowed to send blank lines ?
                 If SerialConfigs_Internal(CurrentThread).SendBlankLines = True Or Len(s) > 0 Then
                     'Are we in a section where we are allowed to send lines ?
-                    If SkipBlankLines = True Then
-                        If Not SendingLine Then
+                    If SendingAllowed = True Then
+                        If Not SkipThisLine Then
                             s = s & Parse_string(CurrentThread, SerialConfigs_Internal(CurrentThread).EOBstring)
                             TimerKickMe(CurrentThread) = (TimerCount + KickInterval) ' Thread safe - Modified V2.3.3 Aug 19, 2011
 
@@ -189,7 +188,7 @@ Partial Public Class RS232Class
                             If Thread_command(CurrentThread).ResetFile Then
                                 FileReadBreak = True
                             End If
-                            If Templn > (FiveCTemp + templen) Then
+                            If Templn > (LastProgress + ProgressStep) Then
                                 ' Example: 150,000 of 200,000 counted bytes formats as "75".
                                 Percent = FormatNumber(Templn / l * 100, 0)
 
@@ -199,27 +198,27 @@ Partial Public Class RS232Class
                                     MyMachineStatus(CurrentThread) = Percent & "%" & Status_Captions_internal(19)
                                     Write_status_files(CurrentThread, MyThreadStatus(CurrentThread))
                                 End If
-                                FiveCTemp = Templn
+                                LastProgress = Templn
                             End If
                         End If
                     End If
                 End If
-                SendingLine = False
+                SkipThisLine = False
                 ' This check runs after the send decision, so the line containing SkipDataUpto is
                 ' not sent but the lines after it are. The opposite holds for SkipLinesAfter: its
                 ' own line is sent and the lines after it are not.
                 If SerialConfigs_Internal(CurrentThread).SkipDataUpto <> "" Then
-                    If (Not SkipBlankLines) Then
+                    If (Not SendingAllowed) Then
                         value = InStr(s, SerialConfigs_Internal(CurrentThread).SkipDataUpto)
                         If value <> 0 Then
-                            SkipBlankLines = True
+                            SendingAllowed = True
                         End If
                     End If
                 End If
                 If SerialConfigs_Internal(CurrentThread).SkipLinesAfter <> "" Then
                     value = InStr(s, SerialConfigs_Internal(CurrentThread).SkipLinesAfter)
                     If value <> 0 Then
-                        SkipBlankLines = False
+                        SendingAllowed = False
                     End If
                 End If
             Loop
@@ -307,12 +306,12 @@ Partial Public Class RS232Class
 
     Private Sub Serial_send2(ByVal currentthread As UInt16, ByVal em As String)
         Dim InBuffer As UInteger = 0
-        Dim ReceivedStr As String = ""
+        Dim CharToSend As String = ""
         Dim t As UInteger = 0
         Dim t2 As UInteger = 0
         Dim b As Byte
         Dim RcvdXoff As Boolean = False
-        Dim Cts_total As UInteger = 0
+        Dim XoffWait As UInteger = 0
         Try
             If SerialConfigs_Internal(currentthread).ForceUpperCase Then
                 em = UCase(em) ' forcing uppercase letter
@@ -323,7 +322,7 @@ Partial Public Class RS232Class
                 em = Code_convert_EIA_TX(currentthread, em)
             End If
             For t = 1 To Len(em) ' iterate for every character
-                ReceivedStr = Mid(em, t, 1)
+                CharToSend = Mid(em, t, 1)
 
                 ' Waits until at most one character is still unwritten, so flow control is checked
                 ' before every character rather than once per block.
@@ -365,11 +364,11 @@ Partial Public Class RS232Class
                         Exit Do
                     End If
                     Thread.Sleep(100)
-                    Cts_total += 1
+                    XoffWait += 1
                     ' Each wait pass sleeps 100 ms, so SafetyTimoutSeconds * 10 passes is that
                     ' many seconds. For example, 30 seconds gives 300 passes. With
                     ' ResetOnSafetyTimout off, an XOFF is waited out with no limit.
-                    If (Cts_total > (SerialConfigs_Internal(currentthread).SafetyTimoutSeconds * 10)) And SerialConfigs_Internal(currentthread).ResetOnSafetyTimout Then
+                    If (XoffWait > (SerialConfigs_Internal(currentthread).SafetyTimoutSeconds * 10)) And SerialConfigs_Internal(currentthread).ResetOnSafetyTimout Then
                         Thread_command(currentthread).ResetFile = True
                         update_activity(currentthread, 3)
                         Exit Sub
@@ -377,8 +376,8 @@ Partial Public Class RS232Class
                 Loop
                 ' The count restarts for every character, so the timeout applies to a single
                 ' stalled character, not the whole block.
-                Cts_total = 0
-                SerialComm(currentthread).Write(ReceivedStr)
+                XoffWait = 0
+                SerialComm(currentthread).Write(CharToSend)
                 Thread.Sleep(SerialConfigs_Internal(currentthread).TimeDelayBetweenCharactersMS)
             Next
             Thread.Sleep(SerialConfigs_Internal(currentthread).TimeDelayBetweenBlocksMS)
@@ -400,7 +399,7 @@ Partial Public Class RS232Class
         Dim SecondsOfTimeout As UInteger = 0
         Dim ReceivedASC As Byte
         Dim TempStr As String = ""
-        Dim str As FileInfo
+        Dim NewFile As FileInfo
 
         Try
 
@@ -500,10 +499,10 @@ Partial Public Class RS232Class
             TempWriter(Currentthread).Close()
             update_activity(Currentthread, 9) ' Test passes - store this file in the list of *.TX1 files.
             LastFileReceived(Currentthread) = Fname
-            str = My.Computer.FileSystem.GetFileInfo(Fname)
+            NewFile = My.Computer.FileSystem.GetFileInfo(Fname)
             ' BytesReceived is the size of the saved file after masking, not the number of bytes
             ' read.
-            BytesReceived(Currentthread) = str.Length
+            BytesReceived(Currentthread) = NewFile.Length
 
             If SerialConfigs_Internal(Currentthread).Separate_files_by_IDs Then
                 Separate_files(Currentthread, Fname)
@@ -514,7 +513,7 @@ Partial Public Class RS232Class
 
                 ' A confirmation is queued only when a prefix is configured, and it carries the
                 ' last complete line.
-                Queue_Received_file_confirmation(Currentthread, Fname, str.Length, LastLine(Currentthread))
+                Queue_Received_file_confirmation(Currentthread, Fname, NewFile.Length, LastLine(Currentthread))
                 'Modified V.2.3 April 25, 2011
             End If
 

@@ -800,9 +800,9 @@ Public Class Service1
         Dim GetPort, GetKey As Integer
         Dim b As UInt32
         Dim Filename2Read As String
-        Dim templong As UInt16
+        Dim LineCount As UInt16
         b = 0
-        templong = 0
+        LineCount = 0
         Filename2Read = ""
         GetPort = 0 : GetKey = Number_of_Machines - 1
         If ReadAll = False Then
@@ -841,12 +841,12 @@ Public Class Service1
                 Filename2Read = Scratchpad_directory + "\Directory list for " + DNC_windows.Machine_name(b)
                 If Not My.Computer.FileSystem.FileExists(Filename2Read) Then Continue For
                 TempReader = New IO.StreamReader(Filename2Read)
-                templong = 0
+                LineCount = 0
                 While TempReader.EndOfStream = False
                     'Read a line form the config file
                     s = TempReader.ReadLine()
-                    buffer(templong) = s
-                    templong += 1
+                    buffer(LineCount) = s
+                    LineCount += 1
                 End While
                 TempReader.Close()
 
