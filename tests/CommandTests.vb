@@ -11,7 +11,7 @@ Public Class CommandTests
     End Function
 
     <Fact>
-    Public Sub D10_barcode_and_tool_wear_reports_are_recorded_for_their_machine()
+    Public Sub barcode_and_tool_wear_reports_are_recorded_for_their_machine()
         F.Cnc(1).Send("-TLW-0005-12.5" & vbCrLf)
         Assert.True(FileHas("Monitor file for M1", "-TLW-0005-12.5"))
         Assert.True(FileHas("Activity file for M1", "Tool wear report received for tool#0005: 12.5 minutes"))
@@ -24,7 +24,7 @@ Public Class CommandTests
     End Sub
 
     <Fact>
-    Public Sub D13_the_activity_log_is_trimmed_to_its_limit_and_copied_whole_to_its_folder()
+    Public Sub the_activity_log_is_trimmed_to_its_limit_and_copied_whole_to_its_folder()
         For J As Integer = 1 To 20
             F.Cnc(1).Send("NOISE" & J & vbCrLf)
             Thread.Sleep(250)
@@ -38,13 +38,13 @@ Public Class CommandTests
     End Sub
 
     <Fact>
-    Public Sub D13_a_file_request_lands_in_the_condensed_activity_log()
+    Public Sub a_file_request_lands_in_the_condensed_activity_log()
         F.Cnc(1).Send("GET:CONDENSED.NC" & vbCrLf)
         Assert.True(FileHas("Condensed activity file for M1", "Request for file CONDENSED.NC"))
     End Sub
 
     <Fact>
-    Public Sub D13_a_halt_and_reset_closes_and_reopens_the_port()
+    Public Sub a_halt_and_reset_closes_and_reopens_the_port()
         ServiceFixture.ServerCommand("crash M2")
         Assert.True(FileHas("Security log", "'Halt/Reset port  1' (M2)"))
         Assert.True(ServiceFixture.Restarted("M2"))
@@ -52,7 +52,7 @@ Public Class CommandTests
     End Sub
 
     <Fact>
-    Public Sub D6_monitor_commands_write_the_FactoryWiz_and_monitor_files()
+    Public Sub monitor_commands_write_the_FactoryWiz_and_monitor_files()
         Dim Hour As String = Format(Now, "yyyy-MM-dd HH")
         F.Cnc(1).Send("CYCLE START" & vbCrLf)
         Assert.True(FileHas("Monitor file for M1", "Beginning of cycle :"))
@@ -66,7 +66,7 @@ Public Class CommandTests
     End Sub
 
     <Fact>
-    Public Sub D6_operator_and_mode_reports_are_recorded_as_monitor_data()
+    Public Sub operator_and_mode_reports_are_recorded_as_monitor_data()
         For Each Report As String In {"MODE-AUTO", "IDLE-SETUP", "IDLE-LUNCH", "PAUSED-X", "RESUME-"}
             F.Cnc(1).Send(Report & vbCrLf)
         Next
@@ -79,7 +79,7 @@ Public Class CommandTests
     End Sub
 
     <Fact>
-    Public Sub D6_a_Haas_machine_is_polled_with_Q500_and_its_reply_is_recorded()
+    Public Sub a_Haas_machine_is_polled_with_Q500_and_its_reply_is_recorded()
         'Like a machine, reply only after a fresh poll has arrived whole: polls left unread are dropped
         F.Cnc(5).Drain()
         Assert.Contains("Q500" & vbCrLf, F.Cnc(5).Receive("Q500" & vbCrLf, 10))
@@ -89,7 +89,7 @@ Public Class CommandTests
     End Sub
 
     <Fact>
-    Public Sub D7_redirected_commands_are_processed_by_the_other_machine_until_cancelled()
+    Public Sub redirected_commands_are_processed_by_the_other_machine_until_cancelled()
         ServiceFixture.SetQueue("M1")
         ServiceFixture.SetQueue("M2")
         F.Cnc(1).Send("REDIR-M2" & vbCrLf)
@@ -117,7 +117,7 @@ Public Class CommandTests
     End Sub
 
     <Fact>
-    Public Sub D8_lines_after_APPEND_are_appended_to_the_file_until_CANCEL()
+    Public Sub lines_after_APPEND_are_appended_to_the_file_until_CANCEL()
         Dim Appended As String = ServiceFixture.Root & "/recv/APPENDED.TXT"
         F.Cnc(1).Send("APPEND-APPENDED.TXT" & vbCrLf)
         Thread.Sleep(500)
@@ -140,7 +140,7 @@ Public Class CommandTests
     End Sub
 
     <Fact>
-    Public Sub D9_STATUS_queues_the_version_and_port_report()
+    Public Sub STATUS_queues_the_version_and_port_report()
         ServiceFixture.SetQueue("M1")
         F.Cnc(1).Send("STATUS-" & vbCrLf)
         Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M1").EndsWith("Version and status of thread  0")))

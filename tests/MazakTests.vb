@@ -21,7 +21,7 @@ Public Class MazakTests
     End Function
 
     <Fact>
-    Public Sub D11_an_upload_is_saved_in_the_receive_folder_when_the_2000_block_arrives()
+    Public Sub an_upload_is_saved_in_the_receive_folder_when_the_2000_block_arrives()
         Dim Saved As String = ServiceFixture.Root & "/recv/0255.CMT"
         F.Cnc(3).Drain()
         Assert.Equal("p00" & EOT, Message("p9"))
@@ -50,7 +50,7 @@ Public Class MazakTests
     End Sub
 
     <Fact>
-    Public Sub D11_a_download_sends_the_queued_file_block_by_block()
+    Public Sub a_download_sends_the_queued_file_block_by_block()
         'A file that is not there is refused
         ServiceFixture.SetQueue("M3", ServiceFixture.Root & "/send/GONE.CMT")
         F.Cnc(3).Drain()

@@ -22,7 +22,7 @@ Public Class ReceiveTests
     End Function
 
     <Fact>
-    Public Sub D4_the_receive_command_stores_the_program_and_queues_a_confirmation()
+    Public Sub the_receive_command_stores_the_program_and_queues_a_confirmation()
         ServiceFixture.SetQueue("M1")
         Upload(1, "PUT:P3000.NC", "G01 X1", "M30")
         Assert.True(Saved(Recv & "P3000.NC", "G01 X1" & Environment.NewLine & "M30" & Environment.NewLine))
@@ -30,7 +30,7 @@ Public Class ReceiveTests
     End Sub
 
     <Fact>
-    Public Sub D4_a_second_program_of_the_same_name_gets_a_REV_number()
+    Public Sub a_second_program_of_the_same_name_gets_a_REV_number()
         Upload(1, "PUT-P4000.NC", "G01 X1")
         Assert.True(Saved(Recv & "P4000.NC", "G01 X1" & Environment.NewLine))
         Upload(1, "PUT-P4000.NC", "G01 X2")
@@ -38,13 +38,13 @@ Public Class ReceiveTests
     End Sub
 
     <Fact>
-    Public Sub D4_a_program_ID_stores_the_program_under_its_number_with_the_ID_line()
+    Public Sub a_program_ID_stores_the_program_under_its_number_with_the_ID_line()
         Upload(1, "PO7000", "G01 X7")
         Assert.True(Saved(Recv & "O7000", "PO7000" & Environment.NewLine & "G01 X7" & Environment.NewLine))
     End Sub
 
     <Fact>
-    Public Sub D4_a_machine_with_no_ID_and_no_receive_command_stores_numbered_files()
+    Public Sub a_machine_with_no_ID_and_no_receive_command_stores_numbered_files()
         Upload(3, "G00 X3", "M30")
         Assert.True(Saved(Recv & "00001.NCP", "G00 X3" & Environment.NewLine & "M30" & Environment.NewLine))
         Upload(3, "G00 X4")
@@ -52,7 +52,7 @@ Public Class ReceiveTests
     End Sub
 
     <Fact>
-    Public Sub D4_the_old_program_is_kept_as_BAK_and_IDs_separate_the_received_programs()
+    Public Sub the_old_program_is_kept_as_BAK_and_IDs_separate_the_received_programs()
         Dim Folder As String = ServiceFixture.Root & "/recv4/"
         Upload(4, "PUT:BOTH.NC", "PO1A", "G1")
         Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.Text(Folder & "BOTH.NC").Contains("G1") And File.Exists(Folder & "1A")))
@@ -68,7 +68,7 @@ Public Class ReceiveTests
     End Sub
 
     <Fact>
-    Public Sub D4_auto_rename_moves_each_older_program_up_one_REV_number()
+    Public Sub auto_rename_moves_each_older_program_up_one_REV_number()
         Dim Folder As String = ServiceFixture.Root & "/recv6/"
         For Each Name As String In {"Q.V2.NC", "NOEXT"}
             Upload(6, "PUT:" & Name, "G1")
@@ -89,7 +89,7 @@ Public Class ReceiveTests
     End Sub
 
     <Fact>
-    Public Sub D5_manual_receives_end_on_silence_on_percent_and_on_reset()
+    Public Sub manual_receives_end_on_silence_on_percent_and_on_reset()
         ServiceFixture.ServerCommand("receiveuntiltimeout M1|" & Recv & "MAN1.NC")
         Thread.Sleep(1500)
         F.Cnc(1).Send("G1" & vbCrLf & vbCrLf & "G2" & vbCrLf)
@@ -118,7 +118,7 @@ Public Class ReceiveTests
     End Sub
 
     <Fact>
-    Public Sub D9_CONFIRM_queues_the_confirmation_of_the_last_received_program()
+    Public Sub CONFIRM_queues_the_confirmation_of_the_last_received_program()
         Upload(1, "PUT:P5000.NC", "G01 X5")
         Assert.True(Saved(Recv & "P5000.NC", "G01 X5" & Environment.NewLine))
         ServiceFixture.SetQueue("M1")

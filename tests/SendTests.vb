@@ -12,7 +12,7 @@ Public Class SendTests
     End Function
 
     <Fact>
-    Public Sub D1_DC1_sends_the_head_of_the_queue_by_the_send_rules_then_advances_the_queue()
+    Public Sub DC1_sends_the_head_of_the_queue_by_the_send_rules_then_advances_the_queue()
         File.WriteAllLines(Send & "D1.NC", {"o100 (first)", "G01 X1 (SKIP)", "g02 y2#"})
         ServiceFixture.SetQueue("M1", Send & "D1.NC", Send & "NEXT.NC")
         F.Cnc(1).Drain()
@@ -25,7 +25,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub D1_a_custom_EOB_string_ends_each_line_and_a_halt_ends_the_Moxa_wait()
+    Public Sub a_custom_EOB_string_ends_each_line_and_a_halt_ends_the_Moxa_wait()
         File.WriteAllLines(Send & "EOB.NC", {"G1", "G2"})
         ServiceFixture.SetQueue("M6", Send & "EOB.NC")
         F.Cnc(6).Drain()
@@ -40,7 +40,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub D1_an_EIA_machine_gets_each_character_in_EIA_code()
+    Public Sub an_EIA_machine_gets_each_character_in_EIA_code()
         File.WriteAllLines(Send & "EIA.NC", {"G1 X2"})
         ServiceFixture.SetQueue("M2", Send & "EIA.NC")
         F.Cnc(2).Drain()
@@ -49,7 +49,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub D1_a_CALL_statement_sends_the_called_file_in_its_place()
+    Public Sub a_CALL_statement_sends_the_called_file_in_its_place()
         File.WriteAllLines(Send & "MAIN.NC", {"O200", "CALL SUB.NC", "M30"})
         File.WriteAllLines(Send & "SUB.NC", {"G04 P1"})
         ServiceFixture.SetQueue("M1", Send & "MAIN.NC")
@@ -59,7 +59,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub D1_a_drip_feed_entry_is_sent_and_stays_at_the_head_of_the_queue()
+    Public Sub a_drip_feed_entry_is_sent_and_stays_at_the_head_of_the_queue()
         File.WriteAllLines(Send & "DRIP.NC", {"G01 X9"})
         ServiceFixture.SetQueue("M1", Send & "DRIP.NC (DRIP FEED)", Send & "NEXT.NC")
         F.Cnc(1).Drain()
@@ -70,7 +70,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub D1_send_now_sends_without_Xon_then_resets_the_machine()
+    Public Sub send_now_sends_without_Xon_then_resets_the_machine()
         File.WriteAllLines(Send & "NOW.NC", {"G01 Z5"})
         ServiceFixture.SetQueue("M1", Send & "NOW.NC")
         F.Cnc(1).Drain()
@@ -80,7 +80,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub D1_progress_is_shown_and_an_Xoff_that_outlasts_the_safety_timeout_ends_the_send()
+    Public Sub progress_is_shown_and_an_Xoff_that_outlasts_the_safety_timeout_ends_the_send()
         File.WriteAllLines(Send & "LONG.NC", Enumerable.Range(1, 300).Select(Function(N) "G01 X" & N).ToArray())
         ServiceFixture.SetQueue("M2", Send & "LONG.NC")
         F.Cnc(2).Drain()
@@ -94,7 +94,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub D2_a_file_request_finds_the_file_in_a_child_folder()
+    Public Sub a_file_request_finds_the_file_in_a_child_folder()
         File.WriteAllLines(Send & "child/CHILD1.NC", {"G00"})
         ServiceFixture.SetQueue("M1")
         F.Cnc(1).Send("GET:CHILD1.NC" & vbCrLf)
@@ -102,7 +102,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub D2_the_key_word_search_finds_a_file_whose_path_holds_every_word()
+    Public Sub the_key_word_search_finds_a_file_whose_path_holds_every_word()
         File.WriteAllLines(Send & "BRACKET OP10 REV B.NC", {"G00"})
         ServiceFixture.SetQueue("M1")
         F.Cnc(1).Send("GET:BRACKET OP10" & vbCrLf)
@@ -110,7 +110,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub D2_the_search_within_files_finds_the_file_that_holds_the_requested_ID()
+    Public Sub the_search_within_files_finds_the_file_that_holds_the_requested_ID()
         File.WriteAllLines(Send & "child/PART77.NC", {"%", "O7717 (PART 77)", "G00"})
         ServiceFixture.SetQueue("M1")
         F.Cnc(1).Send("GET:O7717" & vbCrLf)
@@ -118,7 +118,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub D2_a_file_that_is_not_found_queues_the_file_not_found_message()
+    Public Sub a_file_that_is_not_found_queues_the_file_not_found_message()
         ServiceFixture.SetQueue("M1")
         F.Cnc(1).Send("GET-NOPE.NC" & vbCrLf)
         Assert.True(HeadOfQueue("M1", "FILENOTFOUND.TXT"))
@@ -128,7 +128,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub D3_a_directory_request_queues_a_listing_of_the_send_folder()
+    Public Sub a_directory_request_queues_a_listing_of_the_send_folder()
         File.WriteAllLines(Send & "D3LIST.NC", {"G00"})
         ServiceFixture.SetQueue("M1")
         F.Cnc(1).Send("DIR:" & vbCrLf)
@@ -139,7 +139,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub D12_a_file_dropped_in_the_auto_queue_folder_is_moved_and_queued()
+    Public Sub a_file_dropped_in_the_auto_queue_folder_is_moved_and_queued()
         Dim Folder As String = ServiceFixture.Root & "/aq/"
         ServiceFixture.SetQueue("M1")
         File.WriteAllLines(Folder & "AQ1.NC", {"G00"})

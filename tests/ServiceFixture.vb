@@ -1,5 +1,5 @@
 ''' <summary>
-''' Starts the service once, in this process, on a scratch folder with five machines. Each
+''' Starts the service once, in this process, on a scratch folder with six machines. Each
 ''' machine's port is one end of a socat pty pair; a Cnc on the other end plays the machine.
 ''' </summary>
 Public Class ServiceFixture

@@ -11,7 +11,7 @@ Public Class ServiceTests
     End Function
 
     <Fact>
-    Public Sub S1_the_service_host_starts_and_stops_the_service()
+    Public Sub the_service_host_starts_and_stops_the_service()
         Dim Data As String = "/tmp/pcdnc-host", Pad As String = Data & "/PC-DNC_Pro"
         If Directory.Exists(Data) Then Directory.Delete(Data, True)
         Directory.CreateDirectory(Pad)
@@ -35,7 +35,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub S2_without_a_key_the_service_runs_in_demo_mode_with_its_ports_open()
+    Public Sub without_a_key_the_service_runs_in_demo_mode_with_its_ports_open()
         Assert.True(ServiceFixture.WaitFor(Function() InStr(ServiceFixture.Text("Exception.log"), "Customer.key") <> 0))
         Assert.StartsWith("Idle", ServiceFixture.StatusOf("M1"))
     End Sub
@@ -46,7 +46,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub S3_a_client_token_logs_the_client_on_and_its_deletion_logs_it_off()
+    Public Sub a_client_token_logs_the_client_on_and_its_deletion_logs_it_off()
         'Four clients take every place; the place a logoff frees takes a new client
         For Each N As Integer In {2, 6, 7, 8}
             LogOn(N)
@@ -65,7 +65,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub S3_a_client_that_stops_renewing_is_logged_off_while_a_renewing_one_stays()
+    Public Sub a_client_that_stops_renewing_is_logged_off_while_a_renewing_one_stays()
         Dim Renewal As String = ServiceFixture.Pad & "/Client token 5 renewal"
         File.WriteAllText(ServiceFixture.Pad & "/Client token 4", "Client on: PC4" & vbCrLf)
         Assert.True(SecurityLogHas("Client from PC4 has logged on to server as client #4"))
@@ -82,7 +82,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub S4_server_commands_close_and_open_a_machine_port()
+    Public Sub server_commands_close_and_open_a_machine_port()
         ServiceFixture.ServerCommand("close M2")
         Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M2") = "Serial port closed - Thread still running"))
         Assert.True(SecurityLogHas("'Close port  1' (M2) command from user: tester on testhost"))
@@ -91,7 +91,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub S4_reboot_tells_the_logged_on_clients_and_restarts_through_the_host()
+    Public Sub reboot_tells_the_logged_on_clients_and_restarts_through_the_host()
         File.WriteAllText(ServiceFixture.Pad & "/Client token 3", "Client on: PC9" & vbCrLf)
         Assert.True(SecurityLogHas("Client from PC9 has logged on to server as client #3"))
         ServiceFixture.ServerCommand("reboot all")
@@ -101,7 +101,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub S5_a_queue_list_replaces_the_queue_and_service_changes_are_written_back()
+    Public Sub a_queue_list_replaces_the_queue_and_service_changes_are_written_back()
         ServiceFixture.SetQueue("M1", "/x/A.NC", "/x/B.NC")
         ServiceFixture.ServerCommand("loadfromqueue M1")
         Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.Text("Queue list for M1") = "/x/B.NC" & Environment.NewLine))
@@ -109,7 +109,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub S6_terminal_mode_sends_client_text_and_returns_machine_text()
+    Public Sub terminal_mode_sends_client_text_and_returns_machine_text()
         ServiceFixture.ServerCommand("terminal M1")
         Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.StatusOf("M1") = "Terminal mode"))
         File.WriteAllText(ServiceFixture.Pad & "/Terminal TX data for M1", "HELLO")
@@ -121,13 +121,13 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub S7_a_client_event_is_written_to_the_security_log()
+    Public Sub a_client_event_is_written_to_the_security_log()
         File.WriteAllText(ServiceFixture.Pad & "/Client event 9", "O1000 edited" & vbCrLf & "PC8" & vbCrLf)
         Assert.True(SecurityLogHas("O1000 edited from client on: PC8"))
     End Sub
 
     <Fact>
-    Public Sub S8_an_exception_in_a_machine_thread_reaches_the_exception_log()
+    Public Sub an_exception_in_a_machine_thread_reaches_the_exception_log()
         F.Cnc(1).Send("APPEND-Q:\NO\LOG.TXT" & vbCrLf)
         Thread.Sleep(500)
         F.Cnc(1).Send("LINE1" & vbCrLf)
@@ -136,7 +136,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub S9_the_installer_registers_the_service_as_ProServer()
+    Public Sub the_installer_registers_the_service_as_ProServer()
         'The install tool runs every installer class marked RunInstaller(True)
         Dim Marked = GetType(Service1).Assembly.GetTypes().Where(Function(T) ComponentModel.TypeDescriptor.GetAttributes(T).Contains(ComponentModel.RunInstallerAttribute.Yes))
         Dim Installer As Configuration.Install.Installer = Activator.CreateInstance(Marked.Single())
