@@ -2,7 +2,6 @@ Imports System.IO.Ports
 Imports System.Threading
 
 Partial Public Class RS232Class
-    'END EVENTS DEFINITIONS
 
     Private Sub update_activity(ByVal CurrentThread As UInt16, ByVal n As Integer)
         'NOTE:  The last activity will also be extracted to quick_activity so that the quick activity & activity textbox windows will show the most recent activity

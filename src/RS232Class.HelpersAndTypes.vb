@@ -8,8 +8,6 @@ Partial Public Class RS232Class
 
 #Region "COM Port Variables and Events"
 
-    'Declare COM port object
-
     ''' <summary>
     ''' Writes received terminal text to the port's "Terminal RX data for" file in the scratchpad
     ''' directory. If the write fails, the text is held and written ahead of the next text that

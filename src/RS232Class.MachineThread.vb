@@ -554,9 +554,9 @@ Partial Public Class RS232Class
                     If SolicitedStatus = True Then
                         Serial_send(Number, "Q500" & vbCrLf)
                         Haas_query(Number) = True
-                        ' UnansweredPolls counts queries with no reply. A MONITOR reply sets it back to
-                        ' 0. After 21 unanswered queries, about 46 s, DISCONNECTED is reported
-                        ' once and counting starts again.
+                        ' UnansweredPolls counts queries with no reply. A MONITOR reply sets it
+                        ' back to 0. After 21 unanswered queries, about 46 s, DISCONNECTED is
+                        ' reported once and counting starts again.
                         UnansweredPolls += 1
                         If UnansweredPolls > 20 Then
                             UnansweredPolls = 0

@@ -3,13 +3,6 @@ Imports System.IO
 Imports System.Threading
 
 Partial Public Class RS232Class
-    'Used with each thread - counts the number of thread starts.
-    ''Temporary stream used by threads - could possibly be one variable name instead of index - probably used with distributed file stuff...
-    ''Probably used to parse CMT file when it is sent to buffer one line at a time
-    ''Path and Filename of CMT file. for RS232 download - user specified name?
-
-
-    'new for massive finished and queued thread support with variables that must be thread instanced
 
     ''' <summary>
     ''' Handles one string received from the machine at index currentthread. It answers handshake

@@ -6,8 +6,6 @@ Imports Microsoft.Win32
 Imports System.Threading
 
 Partial Public Class RS232Class
-    'Declarations for RS232 communications
-
 
     Private Sub Send_file(ByVal CurrentThread As UInteger, ByVal Fname As String)
         Dim s As String = ""
